@@ -1,0 +1,7 @@
+Namespace DevelopmentAssistance
+    ''' <summary>
+    ''' Empty class with no members.
+    ''' </summary>
+    Friend Class NamespaceDoc
+    End Class
+End Namespace
