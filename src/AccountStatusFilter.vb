@@ -33,7 +33,7 @@ Public Class AccountStatusFilterValues
     m_genericLOVFilterValues = New GenericListOfValuesFilterValues(Of Account.AccountStatusType_Enum)(values_)
   End Sub
 
-  Public ReadOnly Property Values() As List(Of Account.AccountStatusType_Enum)
+  Public ReadOnly Property Values() As List(Of Account.AccountStatusType_Enum) Implements IGenericListOfValuesFilterValues(Of Account.AccountStatusType_Enum).Values
     Get
       Return m_genericLOVFilterValues.Values
     End Get

@@ -74,7 +74,7 @@ Partial Public Class Connection
                 ' data.
                 Dim excludeEmptyFieldsElem As XmlElement = AppendElement(filterElem, "excludeEmptyFields")
 
-            Case GetJobForm_FieldInclusionType_Enum.IncludeEmptyFields
+            Case GetJobForm_FieldInclusionType_Enum.AllFields
             ' Don't add exclude empty fields element here.
             Case Else
                 fieldIndicator_ = GetJobForm_FieldInclusionType_Enum.NoFields
@@ -276,7 +276,7 @@ Partial Public Class Connection
     Public Function GetJobActivityTypes( _
 ) As List(Of JobActivityType)
 
-        Return GetJobActivityTypes(Nothing)
+        Return GetJobActivityTypes(CType(Nothing, IEnumerable(Of Integer)))
 
     End Function
 

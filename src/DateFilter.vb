@@ -31,6 +31,12 @@ Public Class DateFilter
         m_atMostDaysFromToday = atMostDaysFromToday_
     End Sub
 
+    ''' <summary>
+    ''' Starts with no bounds, matching any date; set Empty or the bounds afterwards.
+    ''' </summary>
+    Public Sub New()
+    End Sub
+
     Public Property AtLeastDate() As Date?
         Get
             Return m_atLeastDate
@@ -175,7 +181,7 @@ Public Class DateFilter
               Or AtMostDaysAgo IsNot Nothing _
               Or AtMostDaysFromToday IsNot Nothing) _
              Then
-                desc &= " and "
+                desc &= " and"
             End If
             If AtMostDate IsNot Nothing Then
                 desc &= " no later than " & Format(AtMostDate.Value, dateFormat_)

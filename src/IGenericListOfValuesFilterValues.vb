@@ -7,4 +7,6 @@ Friend Interface IGenericListOfValuesFilterValues(Of V)
 
 	Function DoIncludeNone() As Boolean
 
+	ReadOnly Property Values() As List(Of V)
+
 End Interface

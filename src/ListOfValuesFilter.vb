@@ -32,7 +32,7 @@ Public Class ListOfValuesFilter
   ''' <summary>
   ''' Builds a new filter from the current Invert and Values.
   ''' </summary>
-  Public Function Clone() As Object
+  Public Function Clone() As Object Implements IFilter.Clone
     Return New ListOfValuesFilter(Invert, Values)
   End Function
 

@@ -91,7 +91,7 @@ Friend Class GenericListOfValuesFilterValues(Of V)
     End Sub
 
     Private m_values As New List(Of V)
-    Public ReadOnly Property Values As List(Of V)
+    Public ReadOnly Property Values As List(Of V) Implements IGenericListOfValuesFilterValues(Of V).Values
         Get
             Return m_values
         End Get
@@ -186,7 +186,7 @@ Public Class ListOfValuesFilterValues
     ''' <summary>
     ''' Returns the live list, so adding to it changes this set and any filter that holds it.
     ''' </summary>
-    Public ReadOnly Property Values As List(Of Integer)
+    Public ReadOnly Property Values As List(Of Integer) Implements IGenericListOfValuesFilterValues(Of Integer).Values
         Get
             Return m_genericNullableListOfValuesFilterValues.Values
         End Get

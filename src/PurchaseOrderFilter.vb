@@ -88,7 +88,7 @@ Public Class PurchaseOrderFilter
 
     Friend ReadOnly Property CustomFieldFilters() As List(Of CustomFieldFilter)
         Get
-            Return m_customFieldFilters.a
+            Return m_customFieldFilters.CustomFieldFiltersRead
         End Get
     End Property
 

@@ -35,7 +35,7 @@ Public Class PurchaseOrderStatusFilterValues
     m_genericLOVFilterValues = New GenericListOfValuesFilterValues(Of PurchaseOrder.PurchaseOrderStatusType_Enum)(values_)
   End Sub
 
-  Public ReadOnly Property Values() As List(Of PurchaseOrder.PurchaseOrderStatusType_Enum)
+  Public ReadOnly Property Values() As List(Of PurchaseOrder.PurchaseOrderStatusType_Enum) Implements IGenericListOfValuesFilterValues(Of PurchaseOrder.PurchaseOrderStatusType_Enum).Values
     Get
       Return m_genericLOVFilterValues.Values
     End Get

@@ -2,7 +2,7 @@
 ''' The allocation of a serial number to a job activity.
 ''' </summary>
 Public Class SerialNumberAllocation
-    Inherits Allocation
+    Inherits PurchaseProductVariantAllocation
 
     ''' <summary>
     ''' Nullable, so "no serial number" differs from id 0.
@@ -21,6 +21,10 @@ Public Class SerialNumberAllocation
         ' Only the job activity id, serial number id and quantity are set. The names are Nothing
         ' and the other ids are 0.
         Me.New(serialNumberId_, Nothing, 0, Nothing, 0, Nothing, jobActivityId_, 0, Nothing, quantity_)
+    End Sub
+    Public Sub New(ByVal jobActivityId_ As Integer, ByVal serialNumberName_ As String, ByVal quantity_ As Decimal)
+        ' Names the serial number instead of giving its id, which stays Nothing.
+        Me.New(Nothing, serialNumberName_, 0, Nothing, 0, Nothing, jobActivityId_, 0, Nothing, quantity_)
     End Sub
     Public Sub New(ByVal jobActivityId_ As Integer, ByVal serialNumberId_ As Integer)
         ' As the overload above, with the quantity left at 0.

@@ -62,7 +62,7 @@ Public Class SerialNumberFilter
     ''' </summary>
     Friend ReadOnly Property CustomFieldFilters() As List(Of CustomFieldFilter)
         Get
-            Return m_customFieldFilters.CustomFieldFilters
+            Return m_customFieldFilters.CustomFieldFiltersRead
         End Get
     End Property
 

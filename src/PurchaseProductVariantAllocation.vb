@@ -4,7 +4,7 @@ Imports System.Diagnostics
 ''' <summary>
 ''' Represents a purchase entry from <see cref="PurchaseProductVariant">PurchaseProductVariant</see> to <see cref="Job">Job</see>
 ''' </summary>
-Public Class Allocation
+Public Class PurchaseProductVariantAllocation
    Inherits JTObject
 
    ''' <summary>

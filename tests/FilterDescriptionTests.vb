@@ -1,0 +1,23 @@
+Public Class FilterDescriptionTests
+
+    <Fact>
+    Public Sub FiltersDescribeThemselves()
+        Assert.Equal("Name exactly matches ""Acme""", New TextFilter("Acme", True).BuildDescription("Name"))
+        Assert.Equal("Notes is like ""ac""", New TextFilter("ac", False).BuildDescription("Notes"))
+        Assert.Equal("Notes is empty", New TextFilter(True).BuildDescription("Notes"))
+
+        Assert.Equal("Price is between 5 and any number.", New NumberFilter(5D, Nothing).BuildDescription("Price"))
+
+        Dim dateFilter As New DateFilter()
+        Assert.Equal("Due is any date", dateFilter.BuildDescription("Due", "yyyy-MM-dd"))
+        dateFilter.AtLeastDaysAgo = 7
+        dateFilter.AtMostDate = New Date(2026, 3, 2)
+        Assert.Equal("Due occurs no earlier than 7 days ago and no later than 2026-03-02", dateFilter.BuildDescription("Due", "yyyy-MM-dd"))
+
+        Dim lovFilter As New ListOfValuesFilter(True, New Integer() {3, 9}, True)
+        Assert.Equal("Status is not one of {[None],""Open"",""[id=9]""}", lovFilter.BuildDescription("Status", New Dictionary(Of Integer, String) From {{3, "Open"}}))
+
+        Assert.Equal("Account is one of {""Inactive""}", New AccountStatusFilter(Account.AccountStatusType_Enum.Inactive).BuildDescription("Account"))
+    End Sub
+
+End Class
