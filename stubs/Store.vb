@@ -123,7 +123,7 @@ Partial Public Class StandIn
     ''' </summary>
     Friend Sub Merge(ByVal stored_ As XmlElement, ByVal body_ As XmlElement)
         For Each attribute As XmlAttribute In body_.Attributes
-            If attribute.Name <> "requestId" Then stored_.SetAttribute(attribute.Name, attribute.Value)
+            If attribute.Name <> "requestId" AndAlso attribute.Name <> "id" Then stored_.SetAttribute(attribute.Name, attribute.Value)
         Next
         Dim replaced As New HashSet(Of String)
         For Each element As XmlElement In Children(body_)
