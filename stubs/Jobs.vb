@@ -1,0 +1,256 @@
+' Stand-in of the job-tracking server: a small replacement for the real server, for running the
+' library's example and tests on this machine. It is not the real server.
+
+''' <summary>
+''' Jobs and what hangs on them: phases, activities and their series, forms, and the form
+''' templates they are made from. Everything else about these nouns is the generic store's.
+''' </summary>
+Partial Public Class StandIn
+
+#Region "Jobs"
+
+    ''' <summary>
+    ''' Without allowDuplicateJob, a second job of the same name in one account is refused.
+    ''' </summary>
+    Private Sub Cmd_jobCreate(ByVal command_ As XmlElement, ByVal reply_ As XmlElement)
+        Dim accountId As String = TextOf(command_, "account/@id")
+        Dim name As String = TextOf(command_, "name")
+        If Child(command_, "allowDuplicateJob") Is Nothing AndAlso Items("job").Exists(Function(j) Refers(j, "account", accountId) AndAlso TextOf(j, "name") = name) Then
+            Throw New StandInException(ErrorCode_Enum.GeneralException, "The account already has a job named " & name & ".")
+        End If
+        CreateObjects("job", command_, reply_)
+    End Sub
+
+    ''' <summary>
+    ''' Moves each job to the process it names, which must exist.
+    ''' </summary>
+    Private Sub Cmd_jobConvert(ByVal command_ As XmlElement, ByVal reply_ As XmlElement)
+        For Each body As XmlElement In Children(command_, "job")
+            FindOrFail("process", TextOf(body, "process/@id"))
+        Next
+        UpdateObjects("job", command_)
+    End Sub
+
+    ''' <summary>
+    ''' A job gets today as its creation date when it brings none. Its salesperson is kept as a
+    ''' reference: by id, else by the name written as its text, else dropped.
+    ''' </summary>
+    Private Sub OnStore_job(ByVal stored_ As XmlElement)
+        If Child(stored_, "creationDate") Is Nothing Then AppendText(stored_, "creationDate", Date.Today.ToString("yyyy-MM-dd"))
+        Dim salesperson As XmlElement = Child(stored_, "salesperson")
+        If salesperson Is Nothing Then Return
+        If Not salesperson.HasAttribute("id") Then
+            Dim named As XmlElement = Items("salesperson").Find(Function(s) salesperson.InnerText.Length > 0 AndAlso TextOf(s, "name") = salesperson.InnerText)
+            If named Is Nothing Then
+                stored_.RemoveChild(salesperson)
+                Return
+            End If
+            salesperson.SetAttribute("id", named.GetAttribute("id"))
+        End If
+        salesperson.InnerText = ""
+    End Sub
+
+    ''' <summary>
+    ''' Contacts are account contacts, flat; the job's phases are listed in their order.
+    ''' </summary>
+    Private Sub Render_job(ByVal copy_ As XmlElement)
+        For Each contact As XmlElement In Children(Child(copy_, "jobContacts"), "jobContact")
+            FillReference(contact, "accountContact")
+        Next
+        Dim phases As XmlElement = AppendElement(copy_, "jobPhases")
+        For Each phase As XmlElement In Items("jobPhase").FindAll(Function(p) p.GetAttribute("jobId") = copy_.GetAttribute("id")).OrderBy(Function(p) CInt(Val(p.GetAttribute("seqNum"))))
+            phases.AppendChild(Render("jobPhase", phase, copy_.OwnerDocument))
+        Next
+    End Sub
+
+#End Region
+
+#Region "Activities and series"
+
+    ''' <summary>
+    ''' The written jobActivitySeries (existing, new, extension or none) is kept as the attributes
+    ''' jobActivitySeriesId and seriesSeqNum, so a later update still knows the series. A new
+    ''' series takes its length from dayCount, its job and activity type from the activity, and
+    ''' works Monday to Friday (workDays 31).
+    ''' </summary>
+    Private Sub OnStore_jobActivity(ByVal stored_ As XmlElement)
+        Dim written As XmlElement = Child(stored_, "jobActivitySeries")
+        If written Is Nothing Then Return
+        stored_.RemoveChild(written)
+        Dim change As XmlElement = Child(written, "*")
+        Dim series As XmlElement
+        Select Case change.Name
+            Case "existing"
+                series = FindOrFail("jobActivitySeries", change.GetAttribute("id"))
+            Case "new"
+                Dim body As XmlElement = m_data.CreateElement("jobActivitySeries")
+                body.SetAttribute("length", change.GetAttribute("dayCount"))
+                body.SetAttribute("workDays", "31")
+                AppendText(body, "name", TextOf(change, "name"))
+                body.AppendChild(Child(stored_, "job").CloneNode(False))
+                body.AppendChild(Child(stored_, "activityType").CloneNode(False))
+                series = StoreNew("jobActivitySeries", body)
+            Case "extension"
+                series = FindOrFail("jobActivitySeries", stored_.GetAttribute("jobActivitySeriesId"))
+                series.SetAttribute("length", (CInt(series.GetAttribute("length")) + CInt(change.GetAttribute("additionalDayCount"))).ToString())
+                Return
+            Case Else
+                stored_.RemoveAttribute("jobActivitySeriesId")
+                stored_.RemoveAttribute("seriesSeqNum")
+                Return
+        End Select
+        Dim members As Integer = SeriesMembers(series.GetAttribute("id")).Count
+        If stored_.GetAttribute("jobActivitySeriesId") <> series.GetAttribute("id") Then members += 1
+        stored_.SetAttribute("jobActivitySeriesId", series.GetAttribute("id"))
+        stored_.SetAttribute("seriesSeqNum", members.ToString())
+    End Sub
+
+    Private Function SeriesMembers(ByVal seriesId_ As String) As List(Of XmlElement)
+        Return Items("jobActivity").FindAll(Function(a) a.GetAttribute("jobActivitySeriesId") = seriesId_)
+    End Function
+
+    ''' <summary>
+    ''' status is a jobActivityStatus; series membership is answered as a jobActivitySeries
+    ''' with the activity's place in it.
+    ''' </summary>
+    Private Sub Render_jobActivity(ByVal copy_ As XmlElement)
+        FillReference(Child(copy_, "status"), "jobActivityStatus")
+        If Not copy_.HasAttribute("jobActivitySeriesId") Then Return
+        Dim member As XmlElement = AppendElement(copy_, "jobActivitySeries")
+        member.SetAttribute("id", copy_.GetAttribute("jobActivitySeriesId"))
+        member.SetAttribute("seqNum", copy_.GetAttribute("seriesSeqNum"))
+        FillReference(member, "jobActivitySeries")
+    End Sub
+
+    ''' <summary>
+    ''' orderedJobActivities numbers the listed activities 1..n in the series.
+    ''' </summary>
+    Private Sub OnStore_jobActivitySeries(ByVal stored_ As XmlElement)
+        Dim ordered As XmlElement = Child(stored_, "orderedJobActivities")
+        If ordered Is Nothing Then Return
+        stored_.RemoveChild(ordered)
+        Dim seqNum As Integer = 0
+        For Each listed As XmlElement In Children(ordered, "jobActivity")
+            seqNum += 1
+            FindOrFail("jobActivity", listed.GetAttribute("id")).SetAttribute("seriesSeqNum", seqNum.ToString())
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' The activities of a deleted series stay, out of any series.
+    ''' </summary>
+    Private Sub OnDelete_jobActivitySeries(ByVal stored_ As XmlElement)
+        For Each activity As XmlElement In SeriesMembers(stored_.GetAttribute("id"))
+            activity.RemoveAttribute("jobActivitySeriesId")
+            activity.RemoveAttribute("seriesSeqNum")
+        Next
+    End Sub
+
+#End Region
+
+#Region "Forms and form templates"
+
+    ''' <summary>
+    ''' Written formFieldValues/formFieldValue are kept as jobField children, merged by id. A list
+    ''' value given by id alone gets the text of that value of the template field.
+    ''' </summary>
+    Private Sub OnStore_jobForm(ByVal stored_ As XmlElement)
+        For Each written As XmlElement In Children(stored_, "formFieldValues")
+            For Each value As XmlElement In Children(written, "formFieldValue")
+                Dim old As XmlElement = Child(stored_, "jobField[@id='" & value.GetAttribute("id") & "']")
+                If old IsNot Nothing Then stored_.RemoveChild(old)
+                Dim field As XmlElement = CType(stored_.AppendChild(Renamed(value, "jobField")), XmlElement)
+                Dim listValue As XmlElement = Child(field, "value[@id]")
+                If listValue IsNot Nothing AndAlso listValue.InnerText.Length = 0 Then
+                    listValue.InnerText = TextOf(Find("formTemplateLOVFieldValue", listValue.GetAttribute("id")), "value")
+                End If
+            Next
+            stored_.RemoveChild(written)
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' formFields holds every field of the form's template, with its name, data type and the
+    ''' stored value if any.
+    ''' </summary>
+    Private Sub Render_jobForm(ByVal copy_ As XmlElement)
+        Dim fields As XmlElement = AppendElement(copy_, "formFields")
+        Dim template As XmlElement = Find("formTemplate", TextOf(copy_, "formTemplate/@id"))
+        For Each templateField As XmlElement In Children(Child(template, "formTemplateFields"), "formTemplateField")
+            Dim field As XmlElement = AppendElement(fields, "jobField")
+            field.SetAttribute("id", templateField.GetAttribute("id"))
+            field.SetAttribute("dataType", templateField.GetAttribute("dataType"))
+            AppendText(field, "name", TextOf(templateField, "name"))
+            Dim value As XmlElement = Child(copy_, "jobField[@id='" & field.GetAttribute("id") & "']/value")
+            If value IsNot Nothing Then field.AppendChild(value)
+        Next
+        For Each stored As XmlElement In Children(copy_, "jobField")
+            copy_.RemoveChild(stored)
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Forms asked for by job come inside job/jobForms; with excludeEmptyFields, fields without
+    ''' a value are left out.
+    ''' </summary>
+    Private Sub Cmd_jobFormQuery(ByVal command_ As XmlElement, ByVal reply_ As XmlElement)
+        Dim filter As XmlElement = Child(command_, "filter")
+        Dim parent As XmlElement = reply_
+        Dim job As XmlElement = Child(filter, "job")
+        If job IsNot Nothing Then
+            parent = AppendElement(reply_, "job")
+            parent.SetAttribute("id", job.GetAttribute("id"))
+            parent = AppendElement(parent, "jobForms")
+        End If
+        For Each form As XmlElement In Items("jobForm").FindAll(Function(f) Matches("jobForm", f, filter))
+            Dim copy As XmlElement = CType(parent.AppendChild(Render("jobForm", form, reply_.OwnerDocument)), XmlElement)
+            If Child(filter, "excludeEmptyFields") Is Nothing Then Continue For
+            For Each empty As XmlElement In copy.SelectNodes("formFields/jobField[not(value) or value='']").Cast(Of XmlElement)().ToList()
+                empty.ParentNode.RemoveChild(empty)
+            Next
+        Next
+    End Sub
+
+    Private Sub Cmd_jobFormTemplateQuery(ByVal command_ As XmlElement, ByVal reply_ As XmlElement)
+        QueryObjects("formTemplate", command_, reply_)
+    End Sub
+
+    ''' <summary>
+    ''' The stored formTemplateLOVFieldValue objects of the field, answered nested as
+    ''' formTemplateFieldType/formTemplateFieldValue.
+    ''' </summary>
+    Private Sub Cmd_formTemplateLOVFieldValueQuery(ByVal command_ As XmlElement, ByVal reply_ As XmlElement)
+        Dim fieldType As XmlElement = AppendElement(reply_, "formTemplateFieldType")
+        fieldType.SetAttribute("id", TextOf(command_, "filter/formTemplateFieldType/@id"))
+        QueryObjects("formTemplateLOVFieldValue", command_, fieldType)
+        For Each value As XmlElement In Children(fieldType)
+            fieldType.ReplaceChild(Renamed(value, "formTemplateFieldValue"), value)
+        Next
+    End Sub
+
+    Private Sub Cmd_formTemplateLOVFieldValueReorder(ByVal command_ As XmlElement, ByVal reply_ As XmlElement)
+        For Each fieldType As XmlElement In Children(command_, "formTemplateFieldType")
+            For Each value As XmlElement In Children(fieldType)
+                fieldType.ReplaceChild(Renamed(value, "formTemplateLOVFieldValue"), value)
+            Next
+            ReorderObjects("formTemplateLOVFieldValue", fieldType)
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' A copy of element_ under another name, with its attributes and children.
+    ''' </summary>
+    Private Shared Function Renamed(ByVal element_ As XmlElement, ByVal name_ As String) As XmlElement
+        Dim result As XmlElement = element_.OwnerDocument.CreateElement(name_)
+        For Each attribute As XmlAttribute In element_.Attributes
+            result.SetAttribute(attribute.Name, attribute.Value)
+        Next
+        For Each node As XmlNode In element_.ChildNodes
+            result.AppendChild(node.CloneNode(True))
+        Next
+        Return result
+    End Function
+
+#End Region
+
+End Class
