@@ -49,7 +49,7 @@ Friend Module modXMLHelperFunctions
     ''' <summary>
     ''' The text of the first node xpath_ selects, or default_ when there is none.
     ''' </summary>
-    Public Function GetTextOfChildIfThere(ByVal element_ As XmlNode, ByVal xpath_ As String, Optional ByVal default_ As String = Nothing) As String
+    Public Function GetTextOfChildIfThere(ByVal element_ As XmlNode, ByVal xpath_ As String, Optional ByVal default_ As String = "") As String
         Dim node As XmlNode = Nothing
         If element_ IsNot Nothing Then node = element_.SelectSingleNode(xpath_)
         If node Is Nothing Then Return default_

@@ -1,0 +1,79 @@
+''' <summary>
+''' Job activities, their series, activity types and statuses, and assignees.
+''' </summary>
+Public Class JobActivityTests
+
+    Private Shared Function Unique(ByVal prefix_ As String) As String
+        Return prefix_ & " " & Guid.NewGuid().ToString("N")
+    End Function
+
+    ''' <summary>
+    ''' A new job of a new account, for activities to hang on.
+    ''' </summary>
+    Private Shared Function NewJob(ByVal connection_ As Connection) As Integer
+        Dim accountId As Integer = connection_.CreateAccount(New Account(Unique("Account")))
+        Return connection_.CreateJob(New Job(accountId, Unique("Job"), Connection.JobProcessId))
+    End Function
+
+    <Fact>
+    Public Sub ActivityRoundTripsWithAssigneesPhasesStatusAndCustomFields()
+        Dim connection As Connection = StandInProcess.Shared.Connect()
+        Dim jobId As Integer = NewJob(connection)
+        Dim phase As New JobPhase(jobId, "Install")
+        connection.CreateJobPhase(phase)
+        Dim ann As New Assignee(Unique("Ann"))
+        Dim bob As New Assignee(Unique("Bob"))
+        connection.CreateAssignee(ann)
+        connection.CreateAssignee(bob)
+
+        Dim activity As New JobActivity(jobId, 28, 26)
+        activity.StartDate = New Date(2024, 5, 6)
+        activity.ScheduledTime = New Date(1900, 1, 1, 14, 30, 0)
+        activity.ScheduledDuration = New Date(1900, 1, 1, 1, 30, 0)
+        activity.Notes = "Bring the saw"
+        activity.Assignees.AddAssignee(ann.AssigneeId)
+        activity.Assignees.AddAssignee(bob.AssigneeId)
+        activity.JobPhases.Add(New JobPhase(phase.JobPhaseId))
+        activity.CustomFieldValues.SetFieldValue(39, "Two people")
+        Dim activityId As Integer = connection.CreateJobActivity(activity)
+        Dim measure As New JobActivity(jobId, 29, 25)
+        measure.JobPhases.All = True
+        connection.CreateJobActivity(measure)
+
+        Dim read As JobActivity = connection.GetJobActivity(activityId, True, True)
+        Assert.Equal(jobId, read.JobId)
+        Assert.Equal(28, read.JobActivityTypeId)
+        Assert.Equal("Install", read.JobActivityTypeName)
+        Assert.Equal(26, read.JobActivityStatusId)
+        Assert.Equal("Scheduled", read.JobActivityStatusName)
+        Assert.Equal(New Date(2024, 5, 6), read.StartDate.Value)
+        Assert.Equal(New TimeSpan(14, 30, 0), read.ScheduledTime.Value.TimeOfDay)
+        Assert.Equal(New TimeSpan(1, 30, 0), read.ScheduledDuration.Value.TimeOfDay)
+        Assert.Equal("Bring the saw", read.Notes)
+        Assert.Equal({ann.AssigneeName, bob.AssigneeName}, read.Assignees.Select(Function(a) a.AssigneeName))
+        Assert.Equal("Install", Assert.Single(read.JobPhases).JobPhaseName)
+        Assert.Equal("Two people", read.CustomFieldValues.GetFieldValue(39))
+        Assert.Null(read.JobActivitySeriesMember)
+
+        Dim activities As List(Of JobActivity) = connection.GetJobActivities(jobId, True, False)
+        Assert.Equal({28, 29}, activities.Select(Function(a) a.JobActivityTypeId))
+        Assert.True(activities(1).JobPhases.All)
+
+        read.JobActivityStatusId = 27
+        read.Notes = "Done"
+        read.Assignees = New AssigneeContainer()
+        read.Assignees.AddAssignee(bob.AssigneeId)
+        connection.UpdateJobActivity(read)
+        Dim updated As JobActivity = connection.GetJobActivity(activityId, True, False)
+        Assert.Equal("Done", updated.JobActivityStatusName)
+        Assert.Equal("Done", updated.Notes)
+        Assert.Equal(bob.AssigneeId, Assert.Single(updated.Assignees).AssigneeId)
+        Assert.Equal(New Date(2024, 5, 6), updated.StartDate.Value)
+
+        connection.DeleteJobActivity(activityId)
+        Assert.Null(connection.GetJobActivity(activityId, False, False))
+        Assert.Equal({29}, connection.GetJobActivities(jobId, False, False).Select(Function(a) a.JobActivityTypeId))
+        Assert.Equal(APIException.APIErrorCodes_Enum.NonExistentObject, Assert.Throws(Of APIException)(Sub() connection.UpdateJobActivity(read)).APIErrorCode)
+    End Sub
+
+End Class
