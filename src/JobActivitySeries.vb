@@ -54,7 +54,7 @@ Public Class JobActivitySeries
 
 		m_jobActivitySeriesId = id_
 		m_jobActivitySeriesName = name_
-		WorkDays = CType(79 And workDays_, WorkDays_Enum)
+		WorkDays = CType(127 And workDays_, WorkDays_Enum)
 		m_length = length_
 		m_activityTypeId = activityTypeId_
 		m_activityTypeName = activityTypeName_
@@ -98,7 +98,7 @@ Public Class JobActivitySeries
 		Saturday = 32
 		Sunday = 64
 		WeekDays = 31
-		All = 79
+		All = 127
 	End Enum
 
 	Public Property WorkDays() As WorkDays_Enum

@@ -76,4 +76,75 @@ Public Class JobActivityTests
         Assert.Equal(APIException.APIErrorCodes_Enum.NonExistentObject, Assert.Throws(Of APIException)(Sub() connection.UpdateJobActivity(read)).APIErrorCode)
     End Sub
 
+    <Fact>
+    Public Sub SeriesAreCreatedJoinedReorderedExtendedLeftAndDeleted()
+        Dim connection As Connection = StandInProcess.Shared.Connect()
+        Dim jobId As Integer = NewJob(connection)
+        Dim first As New JobActivity(jobId, 28, 26)
+        Dim seriesId As Integer = SeriesOf(connection, connection.CreateJobActivitySeries(first, 3, "Install days"))
+        Dim second As New JobActivity(jobId, 28, 26)
+        connection.CreateJobActivitySeriesMember(second, seriesId)
+
+        Dim series As JobActivitySeries = connection.GetJobActivitySeries(seriesId)
+        Assert.Equal("Install days", series.JobActivitySeriesName)
+        Assert.Equal(jobId, series.JobId)
+        Assert.Equal("Install", series.ActivityTypeName)
+        Assert.Equal(3, series.Length)
+        Assert.Equal(JobActivitySeries.WorkDays_Enum.WeekDays, series.WorkDays)
+        Assert.Equal({first.JobActivityId, second.JobActivityId}, connection.GetJobActivitiesForSeries(seriesId, False, True).Select(Function(a) a.JobActivityId))
+        Assert.Equal(2, connection.GetJobActivity(second.JobActivityId, False, True).JobActivitySeriesMember.SeqNum)
+
+        series.JobActivitySeriesName = "Install week"
+        series.WorkDays = JobActivitySeries.WorkDays_Enum.Monday Or JobActivitySeries.WorkDays_Enum.Wednesday Or JobActivitySeries.WorkDays_Enum.Saturday
+        series.ScheduledTime = New Date(1900, 1, 1, 8, 30, 0)
+        connection.UpdateJobActivitySeries(series)
+        connection.ReorderJobActivitiesInSeries(seriesId, {second.JobActivityId, first.JobActivityId})
+        connection.UpdateJobActivityAndExtendCurrentSeries(first, 2)
+        Dim changed As JobActivitySeries = connection.GetJobActivitySeries(seriesId)
+        Assert.Equal("Install week", changed.JobActivitySeriesName)
+        Assert.Equal("Monday/Wednesday/Saturday", JobActivitySeries.DisplayableWorkDays(changed.WorkDays, "/"))
+        Assert.Equal(New TimeSpan(8, 30, 0), changed.ScheduledTime.Value.TimeOfDay)
+        Assert.Equal(5, changed.Length)
+        Dim member As JobActivitySeriesMember = connection.GetJobActivity(first.JobActivityId, False, True).JobActivitySeriesMember
+        Assert.Equal(2, member.SeqNum)
+        Assert.Equal(5, member.SeriesLength)
+
+        connection.UpdateJobActivityAndRemoveFromSeries(second)
+        Assert.Null(connection.GetJobActivity(second.JobActivityId, False, True).JobActivitySeriesMember)
+        connection.UpdateJobActivityAndAttachToSeries(second, seriesId)
+        Assert.Equal(seriesId, connection.GetJobActivity(second.JobActivityId, False, True).JobActivitySeriesMember.SeriesId)
+        Dim other As New JobActivity(jobId, 29, 25)
+        connection.CreateJobActivity(other)
+        connection.UpdateJobActivityAndCreateSeries(other, 2, "Measure days")
+        Dim otherMember As JobActivitySeriesMember = connection.GetJobActivity(other.JobActivityId, False, True).JobActivitySeriesMember
+        Assert.NotEqual(seriesId, otherMember.SeriesId)
+        Assert.Equal("Measure days", otherMember.SeriesName)
+        Assert.Equal(2, otherMember.SeriesLength)
+
+        connection.DeleteJobActivitySeries(seriesId)
+        Assert.Null(connection.GetJobActivitySeries(seriesId))
+        Assert.Empty(connection.GetJobActivitiesForSeries(seriesId, False, True))
+        Assert.Null(connection.GetJobActivity(first.JobActivityId, False, True).JobActivitySeriesMember)
+    End Sub
+
+    Private Shared Function SeriesOf(ByVal connection_ As Connection, ByVal jobActivityId_ As Integer) As Integer
+        Return connection_.GetJobActivity(jobActivityId_, False, True).JobActivitySeriesMember.SeriesId
+    End Function
+
+    <Fact>
+    Public Sub SeriesRulesWorkDaysTimesAndMissingSeries()
+        Assert.Equal("Monday, Tuesday, Wednesday, Thursday, Friday, Saturday, Sunday", JobActivitySeries.DisplayableWorkDays(JobActivitySeries.WorkDays_Enum.All))
+        Assert.Equal("", JobActivitySeries.DisplayableWorkDays(JobActivitySeries.WorkDays_Enum.None))
+        Dim series As New JobActivitySeries(1)
+        Assert.Throws(Of Exception)(Sub() series.ScheduledTime = New Date(1900, 1, 1, 7, 15, 0))
+        Assert.Throws(Of Exception)(Sub() series.ScheduledTime = New Date(1900, 1, 1, 5, 30, 0))
+
+        Dim connection As Connection = StandInProcess.Shared.Connect()
+        Assert.Null(connection.GetJobActivitySeries(999999))
+        Dim loose As New JobActivity(NewJob(connection), 28, 26)
+        connection.CreateJobActivity(loose)
+        Assert.Equal(APIException.APIErrorCodes_Enum.NonExistentObject, Assert.Throws(Of APIException)(Sub() connection.UpdateJobActivityAndExtendCurrentSeries(loose, 1)).APIErrorCode)
+        Assert.Equal(APIException.APIErrorCodes_Enum.NonExistentObject, Assert.Throws(Of APIException)(Function() connection.CreateJobActivitySeriesMember(New JobActivity(loose.JobId, 28, 26), 999999)).APIErrorCode)
+    End Sub
+
 End Class
