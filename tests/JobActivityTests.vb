@@ -127,6 +127,74 @@ Public Class JobActivityTests
         Assert.Null(connection.GetJobActivity(first.JobActivityId, False, True).JobActivitySeriesMember)
     End Sub
 
+    <Fact>
+    Public Sub ActivityTypesByProcessAndStatusesWithTheirMaps()
+        Dim connection As Connection = StandInProcess.Shared.Connect()
+        Dim types As List(Of JobActivityType) = connection.GetJobActivityTypes()
+        Dim install As JobActivityType = types.Single(Function(t) t.JobActivityTypeId = 28)
+        Assert.Equal("Install", install.JobActivityTypeName)
+        Assert.Equal("Install the countertop", install.Description)
+        Assert.Equal({1}, install.Processes)
+        Assert.Equal({1, 2}, types.Single(Function(t) t.JobActivityTypeId = 29).Processes)
+        Assert.Equal({29}, connection.GetJobActivityTypes(2).Select(Function(t) t.JobActivityTypeId))
+
+        Dim statuses As List(Of JobActivityStatus) = connection.GetJobActivityStatuses()
+        Assert.Equal({25, 26, 27}, statuses.Select(Function(s) s.JobActivityStatusId))
+        Dim scheduled As JobActivityStatus = connection.GetJobActivityStatusIdMap()(26)
+        Assert.Equal("Scheduled", scheduled.JobActivityStatusName)
+        Assert.Equal("S", scheduled.Abbreviation)
+        Assert.Equal("#3366FF", scheduled.DisplayColor)
+        Assert.Equal(2, scheduled.SeqNum)
+        Assert.True(scheduled.ValidForAppointments)
+        Assert.Equal(JobActivityStatus.JobActivityStatusType_Enum.Active, scheduled.JobActivityStatusType)
+        Dim byName As Dictionary(Of String, JobActivityStatus) = connection.GetJobActivityStatusNameMap()
+        Assert.Equal(JobActivityStatus.JobActivityStatusType_Enum.AutoSchedule, byName("To schedule").JobActivityStatusType)
+        Assert.Equal(JobActivityStatus.JobActivityStatusType_Enum.Complete, byName("Done").JobActivityStatusType)
+
+        Dim offline As New Connection(StandInProcess.Shared.Url, StandInProcess.UserName, StandInProcess.Password)
+        Assert.Throws(Of Exception)(Function() offline.GetJobActivityTypes())
+        Assert.Throws(Of Exception)(Function() offline.GetJobActivityStatusIdMap())
+    End Sub
+
+    <Fact>
+    Public Sub AssigneesAreCreatedReadUpdatedReorderedAndDeleted()
+        Dim connection As Connection = StandInProcess.Shared.Connect()
+        Dim ann As New Assignee(Unique("Ann"))
+        ann.Description = "Installer"
+        ann.DisplayColor = "#FF0000"
+        Dim bob As New Assignee(Unique("Bob"))
+        bob.IsInactive = True
+        connection.CreateAssignee(ann)
+        connection.CreateAssignee(bob)
+
+        Dim read As Assignee = connection.GetAssignee(ann.AssigneeId)
+        Assert.Equal(ann.AssigneeName, read.AssigneeName)
+        Assert.Equal("Installer", read.Description)
+        Assert.Equal("#FF0000", read.DisplayColor)
+        Assert.False(read.IsInactive)
+        Dim mine As List(Of Assignee) = connection.GetAssignees().FindAll(Function(a) a.AssigneeId = ann.AssigneeId OrElse a.AssigneeId = bob.AssigneeId)
+        Assert.Equal({ann.AssigneeName, bob.AssigneeName}, mine.Select(Function(a) a.AssigneeName))
+        Assert.True(mine(1).IsInactive)
+
+        read.IsInactive = True
+        read.Description = ""
+        connection.UpdateAssignee(read)
+        bob.IsInactive = False
+        connection.UpdateAssignee(bob)
+        connection.ReorderAssignees({bob.AssigneeId, ann.AssigneeId})
+        Dim updated As Assignee = connection.GetAssignee(ann.AssigneeId)
+        Assert.True(updated.IsInactive)
+        Assert.Equal("", updated.Description)
+        Assert.Equal("#FF0000", updated.DisplayColor)
+        Assert.False(connection.GetAssignee(bob.AssigneeId).IsInactive)
+        Assert.True(connection.GetAssignee(bob.AssigneeId).SeqNum < updated.SeqNum)
+
+        connection.DeleteAssignee(bob.AssigneeId)
+        Assert.Null(connection.GetAssignee(bob.AssigneeId))
+        Assert.Equal(APIException.APIErrorCodes_Enum.NonExistentObject, Assert.Throws(Of APIException)(Sub() connection.DeleteAssignee(bob.AssigneeId)).APIErrorCode)
+        Assert.Throws(Of Exception)(Function() New Connection(StandInProcess.Shared.Url).CreateAssignee(New Assignee("Offline")))
+    End Sub
+
     Private Shared Function SeriesOf(ByVal connection_ As Connection, ByVal jobActivityId_ As Integer) As Integer
         Return connection_.GetJobActivity(jobActivityId_, False, True).JobActivitySeriesMember.SeriesId
     End Function
