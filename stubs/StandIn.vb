@@ -7,7 +7,8 @@ Imports System.Reflection
 ''' <summary>
 ''' The transport, sessions and dispatch of the stand-in. Commands that the generic store does not
 ''' cover are methods named Cmd_ and the command's name, found by reflection; the store's hooks
-''' (OnStore_, OnDelete_, Render_, StatusOf_ and the noun) are found the same way.
+''' (OnStore_, OnDelete_, Render_, StatusOf_ and the noun) are found the same way, and the file
+''' commands of every parent type (jobFileQuery, accountFileUpload...) go to CmdFile_ and the verb.
 ''' </summary>
 Partial Public Class StandIn
 
@@ -124,6 +125,8 @@ Partial Public Class StandIn
 
     Private Sub Execute(ByVal command_ As XmlElement, ByVal reply_ As XmlElement)
         If Hook("Cmd_" & command_.Name, command_, reply_) Then Return
+        Dim fileCommand As Text.RegularExpressions.Match = Text.RegularExpressions.Regex.Match(command_.Name, "^(.+?)File(Upload|Download|Query|Update|Delete)$")
+        If fileCommand.Success AndAlso Hook("CmdFile_" & fileCommand.Groups(2).Value, fileCommand.Groups(1).Value, command_, reply_) Then Return
         Dim parts As Text.RegularExpressions.Match = Text.RegularExpressions.Regex.Match(command_.Name, "^(.+?)(Create|Query|Update|Delete|Reorder)$")
         If Not parts.Success Then Throw New StandInException(ErrorCode_Enum.GeneralException, "Unknown command " & command_.Name & ".")
         Dim noun As String = parts.Groups(1).Value
