@@ -164,4 +164,30 @@ Public Class FileTests
         Assert.False(c.DownloadAccountFile(987654, Target(), False, True))
     End Sub
 
+    <Fact>
+    Public Sub DeletesAQuote()
+        Dim c As Connection = StandInProcess.Shared.Connect()
+        c.DeleteQuote(500)
+        Dim gone As APIException = Assert.Throws(Of APIException)(Sub() c.DeleteQuote(500))
+        Assert.Equal(APIException.APIErrorCodes_Enum.NonExistentObject, gone.APIErrorCode)
+    End Sub
+
+    <Fact>
+    Public Sub ReadsLabelTemplates()
+        Dim c As Connection = StandInProcess.Shared.Connect()
+        Dim all As List(Of LabelTemplate) = c.GetLabelTemplates()
+        Assert.Equal({"Slab label", "Shelf tag"}, all.Select(Function(t) t.LabelTemplateName))
+        Dim tag As LabelTemplate = Assert.Single(c.GetLabelTemplates(New Integer() {501}))
+        Assert.True(tag.IsInactive)
+        Assert.True(tag.PrintRowsThenColumns)
+        Assert.False(tag.DrawBorder)
+        Assert.Equal(2.5D, tag.LabelWidthInches)
+        Dim slab As LabelTemplate = c.GetLabelTemplate(24)
+        Assert.Equal(2D, slab.LabelHeightInches)
+        Assert.Equal(0.25D, slab.MarginLeftInches)
+        Assert.True(slab.DrawBorder)
+        Assert.Null(c.GetLabelTemplate(987654))
+        Assert.Empty(c.GetLabelTemplates(New Integer() {}))
+    End Sub
+
 End Class
