@@ -172,6 +172,12 @@ Public Class Account
       End Set
    End Property
 
+   Friend ReadOnly Property ModifiedIsInactive As Boolean
+      Get
+         Return UpdateFlags.AreFlagsSet(AccountConditionalFieldUpdateFlags_Enum.cfufIsInactive)
+      End Get
+   End Property
+
    ''' <summary>
    ''' Setting the name also sets the id to Nothing, as on Job.
    ''' </summary>

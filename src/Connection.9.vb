@@ -178,6 +178,10 @@ Partial Public Class Connection
             modXMLHelperFunctions.AppendObjectAsTextElement(parentElement_, "notes", account_.Notes, Not create_)
         End If
 
+        If account_.ModifiedIsInactive Then
+            parentElement_.SetAttribute("isInactive", IIf(account_.IsInactive, "1", "0").ToString)
+        End If
+
         If account_.ModifiedAddress Then
             'add the account address information
             AppendAddressNodeIfNecessary(parentElement_, account_.Address, "address", Not create_)

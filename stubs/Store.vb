@@ -245,11 +245,12 @@ Partial Public Class StandIn
     End Sub
 
     ''' <summary>
-    ''' Filter children of different names must all pass; of the same name, one of them. An empty
-    ''' or missing filter passes everything; filter elements of no known form are ignored.
+    ''' Filter children of different names must all pass; of the same name, one of them, except
+    ''' custom-field filters, which must each pass. An empty or missing filter passes everything;
+    ''' filter elements of no known form are ignored.
     ''' </summary>
     Friend Function Matches(ByVal noun_ As String, ByVal item_ As XmlElement, ByVal filter_ As XmlElement) As Boolean
-        For Each group As IGrouping(Of String, XmlElement) In Children(filter_).GroupBy(Function(f) f.Name)
+        For Each group As IGrouping(Of String, XmlElement) In Children(filter_).GroupBy(Function(f) If(f.Name.EndsWith("CustomFieldFilter"), f.OuterXml, f.Name))
             If Not group.Any(Function(f) FilterPasses(noun_, item_, f)) Then Return False
         Next
         Return True
@@ -271,7 +272,7 @@ Partial Public Class StandIn
         If filter_.HasAttribute("id") Then Return Refers(item_, name, filter_.GetAttribute("id"))
         Dim references As List(Of XmlElement) = Children(filter_)
         If references.Count > 0 AndAlso references.TrueForAll(Function(r) r.HasAttribute("id")) Then
-            Return references.Exists(Function(r) Refers(item_, r.Name, r.GetAttribute("id")))
+            Return references.Exists(Function(r) Refers(item_, r.Name, r.GetAttribute("id")) OrElse Child(item_, name & "/" & r.Name & "[@id='" & r.GetAttribute("id") & "']") IsNot Nothing)
         End If
         Return True
     End Function
