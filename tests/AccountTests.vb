@@ -87,6 +87,7 @@ Public Class AccountTests
         Assert.Throws(Of APIException)(Sub() connection.UpdateAccount(other))
         connection.UpdateAccount(other, True)
         connection.CreateAccount(New Account(name), Nothing, True)
+        connection.CreateAccount(New Account(name & " annex"))
         Assert.Equal(3, connection.GetAccounts(name).Count)
 
         Dim missing As APIException = Assert.Throws(Of APIException)(Sub() connection.UpdateAccount(New Account(987654) With {.Notes = "x"}))
