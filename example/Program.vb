@@ -21,7 +21,8 @@ Module Program
         Dim first As New Account("Example Stoneworks")
         first.Notes = "Created by the example"
         Dim second As New Account("Example Kitchens")
-        Dim ids As New List(Of Integer) From {connection.CreateAccount(first), connection.CreateAccount(second)}
+        ' Duplicates are allowed, so the example can run again against the same server.
+        Dim ids As New List(Of Integer) From {connection.CreateAccount(first, Nothing, True), connection.CreateAccount(second, Nothing, True)}
         Console.WriteLine("Created accounts " & String.Join(", ", ids))
 
         For Each account As Account In connection.GetAccounts("Example Stoneworks")
@@ -32,7 +33,7 @@ Module Program
         Next
 
         second.AccountName = "Example Kitchens and Baths"
-        connection.UpdateAccount(second)
+        connection.UpdateAccount(second, True)
         Console.WriteLine("Updated: " & connection.GetAccount(second.AccountId).AccountName)
 
         connection.DeleteAccount(first.AccountId)
