@@ -279,11 +279,11 @@ Partial Public Class StandIn
 
     ''' <summary>
     ''' True when item_ holds a child name_ with this id, an attribute name_Id of this value, or
-    ''' such a child in a container named name_ plus "s" ("es" after an s, as in processes).
+    ''' such a child in a container named name_ plus "s".
     ''' </summary>
     Friend Shared Function Refers(ByVal item_ As XmlElement, ByVal name_ As String, ByVal id_ As String) As Boolean
         If item_.GetAttribute(name_ & "Id") = id_ Then Return True
-        Return item_.SelectSingleNode(name_ & "[@id='" & id_ & "']|" & name_ & If(name_.EndsWith("s"), "es/", "s/") & name_ & "[@id='" & id_ & "']") IsNot Nothing
+        Return item_.SelectSingleNode(name_ & "[@id='" & id_ & "']|" & name_ & "s/" & name_ & "[@id='" & id_ & "']") IsNot Nothing
     End Function
 
     ''' <summary>
