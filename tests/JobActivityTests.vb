@@ -3,18 +3,6 @@
 ''' </summary>
 Public Class JobActivityTests
 
-    Private Shared Function Unique(ByVal prefix_ As String) As String
-        Return prefix_ & " " & Guid.NewGuid().ToString("N")
-    End Function
-
-    ''' <summary>
-    ''' A new job of a new account, for activities to hang on.
-    ''' </summary>
-    Private Shared Function NewJob(ByVal connection_ As Connection) As Integer
-        Dim accountId As Integer = connection_.CreateAccount(New Account(Unique("Account")))
-        Return connection_.CreateJob(New Job(accountId, Unique("Job"), Connection.JobProcessId))
-    End Function
-
     <Fact>
     Public Sub ActivityRoundTripsWithAssigneesPhasesStatusAndCustomFields()
         Dim connection As Connection = StandInProcess.Shared.Connect()

@@ -10,8 +10,7 @@ Public Class JobFormTests
     <Fact>
     Public Sub FormsRoundTripWithFieldValuesAndPhases()
         Dim connection As Connection = StandInProcess.Shared.Connect()
-        Dim accountId As Integer = connection.CreateAccount(New Account("Account " & Guid.NewGuid().ToString("N")))
-        Dim jobId As Integer = connection.CreateJob(New Job(accountId, "Job " & Guid.NewGuid().ToString("N"), Connection.JobProcessId))
+        Dim jobId As Integer = NewJob(connection)
         Dim phase As New JobPhase(jobId, "Measure")
         connection.CreateJobPhase(phase)
 

@@ -3,10 +3,6 @@
 ''' </summary>
 Public Class JobTests
 
-    Private Shared Function Unique(ByVal prefix_ As String) As String
-        Return prefix_ & " " & Guid.NewGuid().ToString("N")
-    End Function
-
     <Fact>
     Public Sub JobRoundTripsWithContactsAddressSalespersonNotesAndCustomFields()
         Dim connection As Connection = StandInProcess.Shared.Connect()
@@ -104,8 +100,7 @@ Public Class JobTests
     <Fact>
     Public Sub PhasesAreCreatedRenamedReorderedDeletedAndShownOnTheJob()
         Dim connection As Connection = StandInProcess.Shared.Connect()
-        Dim accountId As Integer = connection.CreateAccount(New Account(Unique("Account")))
-        Dim jobId As Integer = connection.CreateJob(New Job(accountId, Unique("Job"), 1))
+        Dim jobId As Integer = NewJob(connection)
         Dim demolition As New JobPhase(jobId, "Demolition")
         Dim install As New JobPhase(jobId, "Install")
         connection.CreateJobPhase(demolition)
