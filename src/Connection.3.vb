@@ -556,7 +556,7 @@ Partial Public Class Connection
             Dim productVariantId_ = purchaseProductVariantAllocation_.PurchaseProductVariantId
 
             Dim productId_ As Integer
-            Dim setProductOrVariant_ As Boolean
+            Dim setProductOrVariant_ As Boolean = False
 
             ' Without a create spec the allocation points at its existing
             ' PurchaseProductVariantId, and productId_ stays 0.

@@ -97,7 +97,7 @@ Partial Public Class Connection
             ' product id of 0 and no attribute values.
             Dim lastSavedPPVId As Integer = material.PurchaseProductVariantId
             Dim lastSavedPPVProductId As Integer
-            Dim useCreateInfo As Boolean
+            Dim useCreateInfo As Boolean = False
             If material.PurchaseProductVariantForCreate Is Nothing Then
                 useCreateInfo = True
             Else

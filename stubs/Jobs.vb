@@ -2,8 +2,9 @@
 ' library's example and tests on this machine. It is not the real server.
 
 ''' <summary>
-''' Jobs and what hangs on them: phases, activities and their series, forms, and the form
-''' templates they are made from. Everything else about these nouns is the generic store's.
+''' Jobs and what hangs on them: phases, activities and their series, forms and the form
+''' templates they are made from, and the materials of activities. Everything else about these
+''' nouns is the generic store's.
 ''' </summary>
 Partial Public Class StandIn
 
@@ -250,6 +251,75 @@ Partial Public Class StandIn
         Next
         Return result
     End Function
+
+#End Region
+
+#Region "Materials"
+
+    ''' <summary>
+    ''' A material is known by its activity and variant. It is stored in its read form: the
+    ''' activity with its type as jobActivityType, the job, and the variant allocation with the
+    ''' quantity not on serial numbers.
+    ''' </summary>
+    Private Function FindMaterial(ByVal activityId_ As String, ByVal variantId_ As String) As XmlElement
+        Return Items("jobActivityMaterial").Find(Function(m) Refers(m, "jobActivity", activityId_) AndAlso TextOf(m, "purchaseProductVariantAllocation/purchaseProductVariant/@id") = variantId_)
+    End Function
+
+    ''' <summary>
+    ''' Gives the activity's material of the variant that allocation_ names the quantity in
+    ''' allocation_, making the material when there is none yet.
+    ''' </summary>
+    Private Function AllocateVariant(ByVal activityId_ As String, ByVal allocation_ As XmlElement) As XmlElement
+        Dim variantId As String = ResolveVariant(allocation_).GetAttribute("id")
+        Dim material As XmlElement = FindMaterial(activityId_, variantId)
+        If material Is Nothing Then
+            Dim activity As XmlElement = FindOrFail("jobActivity", activityId_)
+            Dim body As XmlElement = m_data.CreateElement("jobActivityMaterial")
+            Dim activityReference As XmlElement = AppendElement(body, "jobActivity")
+            activityReference.SetAttribute("id", activityId_)
+            AppendElement(activityReference, "jobActivityType").SetAttribute("id", TextOf(activity, "activityType/@id"))
+            AppendElement(body, "job").SetAttribute("id", TextOf(activity, "job/@id"))
+            AppendElement(AppendElement(body, "purchaseProductVariantAllocation"), "purchaseProductVariant").SetAttribute("id", variantId)
+            material = StoreNew("jobActivityMaterial", body)
+        End If
+        Dim allocation As XmlElement = Child(material, "purchaseProductVariantAllocation")
+        For Each old As XmlElement In Children(allocation, "quantity")
+            allocation.RemoveChild(old)
+        Next
+        AppendText(allocation, "quantity", TextOf(allocation_, "quantity"))
+        Return material
+    End Function
+
+    Private Sub Cmd_jobActivityMaterialUpdate(ByVal command_ As XmlElement, ByVal reply_ As XmlElement)
+        For Each written As XmlElement In Children(command_, "jobActivityMaterial")
+            AllocateVariant(TextOf(written, "jobActivity/@id"), Child(written, "purchaseProductVariantAllocation"))
+        Next
+    End Sub
+
+    Private Sub Cmd_purchaseProductVariantAllocationUpdate(ByVal command_ As XmlElement, ByVal reply_ As XmlElement)
+        For Each written As XmlElement In Children(command_, "purchaseProductVariantAllocation")
+            AllocateVariant(TextOf(written, "jobActivity/@id"), written)
+        Next
+    End Sub
+
+    Private Sub Cmd_jobActivityMaterialDelete(ByVal command_ As XmlElement, ByVal reply_ As XmlElement)
+        For Each written As XmlElement In Children(command_, "jobActivityMaterial")
+            Dim material As XmlElement = FindMaterial(TextOf(written, "jobActivity/@id"), TextOf(written, "purchaseProductVariant/@id"))
+            If material Is Nothing Then Throw New StandInException(ErrorCode_Enum.NonExistentObject, "The activity has no material of this variant.")
+            Items("jobActivityMaterial").Remove(material)
+        Next
+    End Sub
+
+    Private Sub Render_jobActivityMaterial(ByVal copy_ As XmlElement)
+        FillReference(Child(copy_, "jobActivity/jobActivityType"), "activityType")
+    End Sub
+
+    ''' <summary>
+    ''' An activity's materials go with it.
+    ''' </summary>
+    Private Sub OnDelete_jobActivity(ByVal stored_ As XmlElement)
+        Items("jobActivityMaterial").RemoveAll(Function(m) Refers(m, "jobActivity", stored_.GetAttribute("id")))
+    End Sub
 
 #End Region
 

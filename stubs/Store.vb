@@ -282,7 +282,7 @@ Partial Public Class StandIn
     ''' such a child in a container named name_ plus "s".
     ''' </summary>
     Friend Shared Function Refers(ByVal item_ As XmlElement, ByVal name_ As String, ByVal id_ As String) As Boolean
-        If item_.GetAttribute(name_ & "Id") = id_ Then Return True
+        If item_.HasAttribute(name_ & "Id") AndAlso item_.GetAttribute(name_ & "Id") = id_ Then Return True
         Return item_.SelectSingleNode(name_ & "[@id='" & id_ & "']|" & name_ & "s/" & name_ & "[@id='" & id_ & "']") IsNot Nothing
     End Function
 

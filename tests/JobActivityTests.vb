@@ -183,6 +183,69 @@ Public Class JobActivityTests
         Assert.Throws(Of Exception)(Function() New Connection(StandInProcess.Shared.Url).CreateAssignee(New Assignee("Offline")))
     End Sub
 
+    <Fact>
+    Public Sub MaterialsAreAllocatedByVariantIdOrValuesReadByJobOrActivityAndDeleted()
+        Dim connection As Connection = StandInProcess.Shared.Connect()
+        Dim jobId As Integer = NewJob(connection)
+        Dim install As New JobActivity(jobId, 28, 26)
+        Dim measure As New JobActivity(jobId, 29, 26)
+        connection.CreateJobActivity(install)
+        connection.CreateJobActivity(measure)
+
+        Dim black As New JobActivityMaterial(install.JobActivityId, 20)
+        black.PurchaseProductVariantAllocation.Quantity = 2.5D
+        Dim white As New JobActivityMaterial(install.JobActivityId, New PurchaseProductVariant(19, {New ProductAttributeValue(17), New ProductAttributeValue(18)}))
+        white.PurchaseProductVariantAllocation.Quantity = 1
+        connection.UpdateJobActivityMaterial({black, white})
+        Dim measured As New JobActivityMaterial(measure.JobActivityId, 20)
+        measured.PurchaseProductVariantAllocation.Quantity = 4
+        connection.UpdateJobActivityMaterial(measured)
+
+        Dim materials As List(Of JobActivityMaterial) = connection.GetJobActivityMaterialForJob(jobId)
+        Assert.Equal({20, 21, 20}, materials.Select(Function(m) m.PurchaseProductVariantId))
+        Assert.Equal({2.5D, 1D, 4D}, materials.Select(Function(m) m.PurchaseProductVariantAllocation.Quantity))
+        Assert.Equal("Granite slab, White, 2 cm", materials(1).PurchaseProductVariantName)
+        Assert.Equal({"Install", "Install", "Measure"}, materials.Select(Function(m) m.JobActivityTypeName))
+        Assert.All(materials, Sub(m) Assert.Equal(jobId, m.JobId))
+        Assert.Equal({measure.JobActivityId}, connection.GetJobActivityMaterialForJobActivity(measure.JobActivityId).Select(Function(m) m.JobActivityId))
+        Assert.Equal(3, connection.GetJobActivityMaterialForJobActivities({install.JobActivityId, measure.JobActivityId}).Count)
+        Assert.Equal(3, connection.GetJobActivityMaterialForJobs({jobId}).Count)
+
+        Dim byTypeAndValue As New JobActivityMaterial(measure.JobActivityId, New PurchaseProductVariant(19, {New ProductAttributeValue("Color", "White"), New ProductAttributeValue(15, "2 cm")}))
+        byTypeAndValue.PurchaseProductVariantAllocation.Quantity = 3
+        measured.PurchaseProductVariantAllocation.Quantity = 6
+        connection.UpdatePurchaseProductVariantAllocations({measured.PurchaseProductVariantAllocation, byTypeAndValue.PurchaseProductVariantAllocation})
+        black.PurchaseProductVariantAllocation.Quantity = 5
+        connection.UpdatePurchaseProductVariantAllocation(black.PurchaseProductVariantAllocation)
+        Assert.Equal(5D, connection.GetJobActivityMaterialForJobActivity(install.JobActivityId)(0).PurchaseProductVariantAllocation.Quantity)
+        Dim onMeasure As List(Of JobActivityMaterial) = connection.GetJobActivityMaterialForJobActivity(measure.JobActivityId)
+        Assert.Equal({20, 21}, onMeasure.Select(Function(m) m.PurchaseProductVariantId))
+        Assert.Equal({6D, 3D}, onMeasure.Select(Function(m) m.PurchaseProductVariantAllocation.Quantity))
+
+        connection.DeleteJobActivityMaterial(black)
+        connection.DeleteJobActivityMaterial({New JobActivityMaterial(measure.JobActivityId, 21)})
+        Assert.Equal({21, 20}, connection.GetJobActivityMaterialForJob(jobId).Select(Function(m) m.PurchaseProductVariantId))
+        connection.DeleteJobActivity(install.JobActivityId)
+        Assert.Equal({measure.JobActivityId}, connection.GetJobActivityMaterialForJob(jobId).Select(Function(m) m.JobActivityId))
+    End Sub
+
+    <Fact>
+    Public Sub MaterialRulesMissingKeysUnknownVariantsAndEmptyLists()
+        Dim connection As Connection = StandInProcess.Shared.Connect()
+        Dim activity As New JobActivity(NewJob(connection), 28, 26)
+        connection.CreateJobActivity(activity)
+        Assert.Contains("No JobActivityId", Assert.Throws(Of Exception)(Sub() connection.DeleteJobActivityMaterial(New JobActivityMaterial(0, 20))).Message)
+        Assert.Contains("No PurchaseProductVariantId", Assert.Throws(Of Exception)(Sub() connection.DeleteJobActivityMaterial(New JobActivityMaterial(activity.JobActivityId, 0))).Message)
+        Assert.Equal(APIException.APIErrorCodes_Enum.NonExistentObject, Assert.Throws(Of APIException)(Sub() connection.DeleteJobActivityMaterial(New JobActivityMaterial(activity.JobActivityId, 20))).APIErrorCode)
+        Dim noSuchVariant As New JobActivityMaterial(activity.JobActivityId, New PurchaseProductVariant(19, {New ProductAttributeValue("Color", "Green")}))
+        Assert.Equal(APIException.APIErrorCodes_Enum.NonExistentObject, Assert.Throws(Of APIException)(Sub() connection.UpdateJobActivityMaterial(noSuchVariant)).APIErrorCode)
+        Assert.Empty(connection.GetJobActivityMaterialForJobActivity(activity.JobActivityId))
+
+        Dim offline As New Connection(StandInProcess.Shared.Url)
+        Assert.Throws(Of Exception)(Sub() offline.UpdatePurchaseProductVariantAllocations(New PurchaseProductVariantAllocation() {}))
+        Assert.Throws(Of Exception)(Function() offline.GetJobActivityMaterialForJob(1))
+    End Sub
+
     Private Shared Function SeriesOf(ByVal connection_ As Connection, ByVal jobActivityId_ As Integer) As Integer
         Return connection_.GetJobActivity(jobActivityId_, False, True).JobActivitySeriesMember.SeriesId
     End Function
