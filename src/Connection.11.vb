@@ -386,8 +386,8 @@ Partial Public Class Connection
 		' update.
 		If supplier_.ModifiedAddress Then AppendAddressNodeIfNecessary(supplierUpdate_, supplier_.Address, "address", True)
 		If supplier_.ModifiedSupplierName Then AppendObjectAsTextElement(supplierUpdate_, "name", supplier_.SupplierName)
-		If supplier_.ModifiedNotes Then AppendObjectAsTextElement(supplierUpdate_, "notes", supplier_.Notes)
-		If supplier_.ModifiedTaxRate Then AppendObjectAsTextElement(supplierUpdate_, "taxRate", supplier_.TaxRate)
+		If supplier_.ModifiedNotes Then AppendObjectAsTextElement(supplierUpdate_, "notes", supplier_.Notes, True)
+		If supplier_.ModifiedTaxRate Then AppendObjectAsTextElement(supplierUpdate_, "taxRate", supplier_.TaxRate, True)
 		If supplier_.ModifiedIsInactive Then supplierUpdate_.SetAttribute("isInactive", If(supplier_.IsInactive, "1", "0"))
 		AddCustomFieldsUpdateOrCreationElement(supplierUpdate_, supplier_.CustomFieldValues, "supplier")
 
