@@ -2,8 +2,8 @@ Public Class PurchaseOrderMiscellaneousLine
     Inherits PurchaseOrderMaterialLine
 
     Friend Enum PurchaseOrderMiscellaneousLineUpdateFlags_Enum
-        cfufMiscItemDescription = 1
-        cfufPostUltimate_PurchaseOrderMiscellaneousLine = 2
+        cfufMiscItemDescription = 8
+        cfufPostUltimate_PurchaseOrderMiscellaneousLine = 16
     End Enum
 
     Public Sub New(ByVal purchaseOrderOrPurchaseOrderLineId_ As Integer, ByVal isPOIdForLineCreation_ As Boolean)
@@ -26,6 +26,7 @@ Public Class PurchaseOrderMiscellaneousLine
             Return m_miscItemDescription
         End Get
         Set(ByVal Value As String)
+            UpdateFlags.AddUpdateFlag(PurchaseOrderMiscellaneousLineUpdateFlags_Enum.cfufMiscItemDescription)
             m_miscItemDescription = Value
         End Set
     End Property

@@ -239,8 +239,8 @@ Partial Public Class StandIn
         For Each attribute As XmlAttribute In referred.Attributes
             If Not reference_.HasAttribute(attribute.Name) Then reference_.SetAttribute(attribute.Name, attribute.Value)
         Next
-        For Each element As XmlElement In Children(referred)
-            If Child(reference_, element.Name) Is Nothing Then reference_.AppendChild(reference_.OwnerDocument.ImportNode(element, True))
+        For Each element As XmlElement In Children(referred).FindAll(Function(e) Child(reference_, e.Name) Is Nothing)
+            reference_.AppendChild(reference_.OwnerDocument.ImportNode(element, True))
         Next
     End Sub
 
@@ -281,7 +281,7 @@ Partial Public Class StandIn
     ''' such a child in a container named name_ plus "s".
     ''' </summary>
     Friend Shared Function Refers(ByVal item_ As XmlElement, ByVal name_ As String, ByVal id_ As String) As Boolean
-        If item_.GetAttribute(name_ & "Id") = id_ Then Return True
+        If id_.Length > 0 AndAlso item_.GetAttribute(name_ & "Id") = id_ Then Return True
         Return item_.SelectSingleNode(name_ & "[@id='" & id_ & "']|" & name_ & "s/" & name_ & "[@id='" & id_ & "']") IsNot Nothing
     End Function
 
