@@ -255,4 +255,41 @@ Public Class PurchaseOrderTests
         Assert.Throws(Of Exception)(Function() unconnected.GetPurchaseOrderLines(order.PurchaseOrderId))
     End Sub
 
+    <Fact>
+    Public Sub SplitsLinesMovingReceiptsAndUnreceivedSerialNumbers()
+        Dim connection As Connection = StandInProcess.Shared.Connect()
+        Dim order As PurchaseOrder = NewPurchaseOrder(connection, Guid.NewGuid().ToString("N"))
+        Dim slabId As Integer = NewProductLine(connection, order.PurchaseOrderId, 20, 3)
+        Dim sealerId As Integer = NewMiscellaneousLine(connection, order.PurchaseOrderId, 4)
+        Dim unreceived As UnreceivedSerialNumber = connection.CreateUnreceivedSerialNumbers(slabId)(0)
+        Dim received As PurchaseOrderReceipt = connection.CreatePurchaseOrderReceipts(New PurchaseOrderReceipt(slabId, 1D))(0)
+        Dim piece As New PurchaseOrderSplitLine.SplitMeasurement(Nothing, {New Measurement(50), New Measurement(60)}, {unreceived.UnreceivedSerialNumberId}, {received.PurchaseOrderReceiptId})
+        Dim rest As New PurchaseOrderSplitLine.SplitMeasurement(0.5D, {New Measurement(60), New Measurement(40)})
+        Dim half As New PurchaseOrderSplitLine.SplitMeasurement(1.5D, Nothing)
+        connection.SplitPurchaseOrderLines({New PurchaseOrderSplitLine(slabId, {piece, rest}), New PurchaseOrderSplitLine(sealerId, half)})
+
+        Dim lines As Dictionary(Of Integer, PurchaseOrderMaterialLine) = connection.GetPurchaseOrderLines(order.PurchaseOrderId).ToDictionary(Function(l) l.PurchaseOrderLineId, Function(l) CType(l, PurchaseOrderMaterialLine))
+        Assert.Equal({slabId, sealerId, piece.NewPurchaseOrderLineId, rest.NewPurchaseOrderLineId, half.NewPurchaseOrderLineId}, lines.Keys)
+        Dim pieceLine As PurchaseOrderProductLine = CType(lines(piece.NewPurchaseOrderLineId), PurchaseOrderProductLine)
+        Assert.Equal({50D, 60D}, pieceLine.Measurements.Select(Function(m) m.Value))
+        Assert.Equal(20, pieceLine.PurchaseProductVariant.ProductVariantId)
+        Assert.Equal(2D, pieceLine.OrderedQuantity)
+        Assert.Equal(1D, pieceLine.ReceivedQuantity)
+        Assert.Equal({60D, 40D}, CType(lines(rest.NewPurchaseOrderLineId), PurchaseOrderProductLine).Measurements.Select(Function(m) m.Value))
+        Assert.Equal({0.5D, 0.5D, 0D}, {lines(slabId).OrderedQuantity, lines(rest.NewPurchaseOrderLineId).OrderedQuantity, lines(slabId).ReceivedQuantity})
+        Assert.Equal("Sealer", CType(lines(half.NewPurchaseOrderLineId), PurchaseOrderMiscellaneousLine).MiscItemDescription)
+        Assert.Equal({2.5D, 1.5D}, {lines(sealerId).OrderedQuantity, lines(half.NewPurchaseOrderLineId).OrderedQuantity})
+        Assert.Equal(unreceived.UnreceivedSerialNumberId, Assert.Single(connection.GetUnreceivedSerialNumbersOfPurchaseOrderLine(piece.NewPurchaseOrderLineId)).UnreceivedSerialNumberId)
+        Assert.Equal(received.PurchaseOrderReceiptId, Assert.Single(connection.GetPurchaseOrderReceiptsOfPurchaseOrderLine(piece.NewPurchaseOrderLineId)).PurchaseOrderReceiptId)
+
+        Dim again As New PurchaseOrderSplitLine.SplitMeasurement(0.5D, Nothing)
+        connection.CreatePurchaseOrderLines(New PurchaseOrderSplitLine(sealerId, again))
+        Assert.Equal(0.5D, CType(connection.GetPurchaseOrderLine(again.NewPurchaseOrderLineId), PurchaseOrderMaterialLine).OrderedQuantity)
+        Dim unknown As New PurchaseOrderSplitLine(987654, New PurchaseOrderSplitLine.SplitMeasurement(1D, Nothing))
+        Assert.Equal(APIException.APIErrorCodes_Enum.NonExistentObject, Assert.Throws(Of APIException)(Sub() connection.SplitPurchaseOrderLine(unknown)).APIErrorCode)
+        Dim unconnected As New Connection(StandInProcess.Shared.Url, StandInProcess.UserName, StandInProcess.Password)
+        unconnected.SplitPurchaseOrderLines(Nothing)
+        Assert.Equal("Not Connected!", Assert.Throws(Of Exception)(Sub() unconnected.SplitPurchaseOrderLine(unknown)).Message)
+    End Sub
+
 End Class
