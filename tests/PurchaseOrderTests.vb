@@ -224,6 +224,8 @@ Public Class PurchaseOrderTests
         connection.DeletePurchaseOrderLines({miscId, otherId})
         Assert.Equal(blackId, Assert.Single(connection.GetPurchaseOrderLinesOfPurchaseOrders({order.PurchaseOrderId, other.PurchaseOrderId})).PurchaseOrderLineId)
         Assert.Null(connection.GetPurchaseOrderLine(miscId))
+        connection.DeletePurchaseOrder(order.PurchaseOrderId)
+        Assert.Null(connection.GetPurchaseOrderLine(blackId))
     End Sub
 
     <Fact>
