@@ -131,4 +131,42 @@ Partial Public Class StandIn
         AppendText(AppendElement(reply_, "payload"), "data", Convert.ToBase64String(bytes, Math.Min(offset, bytes.Length), size))
     End Sub
 
+    ''' <summary>
+    ''' A label file of the template: a heading with its name and label size, then one label for
+    ''' each serial number named, or held by the purchase order's receipts and unreceived serial
+    ''' numbers, or by the receipt: its name, variant and quantity.
+    ''' </summary>
+    Private Sub Cmd_labelFileDownload(ByVal command_ As XmlElement, ByVal reply_ As XmlElement)
+        Dim template As XmlElement = FindOrFail("labelTemplate", command_.GetAttribute("labelTemplateId"))
+        Dim serialIds As New List(Of String)
+        For Each serial As XmlElement In Children(command_, "serialNumber")
+            serialIds.Add(serial.GetAttribute("id"))
+        Next
+        Dim orderId As String = TextOf(command_, "purchaseOrder/@id")
+        If orderId.Length > 0 Then
+            FindOrFail("purchaseOrder", orderId)
+            For Each held As XmlElement In Items("purchaseOrderReceipt").Concat(Items("unreceivedSerialNumber"))
+                If Refers(held, "purchaseOrder", orderId) AndAlso Child(held, "serialNumber") IsNot Nothing Then serialIds.Add(TextOf(held, "serialNumber/@id"))
+            Next
+        End If
+        Dim receiptId As String = TextOf(command_, "purchaseOrderReceipt/@id")
+        If receiptId.Length > 0 Then
+            Dim receipt As XmlElement = FindOrFail("purchaseOrderReceipt", receiptId)
+            If Child(receipt, "serialNumber") IsNot Nothing Then serialIds.Add(TextOf(receipt, "serialNumber/@id"))
+        End If
+
+        Dim labels As New Text.StringBuilder()
+        labels.AppendLine(TextOf(template, "name") & " (" & TextOf(template, "labelWidthInches") & " x " & TextOf(template, "labelHeightInches") & " in)")
+        For Each serialId As String In serialIds
+            Dim serial As XmlElement = FindOrFail("serialNumber", serialId)
+            labels.AppendLine("---")
+            labels.AppendLine(TextOf(serial, "name"))
+            labels.AppendLine(TextOf(Find("purchaseProductVariant", TextOf(serial, "purchaseProductVariant/@id")), "name"))
+            labels.AppendLine("Qty " & TextOf(serial, "quantity"))
+        Next
+        Dim bytes As Byte() = Text.Encoding.UTF8.GetBytes(labels.ToString())
+        AppendElement(reply_, "payloadDescription").SetAttribute("fileSize", bytes.Length.ToString())
+        AppendText(AppendElement(reply_, "payload"), "data", Convert.ToBase64String(bytes))
+    End Sub
+
 End Class

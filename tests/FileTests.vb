@@ -100,6 +100,53 @@ Public Class FileTests
                   AddressOf c.UpdatePurchaseOrderFile, AddressOf c.DeletePurchaseOrderFile)
     End Sub
 
+    ''' <summary>
+    ''' A received slab of variant 20, with the purchase order and the receipt that made it.
+    ''' </summary>
+    Private Shared Function ReceivedSlab(ByVal c_ As Connection, ByVal tag_ As String) As PurchaseOrderReceipt
+        Dim order As PurchaseOrder = NewPurchaseOrder(c_, tag_)
+        Dim receipt As New PurchaseOrderReceipt(NewProductLine(c_, order.PurchaseOrderId, 20, 1), True, 1D, New SerialNumber() With {.SerialNumberName = "Slab " & tag_})
+        Return c_.GetPurchaseOrderReceipt(Assert.Single(c_.CreatePurchaseOrderReceipts({receipt})).PurchaseOrderReceiptId)
+    End Function
+
+    <Fact>
+    Public Sub SerialNumberFilesRoundTrip()
+        Dim c As Connection = StandInProcess.Shared.Connect()
+        Dim serialNumberId As Integer = ReceivedSlab(c, Guid.NewGuid().ToString("N")).SerialNumber.SerialNumberId
+        RoundTrip(Function(name) New SerialNumberFile(serialNumberId, name), Sub(f, info) c.UploadSerialNumberFile(f, info, False),
+                  Function() c.GetSerialNumberFiles(serialNumberId), AddressOf c.GetSerialNumberFile, Function(id, target) c.DownloadSerialNumberFile(id, target),
+                  AddressOf c.UpdateSerialNumberFile, AddressOf c.DeleteSerialNumberFile)
+    End Sub
+
+    <Fact>
+    Public Sub DownloadsLabelsOfSerialNumbersOrdersAndReceipts()
+        Dim c As Connection = StandInProcess.Shared.Connect()
+        Dim tag As String = Guid.NewGuid().ToString("N")
+        Dim first As PurchaseOrderReceipt = ReceivedSlab(c, tag)
+        Dim second As PurchaseOrderReceipt = ReceivedSlab(c, tag & "b")
+        Dim labels = Function(download As Func(Of FileInfo, Boolean)) As String
+                         Dim saved As FileInfo = Target()
+                         Assert.True(download(saved))
+                         Return File.ReadAllText(saved.FullName)
+                     End Function
+
+        Dim one As String = labels(Function(t) c.DownloadLabelForSerialNumber(24, t, first.SerialNumber.SerialNumberId))
+        Assert.StartsWith("Slab label (4 x 2 in)", one)
+        Assert.Contains("Slab " & tag & Environment.NewLine & "Granite slab, Black, 2 cm" & Environment.NewLine & "Qty 1", one)
+        Dim both As String = labels(Function(t) c.DownloadLabelsForSerialNumbers(501, t, {first.SerialNumber.SerialNumberId, second.SerialNumber.SerialNumberId}))
+        Assert.StartsWith("Shelf tag", both)
+        Assert.Contains("Slab " & tag & "b", both)
+        Assert.Contains("Slab " & tag & Environment.NewLine, labels(Function(t) c.DownloadLabelsForPurchaseOrder(24, t, first.PurchaseOrderId)))
+        Assert.DoesNotContain("Slab " & tag & "b", labels(Function(t) c.DownloadLabelsForPurchaseOrderReceipt(24, t, first.PurchaseOrderReceiptId)))
+
+        Dim existing As FileInfo = NewFile(3)
+        Assert.Throws(Of Exception)(Function() c.DownloadLabelForSerialNumber(24, existing, first.SerialNumber.SerialNumberId))
+        Assert.False(c.DownloadLabelForSerialNumber(24, existing, first.SerialNumber.SerialNumberId, False, True))
+        Assert.True(c.DownloadLabelForSerialNumber(24, existing, first.SerialNumber.SerialNumberId, True))
+        Assert.Equal(one, File.ReadAllText(existing.FullName))
+        Assert.Throws(Of APIException)(Function() c.DownloadLabelsForPurchaseOrder(987654, Target(), first.PurchaseOrderId))
+    End Sub
+
     <Fact>
     Public Sub UploadsReportProgressAndStopWhenHalted()
         Dim c As Connection = StandInProcess.Shared.Connect()
