@@ -53,7 +53,8 @@ Partial Public Class StandIn
 
     ''' <summary>
     ''' Stores a copy of body_ under a new id (its requestId left out), with the next seqNum when
-    ''' it brings none, and its written custom fields in their read form.
+    ''' it brings none, and its written custom fields in their read form; nothing stays stored
+    ''' when the noun's OnStore_ hook fails.
     ''' </summary>
     Friend Function StoreNew(ByVal noun_ As String, ByVal body_ As XmlElement) As XmlElement
         Dim stored As XmlElement = m_data.CreateElement(noun_)
@@ -67,7 +68,12 @@ Partial Public Class StandIn
         Next
         ConvertCustomFields(stored)
         Items(noun_).Add(stored)
-        Hook("OnStore_" & noun_, stored)
+        Try
+            Hook("OnStore_" & noun_, stored)
+        Catch
+            Items(noun_).Remove(stored)
+            Throw
+        End Try
         Return stored
     End Function
 
@@ -281,7 +287,7 @@ Partial Public Class StandIn
     ''' such a child in a container named name_ plus "s".
     ''' </summary>
     Friend Shared Function Refers(ByVal item_ As XmlElement, ByVal name_ As String, ByVal id_ As String) As Boolean
-        If item_.GetAttribute(name_ & "Id") = id_ Then Return True
+        If id_.Length > 0 AndAlso item_.GetAttribute(name_ & "Id") = id_ Then Return True
         Return item_.SelectSingleNode(name_ & "[@id='" & id_ & "']|" & name_ & "s/" & name_ & "[@id='" & id_ & "']") IsNot Nothing
     End Function
 
