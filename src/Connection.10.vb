@@ -203,6 +203,7 @@ Partial Public Class Connection
         ' Clearing the flags here keeps the measurements and other loaded values from counting
         ' as modifications.
         ret.ClearUpdateFlags()
+        ret.Measurements.ClearUpdateFlags()
         Return ret
     End Function
 

@@ -175,6 +175,7 @@ Partial Public Class Connection
 		' Filling the object from the response is not a user change. Clearing the flags makes a
 		' later update send only edits made afterwards.
 		item_.ClearUpdateFlags()
+		item_.Measurements.ClearUpdateFlags()
 
 		Return item_
 	End Function

@@ -520,6 +520,7 @@ Partial Public Class Connection
             Dim inventoryLocation As New InventoryLocation(CInt(inventoryLocationElement_.GetAttribute("id")))
             inventoryLocation.InventoryLocationName = GetTextOfChildIfThere(inventoryLocationElement_, "name", "")
             inventoryLocation.IsInactive = isInactive
+            inventoryLocation.ClearUpdateFlags()
             Return inventoryLocation
         End If
     End Function
