@@ -53,7 +53,8 @@ Partial Public Class StandIn
 
     ''' <summary>
     ''' Stores a copy of body_ under a new id (its requestId left out), with the next seqNum when
-    ''' it brings none, and its written custom fields in their read form.
+    ''' it brings none, and its written custom fields in their read form; nothing stays stored
+    ''' when the noun's OnStore_ hook fails.
     ''' </summary>
     Friend Function StoreNew(ByVal noun_ As String, ByVal body_ As XmlElement) As XmlElement
         Dim stored As XmlElement = m_data.CreateElement(noun_)
@@ -67,7 +68,12 @@ Partial Public Class StandIn
         Next
         ConvertCustomFields(stored)
         Items(noun_).Add(stored)
-        Hook("OnStore_" & noun_, stored)
+        Try
+            Hook("OnStore_" & noun_, stored)
+        Catch
+            Items(noun_).Remove(stored)
+            Throw
+        End Try
         Return stored
     End Function
 
