@@ -266,33 +266,88 @@ Partial Public Class StandIn
     End Function
 
     ''' <summary>
-    ''' Gives the activity's material of the variant that allocation_ names the quantity in
-    ''' allocation_, making the material when there is none yet.
+    ''' The activity's material of the variant, made with quantity 0 when there is none yet.
     ''' </summary>
-    Private Function AllocateVariant(ByVal activityId_ As String, ByVal allocation_ As XmlElement) As XmlElement
-        Dim variantId As String = ResolveVariant(allocation_).GetAttribute("id")
-        Dim material As XmlElement = FindMaterial(activityId_, variantId)
-        If material Is Nothing Then
-            Dim activity As XmlElement = FindOrFail("jobActivity", activityId_)
-            Dim body As XmlElement = m_data.CreateElement("jobActivityMaterial")
-            Dim activityReference As XmlElement = AppendElement(body, "jobActivity")
-            activityReference.SetAttribute("id", activityId_)
-            AppendElement(activityReference, "jobActivityType").SetAttribute("id", TextOf(activity, "activityType/@id"))
-            AppendElement(body, "job").SetAttribute("id", TextOf(activity, "job/@id"))
-            AppendElement(AppendElement(body, "purchaseProductVariantAllocation"), "purchaseProductVariant").SetAttribute("id", variantId)
-            material = StoreNew("jobActivityMaterial", body)
-        End If
-        Dim allocation As XmlElement = Child(material, "purchaseProductVariantAllocation")
-        For Each old As XmlElement In Children(allocation, "quantity")
-            allocation.RemoveChild(old)
-        Next
-        AppendText(allocation, "quantity", TextOf(allocation_, "quantity"))
-        Return material
+    Private Function MaterialOf(ByVal activityId_ As String, ByVal variantId_ As String) As XmlElement
+        Dim material As XmlElement = FindMaterial(activityId_, variantId_)
+        If material IsNot Nothing Then Return material
+        Dim activity As XmlElement = FindOrFail("jobActivity", activityId_)
+        Dim body As XmlElement = m_data.CreateElement("jobActivityMaterial")
+        Dim activityReference As XmlElement = AppendElement(body, "jobActivity")
+        activityReference.SetAttribute("id", activityId_)
+        AppendElement(activityReference, "jobActivityType").SetAttribute("id", TextOf(activity, "activityType/@id"))
+        AppendElement(body, "job").SetAttribute("id", TextOf(activity, "job/@id"))
+        Dim allocation As XmlElement = AppendElement(body, "purchaseProductVariantAllocation")
+        AppendElement(allocation, "purchaseProductVariant").SetAttribute("id", variantId_)
+        AppendText(allocation, "quantity", "0")
+        Return StoreNew("jobActivityMaterial", body)
     End Function
+
+    ''' <summary>
+    ''' Gives the activity's material of the variant that allocation_ names the quantity in
+    ''' allocation_.
+    ''' </summary>
+    Private Sub AllocateVariant(ByVal activityId_ As String, ByVal allocation_ As XmlElement)
+        Dim material As XmlElement = MaterialOf(activityId_, ResolveVariant(allocation_).GetAttribute("id"))
+        Child(material, "purchaseProductVariantAllocation/quantity").InnerText = TextOf(allocation_, "quantity")
+    End Sub
+
+    ''' <summary>
+    ''' The stored serial number that a written allocation names, by id or by name.
+    ''' </summary>
+    Private Function AllocatedSerialNumber(ByVal allocation_ As XmlElement) As XmlElement
+        Dim written As XmlElement = Child(allocation_, "serialNumber")
+        If written.HasAttribute("id") Then Return FindOrFail("serialNumber", written.GetAttribute("id"))
+        Dim named As XmlElement = Items("serialNumber").Find(Function(s) TextOf(s, "name") = TextOf(written, "name"))
+        If named Is Nothing Then Throw New StandInException(ErrorCode_Enum.NonExistentObject, "No serial number named " & TextOf(written, "name") & ".")
+        Return named
+    End Function
+
+    ''' <summary>
+    ''' The allocation of serialNumber_ in material_, or Nothing.
+    ''' </summary>
+    Private Shared Function SerialNumberAllocationOf(ByVal material_ As XmlElement, ByVal serialNumber_ As XmlElement) As XmlElement
+        Return Child(material_, "serialNumberAllocation[serialNumber/@id='" & serialNumber_.GetAttribute("id") & "']")
+    End Function
+
+    ''' <summary>
+    ''' Gives the serial number that allocation_ names the quantity in allocation_, in the
+    ''' activity's material of the serial number's variant.
+    ''' </summary>
+    Private Sub AllocateSerialNumber(ByVal activityId_ As String, ByVal allocation_ As XmlElement)
+        Dim serialNumber As XmlElement = AllocatedSerialNumber(allocation_)
+        Dim material As XmlElement = MaterialOf(activityId_, TextOf(serialNumber, "purchaseProductVariant/@id"))
+        Dim allocation As XmlElement = SerialNumberAllocationOf(material, serialNumber)
+        If allocation Is Nothing Then
+            allocation = AppendElement(material, "serialNumberAllocation")
+            AppendElement(allocation, "serialNumber").SetAttribute("id", serialNumber.GetAttribute("id"))
+            AppendElement(allocation, "quantity")
+        End If
+        Child(allocation, "quantity").InnerText = TextOf(allocation_, "quantity")
+    End Sub
 
     Private Sub Cmd_jobActivityMaterialUpdate(ByVal command_ As XmlElement, ByVal reply_ As XmlElement)
         For Each written As XmlElement In Children(command_, "jobActivityMaterial")
             AllocateVariant(TextOf(written, "jobActivity/@id"), Child(written, "purchaseProductVariantAllocation"))
+            For Each serialNumber As XmlElement In Children(written, "serialNumberAllocation")
+                AllocateSerialNumber(TextOf(written, "jobActivity/@id"), serialNumber)
+            Next
+        Next
+    End Sub
+
+    Private Sub Cmd_serialNumberAllocationUpdate(ByVal command_ As XmlElement, ByVal reply_ As XmlElement)
+        For Each written As XmlElement In Children(command_, "serialNumberAllocation")
+            AllocateSerialNumber(TextOf(written, "jobActivity/@id"), written)
+        Next
+    End Sub
+
+    Private Sub Cmd_serialNumberAllocationDelete(ByVal command_ As XmlElement, ByVal reply_ As XmlElement)
+        For Each written As XmlElement In Children(command_, "serialNumberAllocation")
+            Dim serialNumber As XmlElement = AllocatedSerialNumber(written)
+            Dim material As XmlElement = FindMaterial(TextOf(written, "jobActivity/@id"), TextOf(serialNumber, "purchaseProductVariant/@id"))
+            Dim allocation As XmlElement = SerialNumberAllocationOf(material, serialNumber)
+            If allocation Is Nothing Then Throw New StandInException(ErrorCode_Enum.NonExistentObject, "The activity has no allocation of serial number " & serialNumber.GetAttribute("id") & ".")
+            material.RemoveChild(allocation)
         Next
     End Sub
 

@@ -230,6 +230,45 @@ Public Class JobActivityTests
     End Sub
 
     <Fact>
+    Public Sub SerialNumbersAreAllocatedByIdOrNameWithOrWithoutTheirMaterialAndDeleted()
+        Dim connection As Connection = StandInProcess.Shared.Connect()
+        Dim activity As New JobActivity(NewJob(connection), 28, 26)
+        connection.CreateJobActivity(activity)
+        Dim slabs As SerialNumber() = Enumerable.Range(1, 3).Select(Function(i) SerialNumberTests.NewImport(connection, Unique("Slab")).SerialNumber).ToArray()
+
+        Dim material As New JobActivityMaterial(activity.JobActivityId, 20)
+        material.PurchaseProductVariantAllocation.Quantity = 1
+        material.AddSerialNumberAllocation(slabs(0).SerialNumberId, 10)
+        material.AddSerialNumberAllocation(slabs(1).SerialNumberName, 4.5D)
+        connection.UpdateJobActivityMaterial(material)
+        Dim read As JobActivityMaterial = Assert.Single(connection.GetJobActivityMaterialForJobActivity(activity.JobActivityId))
+        Assert.Equal(1D, read.PurchaseProductVariantAllocation.Quantity)
+        Assert.Equal({slabs(0).SerialNumberId, slabs(1).SerialNumberId}, read.SerialNumberAllocations.Select(Function(a) a.SerialNumberId))
+        Assert.Equal({slabs(0).SerialNumberName, slabs(1).SerialNumberName}, read.SerialNumberAllocations.Select(Function(a) a.SerialNumberName))
+        Assert.Equal({10D, 4.5D}, read.SerialNumberAllocations.Select(Function(a) a.Quantity))
+        Assert.Equal("Install", read.SerialNumberAllocations(1).JobActivityTypeName)
+
+        connection.UpdateSerialNumberAllocation(New SerialNumberAllocation(activity.JobActivityId, slabs(0).SerialNumberId, 8))
+        connection.UpdateSerialNumberAllocations({New SerialNumberAllocation(activity.JobActivityId, slabs(2).SerialNumberName, 2), New SerialNumberAllocation(activity.JobActivityId, slabs(1).SerialNumberId, 3)})
+        read = Assert.Single(connection.GetJobActivityMaterialForJobActivity(activity.JobActivityId))
+        Assert.Equal({8D, 3D, 2D}, read.SerialNumberAllocations.Select(Function(a) a.Quantity))
+
+        connection.DeleteSerialNumberAllocation(New SerialNumberAllocation(activity.JobActivityId, slabs(1).SerialNumberId))
+        connection.DeleteSerialNumberAllocations({New SerialNumberAllocation(activity.JobActivityId, slabs(2).SerialNumberName, 0), New SerialNumberAllocation(activity.JobActivityId, slabs(0).SerialNumberId)})
+        Assert.Empty(Assert.Single(connection.GetJobActivityMaterialForJobActivity(activity.JobActivityId)).SerialNumberAllocations)
+        Assert.Equal(APIException.APIErrorCodes_Enum.NonExistentObject, Assert.Throws(Of APIException)(Sub() connection.DeleteSerialNumberAllocation(New SerialNumberAllocation(activity.JobActivityId, slabs(0).SerialNumberId))).APIErrorCode)
+        Assert.Equal(APIException.APIErrorCodes_Enum.NonExistentObject, Assert.Throws(Of APIException)(Sub() connection.UpdateSerialNumberAllocation(New SerialNumberAllocation(activity.JobActivityId, Unique("No slab"), 1))).APIErrorCode)
+
+        Dim other As New JobActivity(activity.JobId, 29, 26)
+        connection.CreateJobActivity(other)
+        connection.UpdateSerialNumberAllocation(New SerialNumberAllocation(other.JobActivityId, slabs(2).SerialNumberId, 5))
+        Dim made As JobActivityMaterial = Assert.Single(connection.GetJobActivityMaterialForJobActivity(other.JobActivityId))
+        Assert.Equal(20, made.PurchaseProductVariantId)
+        Assert.Equal(0D, made.PurchaseProductVariantAllocation.Quantity)
+        Assert.Equal(5D, Assert.Single(made.SerialNumberAllocations).Quantity)
+    End Sub
+
+    <Fact>
     Public Sub MaterialRulesMissingKeysUnknownVariantsAndEmptyLists()
         Dim connection As Connection = StandInProcess.Shared.Connect()
         Dim activity As New JobActivity(NewJob(connection), 28, 26)
