@@ -74,6 +74,32 @@ Public Class FileTests
     End Sub
 
     <Fact>
+    Public Sub JobFilesRoundTripWithTheirPhases()
+        Dim c As Connection = StandInProcess.Shared.Connect()
+        Dim jobId As Integer = NewJob(c)
+        RoundTrip(Function(name) New JobFile(jobId, name), Sub(f, info) c.UploadJobFile(f, info, False),
+                  Function() c.GetJobFiles(jobId, False), Function(id) c.GetJobFile(id, False), Function(id, target) c.DownloadJobFile(id, target),
+                  AddressOf c.UpdateJobFile, AddressOf c.DeleteJobFile)
+
+        Dim demolition As New JobPhase(jobId, "Demolition")
+        Dim install As New JobPhase(jobId, "Install")
+        c.CreateJobPhase(demolition)
+        c.CreateJobPhase(install)
+        Dim drawing As New JobFile(jobId, "drawing.pdf")
+        drawing.JobPhases.Add(install)
+        c.UploadJobFile(drawing, NewFile(5), False)
+        Dim read As JobFile = c.GetJobFile(drawing.AttachedFileId, True)
+        Assert.Equal({"Install"}, read.JobPhases.Select(Function(p) p.JobPhaseName))
+
+        read.JobPhases.Add(demolition)
+        c.UpdateJobFile(read)
+        Assert.Equal({demolition.JobPhaseId, install.JobPhaseId}, c.GetJobFiles(jobId, True).Single(Function(f) f.AttachedFileName = "drawing.pdf").JobPhases.Select(Function(p) p.JobPhaseId).OrderBy(Function(id) id))
+        read.JobPhases.Clear()
+        c.UpdateJobFile(read)
+        Assert.Equal(0, c.GetJobFile(drawing.AttachedFileId, True).JobPhases.Count())
+    End Sub
+
+    <Fact>
     Public Sub AccountFilesRoundTrip()
         Dim c As Connection = StandInProcess.Shared.Connect()
         Dim accountId As Integer = c.CreateAccount(New Account("Files " & Guid.NewGuid().ToString()))
