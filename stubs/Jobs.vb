@@ -216,26 +216,12 @@ Partial Public Class StandIn
         QueryObjects("formTemplate", command_, reply_)
     End Sub
 
-    ''' <summary>
-    ''' The stored formTemplateLOVFieldValue objects of the field, answered nested as
-    ''' formTemplateFieldType/formTemplateFieldValue.
-    ''' </summary>
     Private Sub Cmd_formTemplateLOVFieldValueQuery(ByVal command_ As XmlElement, ByVal reply_ As XmlElement)
-        Dim fieldType As XmlElement = AppendElement(reply_, "formTemplateFieldType")
-        fieldType.SetAttribute("id", TextOf(command_, "filter/formTemplateFieldType/@id"))
-        QueryObjects("formTemplateLOVFieldValue", command_, fieldType)
-        For Each value As XmlElement In Children(fieldType)
-            fieldType.ReplaceChild(Renamed(value, "formTemplateFieldValue"), value)
-        Next
+        NestedQuery("formTemplateLOVFieldValue", "formTemplateFieldType", "formTemplateFieldValue", command_, reply_)
     End Sub
 
     Private Sub Cmd_formTemplateLOVFieldValueReorder(ByVal command_ As XmlElement, ByVal reply_ As XmlElement)
-        For Each fieldType As XmlElement In Children(command_, "formTemplateFieldType")
-            For Each value As XmlElement In Children(fieldType)
-                fieldType.ReplaceChild(Renamed(value, "formTemplateLOVFieldValue"), value)
-            Next
-            ReorderObjects("formTemplateLOVFieldValue", fieldType)
-        Next
+        NestedReorder("formTemplateLOVFieldValue", command_)
     End Sub
 
     ''' <summary>

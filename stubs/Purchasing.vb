@@ -87,12 +87,11 @@ Partial Public Class StandIn
     End Sub
 
     ''' <summary>
-    ''' The attribute values of a line's variant are filled in too, for their types' ids.
+    ''' A product line's variant is answered as the variant query answers it, with its attribute
+    ''' values and their types.
     ''' </summary>
     Private Sub Render_purchaseOrderLine(ByVal copy_ As XmlElement)
-        For Each value As XmlElement In copy_.SelectNodes("purchaseProductVariant/productAttributeValue")
-            FillReference(value, "productAttributeValue")
-        Next
+        If Child(copy_, "purchaseProductVariant") IsNot Nothing Then RenderInto(copy_, "purchaseProductVariant", TextOf(copy_, "purchaseProductVariant/@id"))
     End Sub
 
     ''' <summary>
