@@ -486,6 +486,7 @@ Partial Public Class Connection
         result.SetPurchaseProductName(GetTextOfChildIfThere(purchaseProductElement, "name", ""))
 
         result.SetQuantity(GetTextOfChildIfThere(element_, "quantity", ""))
+        result.SetInventoryCountId(GetChildElementIfThere(element_, "inventoryCount").GetAttribute("id"))
 
         Dim serialNumberElement As XmlElement = GetChildElementIfThere(element_, "serialNumber")
         ' The serial number id is read as nullable because a detail may refer only to a purchase

@@ -112,7 +112,7 @@ Partial Public Class Connection
 #Region "File upload and download"
 
     ''' <summary>
-    ''' Description and job phases are sent only when flagged as modified. Custom fields are passed
+    ''' Name, description and job phases are sent only when flagged as modified. Custom fields are passed
     ''' to AddCustomFieldsUpdateOrCreationElement on every call.
     ''' </summary>
     Private Sub UpdateFile(ByVal attachedFile_ As AttachedFile, ByVal parentFileTypeName_ As String)
@@ -121,11 +121,15 @@ Partial Public Class Connection
         Dim commandDoc_ As XmlElement = CreateCommandDocument(parentFileTypeName_ & "FileUpdate", "4")
         ' file
         ' ... id=...
+        ' ... name?
         ' ... description?
         ' ... customField?
         ' ... jobPhase
         Dim fileElement_ As XmlElement = AppendElement(commandDoc_, "file")
         fileElement_.SetAttribute("id", attachedFile_.AttachedFileId.ToString)
+        If attachedFile_.ModifiedAttachedFileName Then
+            AppendObjectAsTextElement(fileElement_, "name", attachedFile_.AttachedFileName, True)
+        End If
         If attachedFile_.ModifiedDescription Then
             AppendObjectAsTextElement(fileElement_, "description", attachedFile_.Description, True)
         End If

@@ -62,10 +62,12 @@ Public Class FileTests
         Assert.True(download_(plan.AttachedFileId, copy))
         Assert.Equal(File.ReadAllBytes(planBytes.FullName), File.ReadAllBytes(copy.FullName))
 
+        stored.AttachedFileName = "plan-v2.pdf"
         stored.Description = "Plan v2"
         stored.CustomFieldValues.SetFieldValue(41, "Final")
         update_(stored)
         stored = getFile_(plan.AttachedFileId)
+        Assert.Equal("plan-v2.pdf", stored.AttachedFileName)
         Assert.Equal("Plan v2", stored.Description)
         Assert.Equal("Final", stored.CustomFieldValues.GetFieldValue(41))
 

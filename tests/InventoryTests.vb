@@ -111,6 +111,7 @@ Public Class InventoryTests
         Assert.Equal({3D, 1D, 0.5D}, details.Select(Function(d) d.Quantity))
         Assert.Equal({"Full", "Full", "Spot"}, details.Select(Function(d) d.CountType))
         Assert.Equal({"Aisle 4", "", ""}, details.Select(Function(d) d.Location))
+        Assert.All(details, Sub(d) Assert.Equal(count.InventoryCountId, d.InventoryCountId))
         Assert.Equal(StandInProcess.UserName, details(0).CountedBy)
         Assert.True(details(0).CountTimestamp > DateTime.Now.AddMinutes(-5))
 
