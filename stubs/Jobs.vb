@@ -362,6 +362,25 @@ Partial Public Class StandIn
         Items("jobActivityMaterial").RemoveAll(Function(m) Refers(m, "jobActivity", stored_.GetAttribute("id")))
     End Sub
 
+    Private Sub OnDelete_jobPhase(ByVal stored_ As XmlElement)
+        DropReferences(stored_)
+    End Sub
+
+    Private Sub OnDelete_assignee(ByVal stored_ As XmlElement)
+        DropReferences(stored_)
+    End Sub
+
+    ''' <summary>
+    ''' The activities, forms and files that name the deleted object no longer do.
+    ''' </summary>
+    Private Sub DropReferences(ByVal stored_ As XmlElement)
+        For Each holder As XmlElement In Items("jobActivity").Concat(Items("jobForm")).Concat(Items("file"))
+            For Each reference As XmlNode In holder.SelectNodes("*/" & stored_.Name & "[@id='" & stored_.GetAttribute("id") & "']")
+                reference.ParentNode.RemoveChild(reference)
+            Next
+        Next
+    End Sub
+
 #End Region
 
 End Class

@@ -129,8 +129,8 @@ Partial Public Class StandIn
 
     ''' <summary>
     ''' Counts again each line of the order: received quantity (its receipts), total units (the
-    ''' ordered quantity), total cost, serializable quantity (all of a serialized product) and
-    ''' status; then the order's status and completion date. Nothing received is Ordered once the
+    ''' ordered quantity), total cost, serializable quantity (all of a serialized product), the
+    ''' product's serialized and inventoried flags and status; then the order's status and completion date. Nothing received is Ordered once the
     ''' order has an order date, else Not Ordered; then Partially Filled, Received or Over-Filled.
     ''' </summary>
     Private Sub PoRecount(ByVal purchaseOrderId_ As String)
@@ -145,6 +145,8 @@ Partial Public Class StandIn
             PoSetText(line, "totalUnits", lineOrdered)
             PoSetText(line, "totalCost", lineOrdered * PoNumber(line, "unitCost"))
             PoSetText(line, "serializableQty", If(PoSerialized(line), lineOrdered, 0D))
+            line.SetAttribute("isSerializable", PoProductFlag(line, "isSerialized"))
+            line.SetAttribute("isInventoried", PoProductFlag(line, "isInventoried"))
             PoSetText(line, "status", PoStatus(order, lineOrdered, lineReceived))
             ordered += lineOrdered
             received += lineReceived
@@ -165,8 +167,15 @@ Partial Public Class StandIn
     End Function
 
     Private Function PoSerialized(ByVal line_ As XmlElement) As Boolean
+        Return PoProductFlag(line_, "isSerialized") = "1"
+    End Function
+
+    ''' <summary>
+    ''' "1" when the product of the line's variant has the flag, else "0".
+    ''' </summary>
+    Private Function PoProductFlag(ByVal line_ As XmlElement, ByVal flag_ As String) As String
         Dim product As XmlElement = Find("purchaseProduct", TextOf(PoVariant(line_), "purchaseProduct/@id"))
-        Return product IsNot Nothing AndAlso product.GetAttribute("isSerialized") = "1"
+        Return If(product IsNot Nothing AndAlso product.GetAttribute(flag_) = "1", "1", "0")
     End Function
 
     Private Shared Function PoNumber(ByVal element_ As XmlElement, ByVal xpath_ As String) As Decimal

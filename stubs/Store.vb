@@ -52,9 +52,10 @@ Partial Public Class StandIn
 #Region "Create, update, delete, reorder"
 
     ''' <summary>
-    ''' Stores a copy of body_ under a new id (its requestId left out), with the next seqNum when
-    ''' it brings none, and its written custom fields in their read form; nothing stays stored
-    ''' when the noun's OnStore_ hook fails.
+    ''' Stores a copy of body_ under a new id (its requestId left out) and its written custom
+    ''' fields in their read form. Without a seqNum it gets one past the highest of the noun's
+    ''' objects of the same jobId (so phases count per job). Nothing stays stored when the noun's
+    ''' OnStore_ hook fails.
     ''' </summary>
     Friend Function StoreNew(ByVal noun_ As String, ByVal body_ As XmlElement) As XmlElement
         Dim stored As XmlElement = m_data.CreateElement(noun_)
@@ -62,7 +63,7 @@ Partial Public Class StandIn
         For Each attribute As XmlAttribute In body_.Attributes
             If attribute.Name <> "requestId" AndAlso attribute.Name <> "id" Then stored.SetAttribute(attribute.Name, attribute.Value)
         Next
-        If Not stored.HasAttribute("seqNum") Then stored.SetAttribute("seqNum", (Items(noun_).Count + 1).ToString())
+        If Not stored.HasAttribute("seqNum") Then stored.SetAttribute("seqNum", (Items(noun_).Where(Function(e) e.GetAttribute("jobId") = stored.GetAttribute("jobId")).Select(Function(e) CInt(Val(e.GetAttribute("seqNum")))).DefaultIfEmpty(0).Max() + 1).ToString())
         For Each node As XmlNode In body_.ChildNodes
             stored.AppendChild(m_data.ImportNode(node, True))
         Next
@@ -151,7 +152,8 @@ Partial Public Class StandIn
     ''' <summary>
     ''' Turns each written &lt;xCustomFields&gt;&lt;xCustomField id&gt;&lt;value/&gt; into a read-form
     ''' &lt;customField id dataType&gt;&lt;name/&gt;&lt;value/&gt;, replacing a stored one of the same id.
-    ''' The name and data type come from the stored xCustomFieldType.
+    ''' The name and data type come from the stored xCustomFieldType; a list value given by id
+    ''' alone gets the text of that customLOVFieldValue.
     ''' </summary>
     Private Sub ConvertCustomFields(ByVal stored_ As XmlElement)
         For Each written As XmlElement In Children(stored_)
@@ -169,7 +171,8 @@ Partial Public Class StandIn
                     AppendText(readForm, "name", TextOf(fieldType, "name"))
                 End If
                 For Each value As XmlElement In Children(field, "value")
-                    readForm.AppendChild(value.CloneNode(True))
+                    Dim copied As XmlNode = readForm.AppendChild(value.CloneNode(True))
+                    If value.HasAttribute("id") AndAlso value.InnerText.Length = 0 Then copied.InnerText = TextOf(Find("customLOVFieldValue", value.GetAttribute("id")), "value")
                 Next
             Next
             stored_.RemoveChild(written)
