@@ -130,8 +130,9 @@ Partial Public Class StandIn
     ''' <summary>
     ''' Counts again each line of the order: received quantity (its receipts), total units (the
     ''' ordered quantity), total cost, serializable quantity (all of a serialized product), the
-    ''' product's serialized and inventoried flags and status; then the order's status and completion date. Nothing received is Ordered once the
-    ''' order has an order date, else Not Ordered; then Partially Filled, Received or Over-Filled.
+    ''' product's serialized and inventoried flags and status; then the order's status and
+    ''' completion date. Nothing received is Ordered once the order has an order date, else Not
+    ''' Ordered; then Partially Filled, Received or Over-Filled.
     ''' </summary>
     Private Sub PoRecount(ByVal purchaseOrderId_ As String)
         Dim order As XmlElement = Find("purchaseOrder", purchaseOrderId_)
