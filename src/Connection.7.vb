@@ -366,8 +366,8 @@ Partial Public Class Connection
                 ' string, which CInt rejects.
                 seqNum_ = CInt(labelTemplateElement_.GetAttribute("seqNum"))
                 labelTemplate_ = New LabelTemplate(labelTemplateId_, labelTemplateName_, isInactive_, seqNum_)
-                ' Every dimension element must be present. A missing one yields "", which CDec
-                ' rejects with InvalidCastException, failing the whole call.
+                ' Every dimension element must be present. A missing one yields "", which CDec (CInt
+                ' for rows and columns) rejects with InvalidCastException, failing the whole call.
                 labelTemplate_.SetPageHeightInches(CDec(GetTextOfChildIfThere(labelTemplateElement_, "pageHeightInches", "")))
                 labelTemplate_.SetPageWidthInches(CDec(GetTextOfChildIfThere(labelTemplateElement_, "pageWidthInches", "")))
                 labelTemplate_.SetMarginBottomInches(CDec(GetTextOfChildIfThere(labelTemplateElement_, "marginBottomInches", "")))
@@ -376,6 +376,8 @@ Partial Public Class Connection
                 labelTemplate_.SetMarginLeftInches(CDec(GetTextOfChildIfThere(labelTemplateElement_, "marginLeftInches", "")))
                 labelTemplate_.SetLabelHeightInches(CDec(GetTextOfChildIfThere(labelTemplateElement_, "labelHeightInches", "")))
                 labelTemplate_.SetLabelWidthInches(CDec(GetTextOfChildIfThere(labelTemplateElement_, "labelWidthInches", "")))
+                labelTemplate_.SetRowsPerPage(CInt(GetTextOfChildIfThere(labelTemplateElement_, "rowsPerPage", "")))
+                labelTemplate_.SetColumnsPerPage(CInt(GetTextOfChildIfThere(labelTemplateElement_, "columnsPerPage", "")))
                 labelTemplate_.SetDrawBorder(GetBooleanFromAttribute(labelTemplateElement_, "drawBorder", False))
                 labelTemplate_.SetPrintRowsThenColumns(GetBooleanFromAttribute(labelTemplateElement_, "printRowsThenColumns", False))
                 results_.Add(labelTemplate_)
