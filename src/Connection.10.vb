@@ -180,10 +180,10 @@ Partial Public Class Connection
 
     Private Function GetImportFromImportElement(ByVal importElement_ As XmlElement) As SerialNumberImport
         Dim snImportId As Integer = CInt(importElement_.GetAttribute("id"))
-        ' unitCost and quantity must be present in the response. CDec of the empty fallback
+        ' unitCost and quantity must be present in the response. Decimal.Parse of the empty fallback
         ' string throws.
-        Dim unitCost As Decimal = CDec(GetTextOfChildIfThere(importElement_, "unitCost", ""))
-        Dim quantity As Decimal = CDec(GetTextOfChildIfThere(importElement_, "quantity", ""))
+        Dim unitCost As Decimal = Decimal.Parse(GetTextOfChildIfThere(importElement_, "unitCost", ""), CultureInfo.InvariantCulture)
+        Dim quantity As Decimal = Decimal.Parse(GetTextOfChildIfThere(importElement_, "quantity", ""), CultureInfo.InvariantCulture)
         ' If ParseDate gives no value, .Value throws, so the response must carry a readable
         ' creationDate.
         Dim creationDate As DateTime = ParseDate(GetTextOfChildIfThere(importElement_, "creationDate", "")).Value
@@ -197,7 +197,7 @@ Partial Public Class Connection
         For Each measurementElement In importElement_.SelectNodes("measurement")
             ' Measurements are added in document order, which is the order they were sent in
             ' on create or update.
-            ret.Measurements.AddMeasurement(New Measurement(CDec(measurementElement.InnerText)))
+            ret.Measurements.AddMeasurement(New Measurement(Decimal.Parse(measurementElement.InnerText, CultureInfo.InvariantCulture)))
         Next measurementElement
 
         ' Clearing the flags here keeps the measurements and other loaded values from counting
@@ -273,18 +273,18 @@ Partial Public Class Connection
         End If
 
         If serialNumberImport_.ModifiedQuantity Then
-            AppendTextElementIfIsValue(imp, "quantity", serialNumberImport_.Quantity.ToString)
+            AppendTextElementIfIsValue(imp, "quantity", serialNumberImport_.Quantity.ToString(CultureInfo.InvariantCulture))
         End If
 
         Dim m As Measurement
         If serialNumberImport_.ModifiedMeasurements Then
             For Each m In serialNumberImport_.Measurements
-                AppendTextElementIfIsValue(imp, "measurement", m.ToString)
+                AppendTextElementIfIsValue(imp, "measurement", m.Value.ToString(CultureInfo.InvariantCulture))
             Next m
         End If
 
         If serialNumberImport_.ModifiedUnitCost Then
-            AppendTextElementIfIsValue(imp, "unitCost", serialNumberImport_.UnitCost.ToString)
+            AppendTextElementIfIsValue(imp, "unitCost", serialNumberImport_.UnitCost.ToString(CultureInfo.InvariantCulture))
         End If
 
         AddUpdateSerialNumberElementsIfNecessary(imp, serialNumberImport_.SerialNumber)
@@ -339,18 +339,18 @@ Partial Public Class Connection
         End If
 
         If serialNumberImport_.ModifiedQuantity Then
-            AppendTextElementIfIsValue(imp, "quantity", serialNumberImport_.Quantity.ToString)
+            AppendTextElementIfIsValue(imp, "quantity", serialNumberImport_.Quantity.ToString(CultureInfo.InvariantCulture))
         End If
 
         Dim m As Measurement
         If serialNumberImport_.ModifiedMeasurements Then
             For Each m In serialNumberImport_.Measurements
-                AppendTextElementIfIsValue(imp, "measurement", m.ToString)
+                AppendTextElementIfIsValue(imp, "measurement", m.Value.ToString(CultureInfo.InvariantCulture))
             Next m
         End If
 
         If serialNumberImport_.ModifiedUnitCost Then
-            AppendTextElementIfIsValue(imp, "unitCost", serialNumberImport_.UnitCost.ToString)
+            AppendTextElementIfIsValue(imp, "unitCost", serialNumberImport_.UnitCost.ToString(CultureInfo.InvariantCulture))
         End If
 
         If serialNumberImport_.ModifiedIsRemnant Then
@@ -441,8 +441,8 @@ Partial Public Class Connection
 
         Dim invAdjId As Integer = CInt(inventoryAdjustmentElement_.GetAttribute("id"))
         Dim description As String = GetTextOfChildIfThere(inventoryAdjustmentElement_, "description", "")
-        Dim quantity As Decimal = CDec(GetTextOfChildIfThere(inventoryAdjustmentElement_, "quantity", ""))
-        ' adjustmentDate and quantity must be present. CDec of an empty string and .Value of
+        Dim quantity As Decimal = Decimal.Parse(GetTextOfChildIfThere(inventoryAdjustmentElement_, "quantity", ""), CultureInfo.InvariantCulture)
+        ' adjustmentDate and quantity must be present. Decimal.Parse of an empty string and .Value of
         ' an empty date both throw.
         Dim adjustmentDate As DateTime = ParseDate(GetTextOfChildIfThere(inventoryAdjustmentElement_, "adjustmentDate", "")).Value
 
@@ -517,7 +517,7 @@ Partial Public Class Connection
         End If
 
         If serialNumberInventoryAdjustment_.ModifiedQuantity Then
-            AppendTextElementIfIsValue(sniai, "quantity", serialNumberInventoryAdjustment_.Quantity.ToString)
+            AppendTextElementIfIsValue(sniai, "quantity", serialNumberInventoryAdjustment_.Quantity.ToString(CultureInfo.InvariantCulture))
         End If
 
         Dim result As XmlDocument = ExecuteAndIfNecessaryTraceCommand("Serial number inventory adjustment " & strCreate, cmd.OwnerDocument)
@@ -609,7 +609,7 @@ Partial Public Class Connection
 
         Dim purchaseProductVariantInventoryAdjustmentId As Integer = CInt(inventoryAdjustmentElement_.GetAttribute("id"))
         Dim description As String = GetTextOfChildIfThere(inventoryAdjustmentElement_, "description", "")
-        Dim quantity As Decimal = CDec(GetTextOfChildIfThere(inventoryAdjustmentElement_, "quantity", ""))
+        Dim quantity As Decimal = Decimal.Parse(GetTextOfChildIfThere(inventoryAdjustmentElement_, "quantity", ""), CultureInfo.InvariantCulture)
         Dim adjustmentDate As DateTime = ParseDate(GetTextOfChildIfThere(inventoryAdjustmentElement_, "adjustmentDate", "")).Value
 
         Dim productVariantElement As XmlElement = GetChildElementIfThere(inventoryAdjustmentElement_, "purchaseProductVariant")

@@ -56,7 +56,7 @@ Partial Public Class Connection
 			AppendTextElementIfIsValue(purchaseProductVariantInventoryAdjustmentElement_, "adjustmentDate", Format(purchaseProductVariantInventoryAdjustment_.AdjustmentDate, "yyyy-MM-dd"))
 		End If
 		If purchaseProductVariantInventoryAdjustment_.ModifiedQuantity Then
-			AppendTextElementIfIsValue(purchaseProductVariantInventoryAdjustmentElement_, "quantity", purchaseProductVariantInventoryAdjustment_.Quantity.ToString)
+			AppendTextElementIfIsValue(purchaseProductVariantInventoryAdjustmentElement_, "quantity", purchaseProductVariantInventoryAdjustment_.Quantity.ToString(CultureInfo.InvariantCulture))
 		End If
 
 		Dim originalResponseDoc As XmlDocument = ExecuteAndIfNecessaryTraceCommand("Purchase product variant inventory adjustment " & IIFG(Of String)(create_, "Create", "Update"), command.OwnerDocument)
@@ -156,8 +156,8 @@ Partial Public Class Connection
 		Dim serialNumberRemnantId_ As Integer = CInt(remnantElement_.GetAttribute("id"))
 
 		Dim parentSerialNumberId_ As Integer = CInt(GetNullableIntFromAttribute(remnantElement_, "parentSerialNumberId", True))
-		Dim unitCost_ As Decimal = CDec(GetTextOfChildIfThere(remnantElement_, "unitCost"))
-		Dim quantity_ As Decimal = CDec(GetTextOfChildIfThere(remnantElement_, "quantity"))
+		Dim unitCost_ As Decimal = Decimal.Parse(GetTextOfChildIfThere(remnantElement_, "unitCost"), CultureInfo.InvariantCulture)
+		Dim quantity_ As Decimal = Decimal.Parse(GetTextOfChildIfThere(remnantElement_, "quantity"), CultureInfo.InvariantCulture)
 		Dim creationDate_ As Date = CDate(ParseDate(GetTextOfChildIfThere(remnantElement_, "creationDate")))
 		Dim serialNumberElem_ As XmlElement = GetChildElementIfThere(remnantElement_, "serialNumber")
 		Dim serialNumber_ As SerialNumber = GetSerialNumberFromSerialNumberElement(serialNumberElem_)
@@ -169,7 +169,7 @@ Partial Public Class Connection
 		Dim measurement_ As XmlElement
 		' Each measurement child becomes one Measurement, added in document order.
 		For Each measurement_ In remnantElement_.SelectNodes("measurement")
-			item_.Measurements.AddMeasurement(New Measurement(CDec(measurement_.InnerText)))
+			item_.Measurements.AddMeasurement(New Measurement(Decimal.Parse(measurement_.InnerText, CultureInfo.InvariantCulture)))
 		Next
 
 		' Filling the object from the response is not a user change. Clearing the flags makes a
@@ -199,17 +199,17 @@ Partial Public Class Connection
 			AppendTextElementIfIsValue(create, "creationDate", Format(serialNumberRemnant_.CreationDate, "yyyy-MM-dd"))
 		End If
 		If serialNumberRemnant_.ModifiedQuantity Then
-			AppendTextElementIfIsValue(create, "quantity", serialNumberRemnant_.Quantity.ToString)
+			AppendTextElementIfIsValue(create, "quantity", serialNumberRemnant_.Quantity.ToString(CultureInfo.InvariantCulture))
 		End If
 		If serialNumberRemnant_.ModifiedMeasurements Then
 			' When measurements are flagged, the whole collection is sent, not only the changed
 			' entries.
 			For Each measurement As Measurement In serialNumberRemnant_.Measurements
-				AppendTextElementIfIsValue(create, "measurement", measurement.ToString)
+				AppendTextElementIfIsValue(create, "measurement", measurement.Value.ToString(CultureInfo.InvariantCulture))
 			Next
 		End If
 		If serialNumberRemnant_.ModifiedUnitCost Then
-			AppendTextElementIfIsValue(create, "unitCost", serialNumberRemnant_.UnitCost.ToString)
+			AppendTextElementIfIsValue(create, "unitCost", serialNumberRemnant_.UnitCost.ToString(CultureInfo.InvariantCulture))
 		End If
 		AddUpdateSerialNumberElementsIfNecessary(create, serialNumberRemnant_.SerialNumber)
 
@@ -247,15 +247,15 @@ Partial Public Class Connection
 			AppendTextElementIfIsValue(create, "creationDate", Format(serialNumberRemnant_.CreationDate, "yyyy-MM-dd"))
 		End If
 		If serialNumberRemnant_.ModifiedQuantity Then
-			AppendTextElementIfIsValue(create, "quantity", serialNumberRemnant_.Quantity.ToString)
+			AppendTextElementIfIsValue(create, "quantity", serialNumberRemnant_.Quantity.ToString(CultureInfo.InvariantCulture))
 		End If
 		If serialNumberRemnant_.ModifiedMeasurements Then
 			For Each measurement As Measurement In serialNumberRemnant_.Measurements
-				AppendTextElementIfIsValue(create, "measurement", measurement.ToString)
+				AppendTextElementIfIsValue(create, "measurement", measurement.Value.ToString(CultureInfo.InvariantCulture))
 			Next
 		End If
 		If serialNumberRemnant_.ModifiedUnitCost Then
-			AppendTextElementIfIsValue(create, "unitCost", serialNumberRemnant_.UnitCost.ToString)
+			AppendTextElementIfIsValue(create, "unitCost", serialNumberRemnant_.UnitCost.ToString(CultureInfo.InvariantCulture))
 		End If
 		AddUpdateSerialNumberElementsIfNecessary(create, serialNumberRemnant_.SerialNumber)
 

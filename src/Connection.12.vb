@@ -66,9 +66,9 @@ Partial Public Class Connection
         purchaseOrderId = GetNullableIntFromAttribute(purchaseOrderReceiptElement_, "id", True, "purchaseOrder").Value
         purchaseOrderLineId = GetNullableIntFromAttribute(purchaseOrderReceiptElement_, "id", True, "purchaseOrderLine").Value
 
-        ' The reply must carry quantity, because the empty default given to CDec cannot be
+        ' The reply must carry quantity, because the empty default given to Decimal.Parse cannot be
         ' converted.
-        Dim quantity As Decimal = CDec(GetTextOfChildIfThere(purchaseOrderReceiptElement_, "quantity", ""))
+        Dim quantity As Decimal = Decimal.Parse(GetTextOfChildIfThere(purchaseOrderReceiptElement_, "quantity", ""), CultureInfo.InvariantCulture)
         Dim deliveryDate As Date
         ' Only receipts have a delivery date. Unreceived serial numbers leave it at Date's
         ' default.
@@ -168,7 +168,7 @@ Partial Public Class Connection
             ' was modified. Update sends it only when ModifiedSerialNumber is set.
             AddUpdateSerialNumberElementsIfNecessary(purchaseOrderReceiptElement, porReceipt_.SerialNumber)
             If porReceipt_.ModifiedQuantity Then
-                AppendTextElementIfIsValue(purchaseOrderReceiptElement, "quantity", porReceipt_.Quantity.ToString())
+                AppendTextElementIfIsValue(purchaseOrderReceiptElement, "quantity", porReceipt_.Quantity.ToString(CultureInfo.InvariantCulture))
             End If
             ' The date is sent as yyyy-MM-dd, e.g. 2-Mar-2021 becomes "2021-03-02". It is sent
             ' only when ModifiedDeliveryDate is set.
@@ -258,7 +258,7 @@ Partial Public Class Connection
                 AddUpdateSerialNumberElementsIfNecessary(purchaseOrderReceiptElement, purchaseOrderReceipt_.SerialNumber)
             End If
             If purchaseOrderReceipt_.ModifiedQuantity Then
-                AppendTextElementIfIsValue(purchaseOrderReceiptElement, "quantity", purchaseOrderReceipt_.Quantity.ToString())
+                AppendTextElementIfIsValue(purchaseOrderReceiptElement, "quantity", purchaseOrderReceipt_.Quantity.ToString(CultureInfo.InvariantCulture))
             End If
             If purchaseOrderReceipt_.ModifiedDeliveryDate Then
                 AppendTextElementIfIsValue(purchaseOrderReceiptElement, "deliveryDate", Format(purchaseOrderReceipt_.DeliveryDate, "yyyy-MM-dd"))
@@ -328,7 +328,7 @@ Partial Public Class Connection
 
             AddUpdateSerialNumberElementsIfNecessary(unreceivedSerialNumberElement, usn_.SerialNumber)
             If usn_.ModifiedQuantity Then
-                AppendTextElementIfIsValue(unreceivedSerialNumberElement, "quantity", usn_.Quantity.ToString())
+                AppendTextElementIfIsValue(unreceivedSerialNumberElement, "quantity", usn_.Quantity.ToString(CultureInfo.InvariantCulture))
             End If
         Next
         Dim resultsDoc As XmlDocument = ExecuteAndIfNecessaryTraceCommand("Unreceived Serial Number create", commandDoc.OwnerDocument)
@@ -394,7 +394,7 @@ Partial Public Class Connection
                 AddUpdateSerialNumberElementsIfNecessary(unreceivedSerialNumberElement, unreceivedSerialNumber_.SerialNumber)
             End If
             If unreceivedSerialNumber_.ModifiedQuantity Then
-                AppendTextElementIfIsValue(unreceivedSerialNumberElement, "quantity", unreceivedSerialNumber_.Quantity.ToString())
+                AppendTextElementIfIsValue(unreceivedSerialNumberElement, "quantity", unreceivedSerialNumber_.Quantity.ToString(CultureInfo.InvariantCulture))
             End If
         Next
         Dim resultsDoc As XmlDocument = ExecuteAndIfNecessaryTraceCommand("Unreceived Serial Number update", commandDoc.OwnerDocument)

@@ -76,11 +76,11 @@ Partial Public Class Connection
             .SetCustomFieldValues( _
                 GetCustomFieldValuesForObject(serialNumberElement_) _
             )
-            ' CDec parses with the current culture and throws on an empty string. A serial number
-            ' without a quantity element therefore fails to load.
-            .SetQuantity(CDec(GetTextOfChildIfThere( _
+            ' The invariant culture reads the server's point as the decimal point, and an empty
+            ' string throws. A serial number without a quantity element therefore fails to load.
+            .SetQuantity(Decimal.Parse(GetTextOfChildIfThere( _
                 serialNumberElement_, "quantity", "" _
-            )))
+            ), CultureInfo.InvariantCulture))
             .SetUnitOfMeasure( _
                 GetNullableIntFromAttribute( _
                     serialNumberElement_, "id", _
@@ -100,7 +100,7 @@ Partial Public Class Connection
                 ' Measurements are added in document order. Each one's text must parse as a
                 ' decimal, or loading the whole serial number fails.
                 .Measurements.AddMeasurement( _
-                    New Measurement(CDec(measurementElement.InnerText)) _
+                    New Measurement(Decimal.Parse(measurementElement.InnerText, CultureInfo.InvariantCulture)) _
                 )
             Next
             ' Unlisted remnantType text, including an absent element, leaves the remnant type
@@ -278,14 +278,14 @@ Partial Public Class Connection
                                 modXMLHelperFunctions.AppendTextElementIfIsValue( _
                                     numberFilterElement, _
                                     "minValue", _
-                                    numberFilter.MinValue.ToString() _
+                                    numberFilter.MinValue.Value.ToString(CultureInfo.InvariantCulture) _
                                 )
                             End If
                             If Not numberFilter.MaxValue Is Nothing Then
                                 modXMLHelperFunctions.AppendTextElementIfIsValue( _
                                     numberFilterElement, _
                                     "maxValue", _
-                                    numberFilter.MaxValue.ToString() _
+                                    numberFilter.MaxValue.Value.ToString(CultureInfo.InvariantCulture) _
                                 )
                             End If
                         Else

@@ -194,7 +194,7 @@ Partial Public Class Connection
                 For Each measurement In slm.Measurements
                     AppendObjectAsTextElement(elSplitData, "measurement", measurement.Value, True)
                 Next
-                AppendObjectAsTextElement(elSplitData, "availableQuantity", slm.AvailableQuantity.ToString, False)
+                AppendObjectAsTextElement(elSplitData, "availableQuantity", slm.AvailableQuantity, False)
 
                 If Not slm.UnreceivedSerialNumberIds Is Nothing Then
                     For Each unreceivedSerialNumberId As Integer In slm.UnreceivedSerialNumberIds
@@ -247,12 +247,12 @@ Partial Public Class Connection
                 elLine.SetAttribute("isTaxable", IIFG(Of String)(purchaseOrderLine_.IsTaxable, "1", "0"))
             End If
 
-            AppendTextElementIfIsValue(elLine, "orderedQty", purchaseOrderLine_.OrderedQuantity.ToString)
+            AppendTextElementIfIsValue(elLine, "orderedQty", purchaseOrderLine_.OrderedQuantity.ToString(CultureInfo.InvariantCulture))
 
             ' Miscellaneous lines always send unitCost on create; product lines send it only when
             ' it was set on the object.
             If purchaseOrderLine_.ModifiedUnitCost Or Not isPurchaseProductLine Then
-                AppendTextElementIfIsValue(elLine, "unitCost", purchaseOrderLine_.UnitCost.ToString)
+                AppendTextElementIfIsValue(elLine, "unitCost", purchaseOrderLine_.UnitCost.ToString(CultureInfo.InvariantCulture))
             End If
 
             If Not isPurchaseProductLine Then
@@ -269,7 +269,7 @@ Partial Public Class Connection
                 End If
                 Dim measurement As Measurement
                 For Each measurement In purchaseProductLine.Measurements
-                    AppendTextElementIfIsValue(elLine, "measurement", measurement.ToString)
+                    AppendTextElementIfIsValue(elLine, "measurement", measurement.Value.ToString(CultureInfo.InvariantCulture))
                 Next
                 ' A known variant is sent by id. Otherwise the variant is described by its product
                 ' plus attribute values. Each value is sent by id when it has one, else by type id
@@ -337,11 +337,11 @@ Partial Public Class Connection
 
             ' Unlike create, orderedQty is sent only when it was modified.
             If purchaseOrderLine_.ModifiedOrderedQuantity Then
-                AppendTextElementIfIsValue(elLine, "orderedQty", purchaseOrderLine_.OrderedQuantity.ToString)
+                AppendTextElementIfIsValue(elLine, "orderedQty", purchaseOrderLine_.OrderedQuantity.ToString(CultureInfo.InvariantCulture))
             End If
 
             If purchaseOrderLine_.ModifiedUnitCost Then
-                AppendTextElementIfIsValue(elLine, "unitCost", purchaseOrderLine_.UnitCost.ToString)
+                AppendTextElementIfIsValue(elLine, "unitCost", purchaseOrderLine_.UnitCost.ToString(CultureInfo.InvariantCulture))
             End If
 
             If isPurchaseProductLine Then
@@ -349,7 +349,7 @@ Partial Public Class Connection
                 ' The full measurement list is resent whenever any measurement was modified.
                 If purchaseProductLine.ModifiedMeasurements Then
                     For Each measurement As Measurement In purchaseProductLine.Measurements
-                        AppendTextElementIfIsValue(elLine, "measurement", measurement.ToString)
+                        AppendTextElementIfIsValue(elLine, "measurement", measurement.Value.ToString(CultureInfo.InvariantCulture))
                     Next
                 End If
             Else

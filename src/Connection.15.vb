@@ -257,8 +257,8 @@ ByVal processesElement_ As System.Xml.XmlElement) As T
     End Function
 
     ''' <summary>
-    ''' Same rules as GetNullableIntFromAttribute, but parsed by Decimal.Parse, which follows the
-    ''' current culture's number format.
+    ''' Same rules as GetNullableIntFromAttribute, but parsed by Decimal.Parse in the invariant
+    ''' culture, so a point is the decimal point whatever the caller's culture.
     ''' </summary>
     Friend Shared Function GetNullableDecimalFromAttribute(ByVal element_ As System.Xml.XmlElement, _
  ByVal attrName_ As String, _
@@ -274,7 +274,7 @@ ByVal processesElement_ As System.Xml.XmlElement) As T
             attrText = element_.GetAttribute(attrName_).Trim()
             If attrText.Length > 0 Then
                 Try
-                    result = Decimal.Parse(attrText)
+                    result = Decimal.Parse(attrText, CultureInfo.InvariantCulture)
                 Catch ex As Exception
                     Throw New Exception("Expected the """ & attrName_ & """ attribute to be an number.  (Value=" & attrText & ")")
                 End Try
@@ -345,13 +345,13 @@ ByVal processesElement_ As System.Xml.XmlElement) As T
             productLine.SetMeasurementDescription(GetTextOfChildIfThere(purchaseOrderLineElement_, "measurementDescription", ""))
             ' A missing serializableQty falls back to empty text, which Decimal.Parse rejects.
             ' This child is therefore required for product lines.
-            productLine.SetSerializableQuantity(Decimal.Parse(GetTextOfChildIfThere(purchaseOrderLineElement_, "serializableQty", "")))
+            productLine.SetSerializableQuantity(Decimal.Parse(GetTextOfChildIfThere(purchaseOrderLineElement_, "serializableQty", ""), CultureInfo.InvariantCulture))
             productLine.SetIsSerializable(GetBooleanFromAttribute(purchaseOrderLineElement_, "isSerializable", False))
             productLine.SetIsInventoried(GetBooleanFromAttribute(purchaseOrderLineElement_, "isInventoried", False))
             ' Measurements are added in document order, each converted from the element text with
-            ' CDec.
+            ' Decimal.Parse.
             For Each measurementElement As System.Xml.XmlElement In purchaseOrderLineElement_.SelectNodes("measurement")
-                productLine.Measurements.AddMeasurement(New Measurement(CDec(measurementElement.InnerText)))
+                productLine.Measurements.AddMeasurement(New Measurement(Decimal.Parse(measurementElement.InnerText, CultureInfo.InvariantCulture)))
             Next
 
             purchaseOrderLine = productLine
@@ -361,15 +361,15 @@ ByVal processesElement_ As System.Xml.XmlElement) As T
         pol.SetStatus(GetTextOfChildIfThere(purchaseOrderLineElement_, "status", ""))
         ' The same holds for receivedQty, totalUnits, totalCost, unitCost and orderedQty: each
         ' must be present and numeric, or the whole line fails to read.
-        pol.SetReceivedQuantity(Decimal.Parse(GetTextOfChildIfThere(purchaseOrderLineElement_, "receivedQty", "")))
+        pol.SetReceivedQuantity(Decimal.Parse(GetTextOfChildIfThere(purchaseOrderLineElement_, "receivedQty", ""), CultureInfo.InvariantCulture))
         pol.SetTotalUnitsDescription(GetTextOfChildIfThere(purchaseOrderLineElement_, "totalUnitsDescription", ""))
-        pol.SetTotalUnits(Decimal.Parse(GetTextOfChildIfThere(purchaseOrderLineElement_, "totalUnits", "")))
-        pol.SetTotalCost(Decimal.Parse(GetTextOfChildIfThere(purchaseOrderLineElement_, "totalCost", "")))
+        pol.SetTotalUnits(Decimal.Parse(GetTextOfChildIfThere(purchaseOrderLineElement_, "totalUnits", ""), CultureInfo.InvariantCulture))
+        pol.SetTotalCost(Decimal.Parse(GetTextOfChildIfThere(purchaseOrderLineElement_, "totalCost", ""), CultureInfo.InvariantCulture))
         pol.SetUnitName(GetTextOfChildIfThere(purchaseOrderLineElement_, "unitName", ""))
         ' Any update flags these property setters add are removed by the ClearUpdateFlags call
         ' below.
-        pol.UnitCost = Decimal.Parse(GetTextOfChildIfThere(purchaseOrderLineElement_, "unitCost", ""))
-        pol.OrderedQuantity = Decimal.Parse(GetTextOfChildIfThere(purchaseOrderLineElement_, "orderedQty", ""))
+        pol.UnitCost = Decimal.Parse(GetTextOfChildIfThere(purchaseOrderLineElement_, "unitCost", ""), CultureInfo.InvariantCulture)
+        pol.OrderedQuantity = Decimal.Parse(GetTextOfChildIfThere(purchaseOrderLineElement_, "orderedQty", ""), CultureInfo.InvariantCulture)
         pol.IsTaxable = GetBooleanFromAttribute(purchaseOrderLineElement_, "isTaxable", False)
         d = GetTextOfChildIfThere(purchaseOrderLineElement_, "deliveryDate", "")
         pol.SetDeliveryDate(ParseDate(d))

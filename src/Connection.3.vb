@@ -376,8 +376,8 @@ Partial Public Class Connection
         ' Each of these attributes must be present and parse, or the whole GetUnitOfMeasures call
         ' fails.
         uofm_.SetMeasurementQuantity(Integer.Parse(unitOfMeasureElement_.GetAttribute("measurementQty")))
-        uofm_.SetDivisor(Decimal.Parse(unitOfMeasureElement_.GetAttribute("divisor")))
-        uofm_.SetMultiplier(Decimal.Parse(unitOfMeasureElement_.GetAttribute("multiplier")))
+        uofm_.SetDivisor(Decimal.Parse(unitOfMeasureElement_.GetAttribute("divisor"), CultureInfo.InvariantCulture))
+        uofm_.SetMultiplier(Decimal.Parse(unitOfMeasureElement_.GetAttribute("multiplier"), CultureInfo.InvariantCulture))
         uofm_.SetSeqNum(Integer.Parse(unitOfMeasureElement_.GetAttribute("seqNum")))
         uofm_.ClearUpdateFlags()
         Return uofm_
@@ -582,7 +582,7 @@ Partial Public Class Connection
             AppendPPVCommandElements(purchaseProductVariantAllocationElement_, productVariantId_, productId_, productAttributeValueContainer_, setProductOrVariant_)
             ' "###0.#####" keeps at least one integer digit and at most five decimals, with no
             ' trailing zeros. 3 gives "3", 0.25 gives "0.25" and 1.234567 gives "1.23457".
-            AppendObjectAsTextElement(purchaseProductVariantAllocationElement_, "quantity", purchaseProductVariantAllocation_.Quantity.ToString("###0.#####"), True)
+            AppendObjectAsTextElement(purchaseProductVariantAllocationElement_, "quantity", purchaseProductVariantAllocation_.Quantity.ToString("###0.#####", CultureInfo.InvariantCulture), True)
         Next purchaseProductVariantAllocation_
 
         If allFailed_ = False Then
@@ -608,7 +608,7 @@ Partial Public Class Connection
             AppendElement(serialNumberAllocationElement_, "jobActivity").SetAttribute("id", serialNumberAllocation_.JobActivityId.ToString)
             AppendSerialNumberSpecification(serialNumberAllocationElement_, serialNumberAllocation_)
             ' Same quantity format as material allocations, at most five decimals.
-            AppendObjectAsTextElement(serialNumberAllocationElement_, "quantity", serialNumberAllocation_.Quantity.ToString("###0.#####"), True)
+            AppendObjectAsTextElement(serialNumberAllocationElement_, "quantity", serialNumberAllocation_.Quantity.ToString("###0.#####", CultureInfo.InvariantCulture), True)
         Next serialNumberAllocation_
         If allFailed_ = False Then
             Dim response_ = ExecuteAndIfNecessaryTraceCommand("SerialNumberAllocation update", command_.OwnerDocument)

@@ -116,13 +116,13 @@ Partial Public Class Connection
             ' The format drops trailing zeros, keeps a leading zero and rounds to five decimals.
             ' For example, 12.50 gives "12.5", 3 gives "3", 0.5 gives "0.5" and 0.123456 gives
             ' "0.12346".
-            AppendObjectAsTextElement(purchaseProductVariantAllocationElement, "quantity", material.PurchaseProductVariantAllocation.Quantity.ToString("###0.#####"), True)
+            AppendObjectAsTextElement(purchaseProductVariantAllocationElement, "quantity", material.PurchaseProductVariantAllocation.Quantity.ToString("###0.#####", CultureInfo.InvariantCulture), True)
             ' Serial number allocations become siblings of purchaseProductVariantAllocation inside
             ' the same jobActivityMaterial element, and each carries its own quantity.
             For Each serialNumberAllocation As SerialNumberAllocation In material.SerialNumberAllocations
                 Dim serialNumberAllocationElement As XmlElement = AppendElement(jobActivityMaterialElement, "serialNumberAllocation")
                 AppendSerialNumberSpecification(serialNumberAllocationElement, serialNumberAllocation)
-                AppendObjectAsTextElement(serialNumberAllocationElement, "quantity", serialNumberAllocation.Quantity.ToString("###0.#####"), True)
+                AppendObjectAsTextElement(serialNumberAllocationElement, "quantity", serialNumberAllocation.Quantity.ToString("###0.#####", CultureInfo.InvariantCulture), True)
             Next
         Next
         If Not hasAny Then
@@ -211,7 +211,7 @@ Partial Public Class Connection
         Dim jobActivityId As Integer = jobActivityElement.GetAttribute("id")
         Dim jobActivityTypeId As Integer = jobActivityTypeElement.GetAttribute("id")
         Dim jobActivityTypeName As String = GetTextOfChildIfThere(jobActivityTypeElement, "name", "")
-        Dim allocationQuantity As Decimal = GetTextOfChildIfThere(ppvAllocationElement, "quantity", "")
+        Dim allocationQuantity As Decimal = Decimal.Parse(GetTextOfChildIfThere(ppvAllocationElement, "quantity", ""), CultureInfo.InvariantCulture)
         Dim jobId As Integer = jobElement.GetAttribute("id")
         Dim jobName As String = GetTextOfChildIfThere(jobElement, "name", "")
 
@@ -221,7 +221,7 @@ Partial Public Class Connection
             ' The variable is reused for each serial allocation. The material already received its
             ' own quantity through the constructor as a Decimal value, so overwriting it here does
             ' not change the material.
-            allocationQuantity = GetTextOfChildIfThere(serialNumberAllocationElement, "quantity", "")
+            allocationQuantity = Decimal.Parse(GetTextOfChildIfThere(serialNumberAllocationElement, "quantity", ""), CultureInfo.InvariantCulture)
             ' The serial number name is read through the path "serialNumber/name" relative to the
             ' allocation element.
             jam.SerialNumberAllocations.AddAllocation(New SerialNumberAllocation(serialNumberId, GetTextOfChildIfThere(serialNumberAllocationElement, "serialNumber/name", ""), ppvId, ppvName, jobId, jobName, jobActivityId, jobActivityTypeId, jobActivityTypeName, allocationQuantity))
@@ -485,7 +485,7 @@ Partial Public Class Connection
         result.SetPurchaseProductId(purchaseProductElement.GetAttribute("id"))
         result.SetPurchaseProductName(GetTextOfChildIfThere(purchaseProductElement, "name", ""))
 
-        result.SetQuantity(GetTextOfChildIfThere(element_, "quantity", ""))
+        result.SetQuantity(Decimal.Parse(GetTextOfChildIfThere(element_, "quantity", ""), CultureInfo.InvariantCulture))
         result.SetInventoryCountId(GetChildElementIfThere(element_, "inventoryCount").GetAttribute("id"))
 
         Dim serialNumberElement As XmlElement = GetChildElementIfThere(element_, "serialNumber")

@@ -366,16 +366,16 @@ Partial Public Class Connection
                 ' string, which CInt rejects.
                 seqNum_ = CInt(labelTemplateElement_.GetAttribute("seqNum"))
                 labelTemplate_ = New LabelTemplate(labelTemplateId_, labelTemplateName_, isInactive_, seqNum_)
-                ' Every dimension element must be present. A missing one yields "", which CDec (CInt
-                ' for rows and columns) rejects with InvalidCastException, failing the whole call.
-                labelTemplate_.SetPageHeightInches(CDec(GetTextOfChildIfThere(labelTemplateElement_, "pageHeightInches", "")))
-                labelTemplate_.SetPageWidthInches(CDec(GetTextOfChildIfThere(labelTemplateElement_, "pageWidthInches", "")))
-                labelTemplate_.SetMarginBottomInches(CDec(GetTextOfChildIfThere(labelTemplateElement_, "marginBottomInches", "")))
-                labelTemplate_.SetMarginTopInches(CDec(GetTextOfChildIfThere(labelTemplateElement_, "marginTopInches", "")))
-                labelTemplate_.SetMarginRightInches(CDec(GetTextOfChildIfThere(labelTemplateElement_, "marginRightInches", "")))
-                labelTemplate_.SetMarginLeftInches(CDec(GetTextOfChildIfThere(labelTemplateElement_, "marginLeftInches", "")))
-                labelTemplate_.SetLabelHeightInches(CDec(GetTextOfChildIfThere(labelTemplateElement_, "labelHeightInches", "")))
-                labelTemplate_.SetLabelWidthInches(CDec(GetTextOfChildIfThere(labelTemplateElement_, "labelWidthInches", "")))
+                ' Every dimension element must be present. A missing one yields "", which
+                ' Decimal.Parse (CInt for rows and columns) rejects, failing the whole call.
+                labelTemplate_.SetPageHeightInches(Decimal.Parse(GetTextOfChildIfThere(labelTemplateElement_, "pageHeightInches", ""), CultureInfo.InvariantCulture))
+                labelTemplate_.SetPageWidthInches(Decimal.Parse(GetTextOfChildIfThere(labelTemplateElement_, "pageWidthInches", ""), CultureInfo.InvariantCulture))
+                labelTemplate_.SetMarginBottomInches(Decimal.Parse(GetTextOfChildIfThere(labelTemplateElement_, "marginBottomInches", ""), CultureInfo.InvariantCulture))
+                labelTemplate_.SetMarginTopInches(Decimal.Parse(GetTextOfChildIfThere(labelTemplateElement_, "marginTopInches", ""), CultureInfo.InvariantCulture))
+                labelTemplate_.SetMarginRightInches(Decimal.Parse(GetTextOfChildIfThere(labelTemplateElement_, "marginRightInches", ""), CultureInfo.InvariantCulture))
+                labelTemplate_.SetMarginLeftInches(Decimal.Parse(GetTextOfChildIfThere(labelTemplateElement_, "marginLeftInches", ""), CultureInfo.InvariantCulture))
+                labelTemplate_.SetLabelHeightInches(Decimal.Parse(GetTextOfChildIfThere(labelTemplateElement_, "labelHeightInches", ""), CultureInfo.InvariantCulture))
+                labelTemplate_.SetLabelWidthInches(Decimal.Parse(GetTextOfChildIfThere(labelTemplateElement_, "labelWidthInches", ""), CultureInfo.InvariantCulture))
                 labelTemplate_.SetRowsPerPage(CInt(GetTextOfChildIfThere(labelTemplateElement_, "rowsPerPage", "")))
                 labelTemplate_.SetColumnsPerPage(CInt(GetTextOfChildIfThere(labelTemplateElement_, "columnsPerPage", "")))
                 labelTemplate_.SetDrawBorder(GetBooleanFromAttribute(labelTemplateElement_, "drawBorder", False))

@@ -133,12 +133,12 @@ Partial Public Class Connection
     End Function
 
 	''' <summary>
-	''' CDec parses with the current culture and throws on text that is not a number. Nothing and
-	''' empty text give Nothing.
+	''' Parsed in the invariant culture, so a point is the decimal point whatever the caller's
+	''' culture; text that is not a number throws. Nothing and empty text give Nothing.
 	''' </summary>
 	Friend Function ParseDecimalIfThere(string_ As String) As Decimal?
 		If string_ IsNot Nothing AndAlso string_.Length > 0 Then
-			Return CDec(string_)
+			Return Decimal.Parse(string_, CultureInfo.InvariantCulture)
 		End If
 		Dim result As Decimal? = Nothing
 		Return result

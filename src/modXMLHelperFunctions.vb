@@ -17,11 +17,12 @@ Friend Module modXMLHelperFunctions
     End Sub
 
     ''' <summary>
-    ''' Writes value_.ToString() as the text of a new element. An empty or Nothing value writes
+    ''' Writes value_ as the text of a new element, in the invariant culture, so a decimal keeps
+    ''' its point. An empty or Nothing value writes
     ''' nothing and returns Nothing, unless includeIfEmpty_ asks for the empty element.
     ''' </summary>
     Public Function AppendObjectAsTextElement(ByVal parent_ As XmlNode, ByVal name_ As String, ByVal value_ As Object, Optional ByVal includeIfEmpty_ As Boolean = False) As XmlElement
-        Dim text As String = If(value_ Is Nothing, "", value_.ToString())
+        Dim text As String = If(value_ Is Nothing, "", Convert.ToString(value_, CultureInfo.InvariantCulture))
         If text.Length = 0 And Not includeIfEmpty_ Then Return Nothing
         Dim result As XmlElement = AppendElement(parent_, name_)
         AppendTextToElement(result, text)

@@ -190,7 +190,7 @@ Public Class AccountTests
     <Fact>
     Public Sub LinksPriceListsToAccounts()
         Dim connection As Connection = StandInProcess.Shared.Connect()
-        Dim retail As PriceList = connection.GetPriceLists().Single(Function(p) p.PriceListId = 46)
+        Dim retail As PriceList = WithCommaDecimals(Function() connection.GetPriceLists()).Single(Function(p) p.PriceListId = 46)
         Assert.Equal("Retail", retail.PriceListName)
         Assert.Equal(8.25D, retail.DefaultTaxPercent)
 
@@ -199,7 +199,7 @@ Public Class AccountTests
         Dim retailLink As New AccountPriceList(account.AccountId, 46) With {.DiscountPercent = 5D}
         Dim wholesaleLink As New AccountPriceList(account.AccountId, 47) With {.TaxPercent = 1.5D, .IsInactive = True}
         connection.CreateAccountPriceList(retailLink)
-        connection.CreateAccountPriceList(wholesaleLink)
+        WithCommaDecimals(Sub() connection.CreateAccountPriceList(wholesaleLink))
 
         Dim links As List(Of AccountPriceList) = connection.GetAccountPriceLists(account.AccountId)
         Assert.Equal(New Integer() {46, 47}, links.Select(Function(l) l.PriceList.PriceListId).ToArray())

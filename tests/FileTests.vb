@@ -252,7 +252,7 @@ Public Class FileTests
         Dim c As Connection = StandInProcess.Shared.Connect()
         Dim all As List(Of LabelTemplate) = c.GetLabelTemplates()
         Assert.Equal({"Slab label", "Shelf tag"}, all.Select(Function(t) t.LabelTemplateName))
-        Dim tag As LabelTemplate = Assert.Single(c.GetLabelTemplates(New Integer() {501}))
+        Dim tag As LabelTemplate = Assert.Single(WithCommaDecimals(Function() c.GetLabelTemplates(New Integer() {501})))
         Assert.True(tag.IsInactive)
         Assert.True(tag.PrintRowsThenColumns)
         Assert.False(tag.DrawBorder)

@@ -98,7 +98,7 @@ Public Class InventoryTests
         byVariant.Location = "Aisle 4"
         Dim bySerialId As New InventoryCountDetail(count.InventoryCountId, slab.SerialNumberId, InventoryCountDetail.IdType_Enum.SerialNumber_IdType, 1D, "Full")
         Dim bySerialName As New InventoryCountDetail(count.InventoryCountId, name, 0.5D, "Spot")
-        Dim ids As Guid() = {connection.CreateInventoryCountDetail(byVariant), connection.CreateInventoryCountDetail(bySerialId), connection.CreateInventoryCountDetail(bySerialName)}
+        Dim ids As Guid() = {connection.CreateInventoryCountDetail(byVariant), connection.CreateInventoryCountDetail(bySerialId), WithCommaDecimals(Function() connection.CreateInventoryCountDetail(bySerialName))}
         Assert.Equal(3, ids.Distinct().Count())
 
         Dim details As List(Of InventoryCountDetail) = connection.GetInventoryCountDetails(count.InventoryCountId)
@@ -116,6 +116,7 @@ Public Class InventoryTests
         Assert.True(details(0).CountTimestamp > DateTime.Now.AddMinutes(-5))
 
         Assert.Equal("Maple door, White", connection.GetInventoryCountDetail(ids(0)).PurchaseProductVariantName)
+        Assert.Equal(0.5D, WithCommaDecimals(Function() connection.GetInventoryCountDetail(ids(2))).Quantity)
         Assert.Equal({ids(1), ids(2)}, connection.GetInventoryCountDetails({ids(1), ids(2)}).Select(Function(d) d.Id))
         connection.DeleteInventoryCountDetails({ids(0), ids(1)})
         connection.DeleteInventoryCountDetail(ids(2))

@@ -196,7 +196,7 @@ Public Class JobActivityTests
         black.PurchaseProductVariantAllocation.Quantity = 2.5D
         Dim white As New JobActivityMaterial(install.JobActivityId, New PurchaseProductVariant(19, {New ProductAttributeValue(17), New ProductAttributeValue(18)}))
         white.PurchaseProductVariantAllocation.Quantity = 1
-        connection.UpdateJobActivityMaterial({black, white})
+        WithCommaDecimals(Sub() connection.UpdateJobActivityMaterial({black, white}))
         Dim measured As New JobActivityMaterial(measure.JobActivityId, 20)
         measured.PurchaseProductVariantAllocation.Quantity = 4
         connection.UpdateJobActivityMaterial(measured)
@@ -213,14 +213,14 @@ Public Class JobActivityTests
 
         Dim byTypeAndValue As New JobActivityMaterial(measure.JobActivityId, New PurchaseProductVariant(19, {New ProductAttributeValue("Color", "White"), New ProductAttributeValue(15, "2 cm")}))
         byTypeAndValue.PurchaseProductVariantAllocation.Quantity = 3
-        measured.PurchaseProductVariantAllocation.Quantity = 6
+        measured.PurchaseProductVariantAllocation.Quantity = 6.5D
         connection.UpdatePurchaseProductVariantAllocations({measured.PurchaseProductVariantAllocation, byTypeAndValue.PurchaseProductVariantAllocation})
-        black.PurchaseProductVariantAllocation.Quantity = 5
-        connection.UpdatePurchaseProductVariantAllocation(black.PurchaseProductVariantAllocation)
-        Assert.Equal(5D, connection.GetJobActivityMaterialForJobActivity(install.JobActivityId)(0).PurchaseProductVariantAllocation.Quantity)
-        Dim onMeasure As List(Of JobActivityMaterial) = connection.GetJobActivityMaterialForJobActivity(measure.JobActivityId)
+        black.PurchaseProductVariantAllocation.Quantity = 5.5D
+        WithCommaDecimals(Sub() connection.UpdatePurchaseProductVariantAllocation(black.PurchaseProductVariantAllocation))
+        Assert.Equal(5.5D, connection.GetJobActivityMaterialForJobActivity(install.JobActivityId)(0).PurchaseProductVariantAllocation.Quantity)
+        Dim onMeasure As List(Of JobActivityMaterial) = WithCommaDecimals(Function() connection.GetJobActivityMaterialForJobActivity(measure.JobActivityId))
         Assert.Equal({20, 21}, onMeasure.Select(Function(m) m.PurchaseProductVariantId))
-        Assert.Equal({6D, 3D}, onMeasure.Select(Function(m) m.PurchaseProductVariantAllocation.Quantity))
+        Assert.Equal({6.5D, 3D}, onMeasure.Select(Function(m) m.PurchaseProductVariantAllocation.Quantity))
 
         connection.DeleteJobActivityMaterial(black)
         connection.DeleteJobActivityMaterial({New JobActivityMaterial(measure.JobActivityId, 21)})
@@ -241,17 +241,17 @@ Public Class JobActivityTests
         material.AddSerialNumberAllocation(slabs(0).SerialNumberId, 10)
         material.AddSerialNumberAllocation(slabs(1).SerialNumberName, 4.5D)
         connection.UpdateJobActivityMaterial(material)
-        Dim read As JobActivityMaterial = Assert.Single(connection.GetJobActivityMaterialForJobActivity(activity.JobActivityId))
+        Dim read As JobActivityMaterial = Assert.Single(WithCommaDecimals(Function() connection.GetJobActivityMaterialForJobActivity(activity.JobActivityId)))
         Assert.Equal(1D, read.PurchaseProductVariantAllocation.Quantity)
         Assert.Equal({slabs(0).SerialNumberId, slabs(1).SerialNumberId}, read.SerialNumberAllocations.Select(Function(a) a.SerialNumberId))
         Assert.Equal({slabs(0).SerialNumberName, slabs(1).SerialNumberName}, read.SerialNumberAllocations.Select(Function(a) a.SerialNumberName))
         Assert.Equal({10D, 4.5D}, read.SerialNumberAllocations.Select(Function(a) a.Quantity))
         Assert.Equal("Install", read.SerialNumberAllocations(1).JobActivityTypeName)
 
-        connection.UpdateSerialNumberAllocation(New SerialNumberAllocation(activity.JobActivityId, slabs(0).SerialNumberId, 8))
+        WithCommaDecimals(Sub() connection.UpdateSerialNumberAllocation(New SerialNumberAllocation(activity.JobActivityId, slabs(0).SerialNumberId, 8.5D)))
         connection.UpdateSerialNumberAllocations({New SerialNumberAllocation(activity.JobActivityId, slabs(2).SerialNumberName, 2), New SerialNumberAllocation(activity.JobActivityId, slabs(1).SerialNumberId, 3)})
         read = Assert.Single(connection.GetJobActivityMaterialForJobActivity(activity.JobActivityId))
-        Assert.Equal({8D, 3D, 2D}, read.SerialNumberAllocations.Select(Function(a) a.Quantity))
+        Assert.Equal({8.5D, 3D, 2D}, read.SerialNumberAllocations.Select(Function(a) a.Quantity))
 
         connection.DeleteSerialNumberAllocation(New SerialNumberAllocation(activity.JobActivityId, slabs(1).SerialNumberId))
         connection.DeleteSerialNumberAllocations({New SerialNumberAllocation(activity.JobActivityId, slabs(2).SerialNumberName, 0), New SerialNumberAllocation(activity.JobActivityId, slabs(0).SerialNumberId)})

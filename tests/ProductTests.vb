@@ -101,6 +101,7 @@ Public Class ProductTests
         Dim squareFeet As UnitOfMeasure = connection.GetUnitOfMeasure(6)
         Assert.Equal({2D, 144D, 1D, 2D}, {squareFeet.MeasurementQuantity, squareFeet.Divisor, squareFeet.Multiplier, squareFeet.SeqNum})
         Assert.Equal("in", squareFeet.MeasurementLabel)
+        Assert.Equal(1550.0031D, WithCommaDecimals(Function() connection.GetUnitOfMeasure(48)).Divisor)
     End Sub
 
     <Fact>

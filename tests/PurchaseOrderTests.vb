@@ -132,7 +132,7 @@ Public Class PurchaseOrderTests
         Assert.Equal("A", found(byFields))
         Dim bySupplierField As New PurchaseOrderFilter()
         bySupplierField.AddSupplierCustomFieldFilter(43, New NumberFilter(3.5D, Nothing))
-        Assert.Equal("A", found(bySupplierField))
+        Assert.Equal("A", WithCommaDecimals(Function() found(bySupplierField)))
 
         Dim all As New PurchaseOrderFilter()
         all.AddTextFilter(PurchaseOrderFilter.POTextFilterFields_Enum.PurchaseOrderNumber, New TextFilter(tag, False))
@@ -178,7 +178,7 @@ Public Class PurchaseOrderTests
         black.IsTaxable = True
         black.Measurements.AddMeasurement(New Measurement(110))
         black.Measurements.AddMeasurement(New Measurement(60))
-        Dim blackId As Integer = connection.CreatePurchaseOrderProductLine(black)
+        Dim blackId As Integer = WithCommaDecimals(Function() connection.CreatePurchaseOrderProductLine(black))
         Dim white As New PurchaseOrderProductLine(order.PurchaseOrderId, New PurchaseProductVariant(19, {New ProductAttributeValue("Color", "White"), New ProductAttributeValue(15, "2 cm")}))
         white.OrderedQuantity = 1
         Dim whiteId As Integer = connection.CreatePurchaseOrderProductLine(white)
@@ -186,7 +186,7 @@ Public Class PurchaseOrderTests
         Dim otherId As Integer = NewMiscellaneousLine(connection, other.PurchaseOrderId, 1)
         Assert.Equal(blackId, black.PurchaseOrderLineId)
 
-        Dim lines As List(Of PurchaseOrderLine) = connection.GetPurchaseOrderLines(order.PurchaseOrderId)
+        Dim lines As List(Of PurchaseOrderLine) = WithCommaDecimals(Function() connection.GetPurchaseOrderLines(order.PurchaseOrderId))
         Assert.Equal({blackId, whiteId, miscId}, lines.Select(Function(l) l.PurchaseOrderLineId))
         Dim readBlack As PurchaseOrderProductLine = Assert.IsType(Of PurchaseOrderProductLine)(lines(0))
         Assert.Equal(20, readBlack.PurchaseProductVariant.ProductVariantId)
@@ -268,7 +268,7 @@ Public Class PurchaseOrderTests
         Dim piece As New PurchaseOrderSplitLine.SplitMeasurement(Nothing, {New Measurement(50), New Measurement(60)}, {unreceived.UnreceivedSerialNumberId}, {received.PurchaseOrderReceiptId})
         Dim rest As New PurchaseOrderSplitLine.SplitMeasurement(0.5D, {New Measurement(60), New Measurement(40)})
         Dim half As New PurchaseOrderSplitLine.SplitMeasurement(1.5D, Nothing)
-        connection.SplitPurchaseOrderLines({New PurchaseOrderSplitLine(slabId, {piece, rest}), New PurchaseOrderSplitLine(sealerId, half)})
+        WithCommaDecimals(Sub() connection.SplitPurchaseOrderLines({New PurchaseOrderSplitLine(slabId, {piece, rest}), New PurchaseOrderSplitLine(sealerId, half)}))
 
         Dim lines As Dictionary(Of Integer, PurchaseOrderMaterialLine) = connection.GetPurchaseOrderLines(order.PurchaseOrderId).ToDictionary(Function(l) l.PurchaseOrderLineId, Function(l) CType(l, PurchaseOrderMaterialLine))
         Assert.Equal({slabId, sealerId, piece.NewPurchaseOrderLineId, rest.NewPurchaseOrderLineId, half.NewPurchaseOrderLineId}, lines.Keys)

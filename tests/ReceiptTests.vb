@@ -12,10 +12,10 @@ Public Class ReceiptTests
         Dim sealerId As Integer = NewMiscellaneousLine(connection, order.PurchaseOrderId, 5)
         Dim named As New PurchaseOrderReceipt(slabId, True, 1D, New SerialNumber() With {.SerialNumberName = "Slab " & tag})
         named.DeliveryDate = New Date(2024, 5, 2)
-        Dim created As List(Of PurchaseOrderReceipt) = connection.CreatePurchaseOrderReceipts({New PurchaseOrderReceipt(sealerId, 2D), named})
+        Dim created As List(Of PurchaseOrderReceipt) = connection.CreatePurchaseOrderReceipts({New PurchaseOrderReceipt(sealerId, 2.5D), named})
         Assert.Same(named, created(1))
         Assert.NotEqual(0, named.PurchaseOrderReceiptId)
-        Assert.Equal(2D, connection.GetPurchaseOrderReceipt(created(0).PurchaseOrderReceiptId).Quantity)
+        Assert.Equal(2.5D, WithCommaDecimals(Function() connection.GetPurchaseOrderReceipt(created(0).PurchaseOrderReceiptId)).Quantity)
         Assert.Equal(PurchaseOrder.PurchaseOrderStatusType_Enum.PartiallyFilled, connection.GetPurchaseOrder(order.PurchaseOrderId).Status)
 
         Dim rest As List(Of PurchaseOrderReceipt) = connection.CreatePurchaseOrderReceiptsForPurchaseOrder(order.PurchaseOrderId)
@@ -38,19 +38,19 @@ Public Class ReceiptTests
         Assert.Equal(20, read.SerialNumber.PurchaseProductVariantId)
         Assert.Equal(SerialNumber.SerialNumberSourceType_Enum.Received, read.SerialNumber.SerialNumberSourceType)
         Assert.Equal(read.PurchaseOrderReceiptId, read.SerialNumber.SerialNumberSourceId)
-        Assert.Equal({2D, 1D, 1D, 3D}, connection.GetPurchaseOrderReceiptsOfPurchaseOrder(order.PurchaseOrderId).Select(Function(r) r.Quantity))
+        Assert.Equal({2.5D, 1D, 1D, 2.5D}, connection.GetPurchaseOrderReceiptsOfPurchaseOrder(order.PurchaseOrderId).Select(Function(r) r.Quantity))
         Assert.Equal(2, connection.GetPurchaseOrderReceiptsOfPurchaseOrderLines({slabId}).Count)
         Assert.Equal(4, connection.GetPurchaseOrderReceiptsOfPurchaseOrders({order.PurchaseOrderId}).Count)
 
-        read.Quantity = 3
+        read.Quantity = 3.5D
         read.SerialNumber.Description = "Chipped corner"
         Dim sealer As PurchaseOrderReceipt = restRead(1)
         sealer.DeliveryDate = New Date(2024, 6, 1)
-        connection.UpdatePurchaseOrderReceipts({read, sealer})
+        WithCommaDecimals(Sub() connection.UpdatePurchaseOrderReceipts({read, sealer}))
         Dim updated As PurchaseOrderReceipt = connection.GetPurchaseOrderReceipt(read.PurchaseOrderReceiptId)
-        Assert.Equal(3D, updated.Quantity)
+        Assert.Equal(3.5D, updated.Quantity)
         Assert.Equal("Chipped corner", updated.SerialNumber.Description)
-        Assert.Equal(3D, updated.SerialNumber.Quantity)
+        Assert.Equal(3.5D, updated.SerialNumber.Quantity)
         Assert.Equal(New Date(2024, 6, 1), connection.GetPurchaseOrderReceipt(sealer.PurchaseOrderReceiptId).DeliveryDate)
         Assert.Equal(PurchaseOrder.PurchaseOrderStatusType_Enum.OverFilled, connection.GetPurchaseOrder(order.PurchaseOrderId).Status)
 
@@ -88,21 +88,21 @@ Public Class ReceiptTests
         Assert.Equal(4, connection.GetUnreceivedSerialNumbersOfPurchaseOrderLines({slabId}).Count)
         Assert.Equal(2, connection.GetUnreceivedSerialNumbers({first.UnreceivedSerialNumberId, more(1).UnreceivedSerialNumberId}).Count)
 
-        read.Quantity = 3
+        read.Quantity = 3.5D
         read.SerialNumber.SerialNumberName = "Tagged"
-        connection.UpdateUnreceivedSerialNumber(read)
+        WithCommaDecimals(Sub() connection.UpdateUnreceivedSerialNumber(read))
         Dim updated As UnreceivedSerialNumber = connection.GetUnreceivedSerialNumber(pair.UnreceivedSerialNumberId)
-        Assert.Equal(3D, updated.Quantity)
+        Assert.Equal(3.5D, updated.Quantity)
         Assert.Equal("Tagged", updated.SerialNumber.SerialNumberName)
 
         Dim receipts As List(Of PurchaseOrderReceipt) = connection.CreatePurchaseOrderReceiptsForUnreceivedSerialNumbers({first.UnreceivedSerialNumberId, pair.UnreceivedSerialNumberId})
         Assert.Equal({first.SerialNumber.SerialNumberId, pair.SerialNumber.SerialNumberId}, receipts.Select(Function(r) r.SerialNumber.SerialNumberId))
         Dim receivedPair As PurchaseOrderReceipt = connection.GetPurchaseOrderReceipt(receipts(1).PurchaseOrderReceiptId)
-        Assert.Equal(3D, receivedPair.Quantity)
+        Assert.Equal(3.5D, receivedPair.Quantity)
         Assert.Equal("Tagged", receivedPair.SerialNumber.SerialNumberName)
         Assert.Equal(SerialNumber.SerialNumberSourceType_Enum.Received, receivedPair.SerialNumber.SerialNumberSourceType)
-        Assert.Equal(4D, CType(connection.GetPurchaseOrderLine(slabId), PurchaseOrderMaterialLine).ReceivedQuantity)
-        Assert.Equal(2D, connection.GetPurchaseOrderReceipt(Assert.Single(connection.CreatePurchaseOrderReceiptsForPurchaseOrderLines({slabId})).PurchaseOrderReceiptId).Quantity)
+        Assert.Equal(4.5D, CType(connection.GetPurchaseOrderLine(slabId), PurchaseOrderMaterialLine).ReceivedQuantity)
+        Assert.Equal(1.5D, connection.GetPurchaseOrderReceipt(Assert.Single(connection.CreatePurchaseOrderReceiptsForPurchaseOrderLines({slabId})).PurchaseOrderReceiptId).Quantity)
         Assert.Equal(PurchaseOrder.PurchaseOrderStatusType_Enum.Received, CType(connection.GetPurchaseOrderLine(slabId), PurchaseOrderMaterialLine).Status)
 
         connection.DeleteUnreceivedSerialNumber(more(0).UnreceivedSerialNumberId)

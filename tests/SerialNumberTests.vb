@@ -15,7 +15,7 @@ Public Class SerialNumberTests
         result.UnitCost = 12.5D
         result.CreationDate = New Date(2026, 3, 2)
         result.Measurements.AddMeasurement(New Measurement(96D))
-        result.Measurements.AddMeasurement(New Measurement(48D))
+        result.Measurements.AddMeasurement(New Measurement(48.5D))
         connection_.CreateSerialNumberImport(result)
         Return result
     End Function
@@ -34,24 +34,24 @@ Public Class SerialNumberTests
         Dim byId As SerialNumberImport = NewImport(connection, name & " a")
         Dim byValues As SerialNumberImport = NewImport(connection, name & " b", True)
         byValues.IsRemnant = True
-        byValues.Quantity = 30D
+        byValues.Quantity = 30.5D
         byValues.SerialNumber.Description = "chipped corner"
         connection.UpdateSerialNumberImport(byValues)
 
-        Dim found As List(Of SerialNumberImport) = connection.GetSerialNumberImports({byId.SerialNumberImportId, byValues.SerialNumberImportId})
+        Dim found As List(Of SerialNumberImport) = WithCommaDecimals(Function() connection.GetSerialNumberImports({byId.SerialNumberImportId, byValues.SerialNumberImportId}))
         Assert.Equal({byId.SerialNumberImportId, byValues.SerialNumberImportId}, found.Select(Function(i) i.SerialNumberImportId))
-        Assert.Equal({32D, 30D}, found.Select(Function(i) i.Quantity))
+        Assert.Equal({32D, 30.5D}, found.Select(Function(i) i.Quantity))
         Assert.Equal({False, True}, found.Select(Function(i) i.IsRemnant))
         Assert.Equal(12.5D, found(0).UnitCost)
         Assert.Equal(New Date(2026, 3, 2), found(0).CreationDate)
-        Assert.Equal({96D, 48D}, found(0).Measurements.Select(Function(m) m.Value))
+        Assert.Equal({96D, 48.5D}, found(0).Measurements.Select(Function(m) m.Value))
         Dim made As SerialNumber = found(1).SerialNumber
         Assert.Equal(byValues.SerialNumber.SerialNumberId, made.SerialNumberId)
         Assert.Equal(name & " b", made.SerialNumberName)
         Assert.Equal("chipped corner", made.Description)
         Assert.Equal(20, made.PurchaseProductVariantId)
         Assert.Equal("Granite slab", made.PurchaseProductName)
-        Assert.Equal(30D, made.Quantity)
+        Assert.Equal(30.5D, made.Quantity)
         Assert.Equal(SerialNumber.SerialNumberSourceType_Enum.Import, made.SerialNumberSourceType)
         Assert.Equal(byValues.SerialNumberImportId, made.SerialNumberSourceId)
         Assert.Equal(SerialNumber.RemnantType_Enum.Import, made.RemnantType)
@@ -60,11 +60,11 @@ Public Class SerialNumberTests
         ' An import read before another caller changed its measurements changes only what is set on it.
         Dim stale As SerialNumberImport = connection.GetSerialNumberImport(byId.SerialNumberImportId)
         Dim remeasured As SerialNumberImport = connection.GetSerialNumberImport(byId.SerialNumberImportId)
-        remeasured.Measurements(0).Value = 100D
-        connection.UpdateSerialNumberImport(remeasured)
+        remeasured.Measurements(0).Value = 100.5D
+        WithCommaDecimals(Sub() connection.UpdateSerialNumberImport(remeasured))
         stale.UnitCost = 11D
         connection.UpdateSerialNumberImport(stale)
-        Assert.Equal({100D, 48D}, connection.GetSerialNumberImport(byId.SerialNumberImportId).Measurements.Select(Function(m) m.Value))
+        Assert.Equal({100.5D, 48.5D}, connection.GetSerialNumberImport(byId.SerialNumberImportId).Measurements.Select(Function(m) m.Value))
 
         connection.DeleteSerialNumberImports({byId.SerialNumberImportId, byValues.SerialNumberImportId})
         Assert.Null(connection.GetSerialNumberImport(byId.SerialNumberImportId))
@@ -84,12 +84,12 @@ Public Class SerialNumberTests
         moved.CustomFieldValues.SetFieldValue(42, "Lot 9")
         connection.UpdateSerialNumber(moved)
 
-        Dim byId As List(Of SerialNumber) = connection.GetSerialNumbers({ids(0), ids(1)})
+        Dim byId As List(Of SerialNumber) = WithCommaDecimals(Function() connection.GetSerialNumbers({ids(0), ids(1)}))
         Assert.Equal({name & " a", name & " b"}, byId.Select(Function(s) s.SerialNumberName))
         Assert.Equal({Nothing, bay.InventoryLocationName}, byId.Select(Function(s) s.InventoryLocationName))
         Assert.Equal("B7", byId(1).BatchNumber)
         Assert.Equal("Lot 9", byId(1).CustomFieldValues.GetFieldValue("Lot"))
-        Assert.Equal({96D, 48D}, byId(0).Measurements.Select(Function(m) m.Value))
+        Assert.Equal({96D, 48.5D}, byId(0).Measurements.Select(Function(m) m.Value))
         Assert.Equal({6, 32}, {byId(0).UnitOfMeasureId, CInt(byId(0).Quantity)})
 
         Dim named As New SerialNumberFilter()
@@ -146,17 +146,17 @@ Public Class SerialNumberTests
             Dim remnant As New SerialNumberRemnant(parent, True)
             remnant.Quantity = 8D + remnants.Count
             remnant.UnitCost = 10D
-            remnant.Measurements.AddMeasurement(New Measurement(48D))
+            remnant.Measurements.AddMeasurement(New Measurement(48.5D))
             remnant.SerialNumber.SerialNumberName = name & " r" & remnants.Count
             connection.CreateSerialNumberRemnant(remnant)
             remnants.Add(remnant)
         Next
         Dim ids As Integer() = remnants.Select(Function(r) r.SerialNumberRemnantId).ToArray()
 
-        Dim found As List(Of SerialNumberRemnant) = connection.GetSerialNumberRemnants({ids(0), ids(1)})
+        Dim found As List(Of SerialNumberRemnant) = WithCommaDecimals(Function() connection.GetSerialNumberRemnants({ids(0), ids(1)}))
         Assert.Equal({8D, 9D}, found.Select(Function(r) r.Quantity))
         Assert.Equal({parents(0), parents(0)}, found.Select(Function(r) r.ParentSerialNumberId))
-        Assert.Equal({48D}, found(0).Measurements.Select(Function(m) m.Value))
+        Assert.Equal({48.5D}, found(0).Measurements.Select(Function(m) m.Value))
         Dim made As SerialNumber = found(1).SerialNumber
         Assert.Equal({remnants(1).SerialNumber.SerialNumberId, 20, ids(1)}, {made.SerialNumberId, made.PurchaseProductVariantId, made.SerialNumberSourceId})
         Assert.Equal(name & " r1", made.SerialNumberName)
@@ -172,11 +172,11 @@ Public Class SerialNumberTests
         connection.UpdateSerialNumberRemnant(stale)
         Assert.Equal({50D}, connection.GetSerialNumberRemnant(ids(0)).Measurements.Select(Function(m) m.Value))
 
-        remnants(1).Quantity = 5D
+        remnants(1).Quantity = 5.5D
         remnants(1).SerialNumber.BatchNumber = "R"
-        connection.UpdateSerialNumberRemnant(remnants(1))
+        WithCommaDecimals(Sub() connection.UpdateSerialNumberRemnant(remnants(1)))
         Dim updated As SerialNumberRemnant = connection.GetSerialNumberRemnant(ids(1))
-        Assert.Equal({5D, 5D}, {updated.Quantity, updated.SerialNumber.Quantity})
+        Assert.Equal({5.5D, 5.5D}, {updated.Quantity, updated.SerialNumber.Quantity})
         Assert.Equal("R", updated.SerialNumber.BatchNumber)
 
         connection.DeleteSerialNumberRemnant(ids(2))
@@ -202,7 +202,7 @@ Public Class SerialNumberTests
         Dim name As String = "Adjusted " & Guid.NewGuid().ToString("N")
         Dim slab As Integer = NewImport(connection, name).SerialNumber.SerialNumberId
         Dim adjustments As New List(Of SerialNumberInventoryAdjustment)
-        For Each quantity As Decimal In {-2D, 1D, 3D}
+        For Each quantity As Decimal In {-2.5D, 1D, 3D}
             Dim adjustment As New SerialNumberInventoryAdjustment(slab, True)
             adjustment.Quantity = quantity
             adjustment.AdjustmentDate = New Date(2026, 4, 1)
@@ -212,17 +212,17 @@ Public Class SerialNumberTests
         adjustments(1).SerialNumber.Description = "recounted"
         Dim ids As Integer() = adjustments.Select(Function(a) connection.CreateSerialNumberInventoryAdjustment(a)).ToArray()
 
-        Dim found As List(Of SerialNumberInventoryAdjustment) = connection.GetSerialNumberInventoryAdjustments({ids(0), ids(1)})
-        Assert.Equal({-2D, 1D}, found.Select(Function(a) a.Quantity))
+        Dim found As List(Of SerialNumberInventoryAdjustment) = WithCommaDecimals(Function() connection.GetSerialNumberInventoryAdjustments({ids(0), ids(1)}))
+        Assert.Equal({-2.5D, 1D}, found.Select(Function(a) a.Quantity))
         Assert.Equal({"broken", ""}, found.Select(Function(a) a.Description))
         Assert.Equal({New Date(2026, 4, 1)}, found.Select(Function(a) a.AdjustmentDate).Distinct())
         Assert.Equal({slab, slab}, found.Select(Function(a) a.SerialNumber.SerialNumberId))
         Assert.Equal({name, "recounted"}, {found(0).SerialNumber.SerialNumberName, found(0).SerialNumber.Description})
 
-        adjustments(0).Quantity = -3D
-        connection.UpdateSerialNumberInventoryAdjustment(adjustments(0))
+        adjustments(0).Quantity = -3.5D
+        WithCommaDecimals(Sub() connection.UpdateSerialNumberInventoryAdjustment(adjustments(0)))
         Dim updated As SerialNumberInventoryAdjustment = connection.GetSerialNumberInventoryAdjustment(ids(0))
-        Assert.Equal({-3D}, {updated.Quantity})
+        Assert.Equal({-3.5D}, {updated.Quantity})
         Assert.Equal(slab, updated.SerialNumber.SerialNumberId)
 
         connection.DeleteSerialNumberInventoryAdjustment(ids(2))
@@ -238,14 +238,14 @@ Public Class SerialNumberTests
             New PurchaseProductVariantInventoryAdjustment(New PurchaseProductVariant(19, {New ProductAttributeValue("Color", "White"), New ProductAttributeValue(15, "2 cm")})),
             New PurchaseProductVariantInventoryAdjustment(New PurchaseProductVariant(20))}
         For Each adjustment As PurchaseProductVariantInventoryAdjustment In adjustments
-            adjustment.Quantity = 5D - adjustments.IndexOf(adjustment)
+            adjustment.Quantity = 5.5D - adjustments.IndexOf(adjustment)
         Next
         adjustments(0).Description = "found in the back"
         adjustments(0).AdjustmentDate = New Date(2026, 4, 2)
         Dim ids As Integer() = adjustments.Select(Function(a) connection.CreatePurchaseProductVariantInventoryAdjustment(a)).ToArray()
 
-        Dim found As List(Of PurchaseProductVariantInventoryAdjustment) = connection.GetPurchaseProductVariantInventoryAdjustments({ids(0), ids(1)})
-        Assert.Equal({5D, 4D}, found.Select(Function(a) a.Quantity))
+        Dim found As List(Of PurchaseProductVariantInventoryAdjustment) = WithCommaDecimals(Function() connection.GetPurchaseProductVariantInventoryAdjustments({ids(0), ids(1)}))
+        Assert.Equal({5.5D, 4.5D}, found.Select(Function(a) a.Quantity))
         Assert.Equal({"found in the back", ""}, found.Select(Function(a) a.Description))
         Assert.Equal({New Date(2026, 4, 2), Date.Today}, found.Select(Function(a) a.AdjustmentDate))
         Assert.Equal({304, 21}, found.Select(Function(a) a.PurchaseProductVariant.ProductVariantId))
@@ -253,11 +253,11 @@ Public Class SerialNumberTests
         Assert.Equal({"White", "2 cm"}, found(1).PurchaseProductVariant.ProductAttributeValues.Select(Function(v) v.Value))
         Assert.Equal("Thickness", found(1).PurchaseProductVariant.ProductAttributeValues(1).ProductAttributeTypeName)
 
-        adjustments(1).Quantity = -1D
+        adjustments(1).Quantity = -1.5D
         adjustments(1).Description = "dropped"
-        connection.UpdatePurchaseProductVariantInventoryAdjustment(adjustments(1))
+        WithCommaDecimals(Sub() connection.UpdatePurchaseProductVariantInventoryAdjustment(adjustments(1)))
         Dim updated As PurchaseProductVariantInventoryAdjustment = connection.GetPurchaseProductVariantInventoryAdjustment(ids(1))
-        Assert.Equal({-1D}, {updated.Quantity})
+        Assert.Equal({-1.5D}, {updated.Quantity})
         Assert.Equal({"dropped"}, {updated.Description})
         Assert.Equal(21, updated.PurchaseProductVariant.ProductVariantId)
 
