@@ -197,12 +197,13 @@ Partial Public Class Connection
                 'get the contact's address
                 Dim address As Address = contact.Address
                 ' A contact without an address still gets an Address object, so the call below
-                ' never receives Nothing for the address.
+                ' never receives Nothing for the address. The element is forced, so a contact
+                ' whose address is unchanged is still created.
                 If address Is Nothing Then
                     address = New Address
                 End If
 
-                Dim accountContactElement As XmlElement = Me.AppendAddressNodeIfNecessary(accountContactsElement, address, "accountContact", False)
+                Dim accountContactElement As XmlElement = Me.AppendAddressNodeIfNecessary(accountContactsElement, address, "accountContact", True)
                 'set a request id so that that we can look up the contact's id after the account create has occured
                 accountContactElement.SetAttribute("requestId", "" & requestId)
                 requestId += 1

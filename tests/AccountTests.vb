@@ -21,7 +21,7 @@ Public Class AccountTests
         first(1) = New JobTemplate(3, "")
         first.CustomFieldValues.SetFieldValue(35, "North")
         first.CustomFieldValues.SetFieldValueId(36, 44)
-        Dim contacts As New List(Of AccountContact) From {New AccountContact(), New AccountContact()}
+        Dim contacts As New List(Of AccountContact) From {New AccountContact(), New AccountContact(), New AccountContact()}
         contacts(0).Address.ContactName = "Ann"
         contacts(1).Address.ContactName = "Bob"
         connection.CreateAccount(first, contacts)
@@ -31,7 +31,7 @@ Public Class AccountTests
         connection.CreateAccount(second)
 
         Assert.All(contacts, Sub(c) Assert.Equal(first.AccountId, c.AccountId))
-        Assert.Equal(New String() {"Ann", "Bob"}, connection.GetAccountContacts(first.AccountId).OrderBy(Function(c) c.ContactId).Select(Function(c) c.Address.ContactName).ToArray())
+        Assert.Equal(New String() {"Ann", "Bob", ""}, connection.GetAccountContacts(first.AccountId).OrderBy(Function(c) c.ContactId).Select(Function(c) c.Address.ContactName).ToArray())
         Assert.Equal("Bob", connection.GetAccountContact(contacts(1).ContactId).Address.ContactName)
 
         Dim read As List(Of Account) = connection.GetAccounts(New Integer() {first.AccountId, second.AccountId})
