@@ -137,7 +137,7 @@ Partial Public Class Connection
             ' stays empty.
             If includeTheFields_ Then
 
-                For Each jobFormFieldElem In jobForms_Element.SelectNodes("formFields/jobField")
+                For Each jobFormFieldElem In jobForms_Element.SelectNodes("formFields/formField")
                     jobFormFieldId = CInt(jobFormFieldElem.GetAttribute("id"))
                     formFieldName = GetTextOfChildIfThere(jobFormFieldElem, "name")
                     formFieldValue = GetChildElementIfThere(jobFormFieldElem, "value")

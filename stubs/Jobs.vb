@@ -178,7 +178,7 @@ Partial Public Class StandIn
         Dim fields As XmlElement = AppendElement(copy_, "formFields")
         Dim template As XmlElement = Find("formTemplate", TextOf(copy_, "formTemplate/@id"))
         For Each templateField As XmlElement In Children(Child(template, "formTemplateFields"), "formTemplateField")
-            Dim field As XmlElement = AppendElement(fields, "jobField")
+            Dim field As XmlElement = AppendElement(fields, "formField")
             field.SetAttribute("id", templateField.GetAttribute("id"))
             field.SetAttribute("dataType", templateField.GetAttribute("dataType"))
             AppendText(field, "name", TextOf(templateField, "name"))
@@ -206,7 +206,7 @@ Partial Public Class StandIn
         For Each form As XmlElement In Items("jobForm").FindAll(Function(f) Matches("jobForm", f, filter))
             Dim copy As XmlElement = CType(parent.AppendChild(Render("jobForm", form, reply_.OwnerDocument)), XmlElement)
             If Child(filter, "excludeEmptyFields") Is Nothing Then Continue For
-            For Each empty As XmlElement In copy.SelectNodes("formFields/jobField[not(value) or value='']").Cast(Of XmlElement)().ToList()
+            For Each empty As XmlElement In copy.SelectNodes("formFields/formField[not(value) or value='']").Cast(Of XmlElement)().ToList()
                 empty.ParentNode.RemoveChild(empty)
             Next
         Next
