@@ -55,10 +55,9 @@ Public Class JobPhaseContainer
             If m_mapById Is Nothing Then
                 m_mapById = New Dictionary(Of Integer, JobPhase)
                 For Each jobPhase As JobPhase In m_list
-                    ' Phases made with New(jobId, name) all have JobPhaseId 0, so two new phases
-                    ' in one container make Dictionary.Add throw ArgumentException, both here and
-                    ' in Add.
-                    m_mapById.Add(jobPhase.JobPhaseId, jobPhase)
+                    ' Phases made with New(jobId, name) all have JobPhaseId 0, so a repeated id
+                    ' takes the later phase instead of throwing, both here and in Add.
+                    m_mapById(jobPhase.JobPhaseId) = jobPhase
                 Next
             End If
             Return m_mapById
@@ -146,9 +145,7 @@ Public Class JobPhaseContainer
         ' Adding an explicit phase cancels All.
         All = False
         If m_mapById IsNot Nothing Then
-            ' A duplicate id throws here after Modified and All have already changed, but before
-            ' the list changes.
-            m_mapById.Add(jobPhase_.JobPhaseId, jobPhase_)
+            m_mapById(jobPhase_.JobPhaseId) = jobPhase_
         End If
         m_list.Add(jobPhase_)
         Modified = True

@@ -57,6 +57,10 @@ Public Class JobActivityTests
         Assert.Equal("Done", updated.Notes)
         Assert.Equal(bob.AssigneeId, Assert.Single(updated.Assignees).AssigneeId)
         Assert.Equal(New Date(2024, 5, 6), updated.StartDate.Value)
+        ' Phases still to be created, id 0 each, beside a read one leave lookups by id working.
+        updated.JobPhases.Add(New JobPhase(jobId, "Template"))
+        updated.JobPhases.Add(New JobPhase(jobId, "Fabricate"))
+        Assert.Equal("Install", updated.JobPhases.Item(phase.JobPhaseId).JobPhaseName)
 
         connection.DeleteJobActivity(activityId)
         Assert.Null(connection.GetJobActivity(activityId, False, False))
