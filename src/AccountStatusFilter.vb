@@ -87,7 +87,7 @@ Public Class AccountStatusFilter
 
 
   Public Overrides Function Clone() As Object
-    Return New AccountStatusFilter(Invert, Values)
+    Return New AccountStatusFilter(Invert, CType(Values.Clone, AccountStatusFilterValues))
   End Function
 
 #Region " Properties "

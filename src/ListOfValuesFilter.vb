@@ -30,10 +30,10 @@ Public Class ListOfValuesFilter
   End Property
 
   ''' <summary>
-  ''' Builds a new filter from the current Invert and Values.
+  ''' Builds a new filter from the current Invert and a copy of Values.
   ''' </summary>
   Public Function Clone() As Object Implements IFilter.Clone
-    Return New ListOfValuesFilter(Invert, Values)
+    Return New ListOfValuesFilter(Invert, CType(Values.Clone, ListOfValuesFilterValues))
   End Function
 
   ''' <summary>

@@ -93,7 +93,7 @@ Public Class PurchaseOrderStatusFilter
 
 
   Public Overrides Function Clone() As Object
-    Return New PurchaseOrderStatusFilter(Invert, Values)
+    Return New PurchaseOrderStatusFilter(Invert, CType(Values.Clone, PurchaseOrderStatusFilterValues))
   End Function
 
 #Region " Properties "
