@@ -47,6 +47,7 @@ Public Class PurchaseProduct
         End Get
     End Property
     Friend Sub SetPrintBarcode(ByVal value_ As Boolean)
+        UpdateFlags.AddUpdateFlag(PurchaseProductConditionalFieldUpdateFlags_Enum.cfufPrintBarcode)
         m_printBarcode = value_
     End Sub
     Public ReadOnly Property IsSerializable() As Boolean
@@ -76,6 +77,7 @@ Public Class PurchaseProduct
         End Get
     End Property
     Friend Sub SetIsInventoried(ByVal isInventoried_ As Boolean)
+        UpdateFlags.AddUpdateFlag(PurchaseProductConditionalFieldUpdateFlags_Enum.cfufIsInventoried)
         m_isInventoried = isInventoried_
     End Sub
 End Class

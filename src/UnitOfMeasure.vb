@@ -61,6 +61,7 @@ Public Class UnitOfMeasure
         End Get
     End Property
     Friend Sub SetMeasurementQuantity(ByVal value_ As Integer)
+        Me.UpdateFlags.AddUpdateFlag(UnitOfMeasureConditionalFieldUpdateFlags_Enum.cfufMeasurementQuantity)
         m_measurementQuantity = value_
     End Sub
 
@@ -93,6 +94,7 @@ Public Class UnitOfMeasure
         End Get
     End Property
     Friend Sub SetSeqNum(ByVal seqNum_ As Integer)
+        Me.UpdateFlags.AddUpdateFlag(UnitOfMeasureConditionalFieldUpdateFlags_Enum.cfufSeqNum)
         m_seqNum = seqNum_
     End Sub
 
