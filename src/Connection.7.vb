@@ -501,6 +501,11 @@ Partial Public Class Connection
                         writeStream_.Write(byteArray_, 0, byteArray_.Length)
                     End If
             End Select
+        Catch
+            ' A failed download leaves no temp file behind.
+            writeStream_.Close()
+            tempFileInfo_.Delete()
+            Throw
         Finally
             If Not writeStream_ Is Nothing Then
                 writeStream_.Close()
@@ -583,20 +588,20 @@ Partial Public Class Connection
             Loop Until finalChunk_ Or progress_.Halted
         Catch ex_ As Exception
             ' With a monitor, a failure reports the bytes reached and the last reported size,
-            ' which is still -1 if no response arrived. The partial temp file is then removed.
-            ' Errors during that cleanup are swallowed, so the original exception is the one
-            ' rethrown.
+            ' which is still -1 if no response arrived. The partial temp file is then removed,
+            ' with a monitor or without. Errors during that cleanup are swallowed, so the
+            ' original exception is the one rethrown.
             If Not feedback_ Is Nothing Then
                 feedback_.UpdateStatus(New FileTransferProgressEvent(firstByteOffset_, fileSize_, ex_))
-                Try
-                    writeStream_.Close()
-                    ' Setting writeStream_ to Nothing keeps the Finally block from closing the
-                    ' stream a second time.
-                    writeStream_ = Nothing
-                    tempFileInfo_.Delete()
-                Catch ex2_ As Exception
-                End Try
             End If
+            Try
+                writeStream_.Close()
+                ' Setting writeStream_ to Nothing keeps the Finally block from closing the
+                ' stream a second time.
+                writeStream_ = Nothing
+                tempFileInfo_.Delete()
+            Catch ex2_ As Exception
+            End Try
             Throw ex_
         Finally
             If Not writeStream_ Is Nothing Then

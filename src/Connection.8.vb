@@ -20,6 +20,7 @@ Partial Public Class Connection
         Dim fileSize As Integer = 0
         Dim bytesLeft As Integer = 0
         Dim fileBuf() As Byte
+        Dim fs As FileStream = Nothing
         Try
             ' The command name, the response path and the id attribute all derive from
             ' fileTypePrefix_. For example, "job" gives "jobFileUpload", "jobFileUpload/options"
@@ -80,7 +81,7 @@ Partial Public Class Connection
             ' The file length must fit in an Integer, at most 2147483647 bytes. A larger file
             ' makes CInt throw OverflowException, which lands in the outer Catch.
             bytesLeft = CInt(fileInfo_.Length)
-            Dim fs As New FileStream(fileInfo_.FullName, _
+            fs = New FileStream(fileInfo_.FullName, _
                                      FileMode.Open, _
                                      FileAccess.Read, _
                                      FileShare.Read, _
@@ -166,6 +167,7 @@ Partial Public Class Connection
             End If
 
         Catch ex As Exception
+            If fs IsNot Nothing Then fs.Close()
             ' feedback_ may be Nothing in this block. The resulting exception is swallowed by the
             ' inner Catch, like any other raised while reporting.
             Try
@@ -259,7 +261,7 @@ Partial Public Class Connection
             AppendElement(fieldTypeElem, "formTemplateFieldValue").SetAttribute("id", fieldValueId.ToString)
         Next
 
-        If cmd.SelectSingleNode("*") IsNot Nothing Then
+        If fieldTypeElem.SelectSingleNode("*") IsNot Nothing Then
             ' If we actually have something to update
             Dim ret As XmlDocument = ExecuteAndIfNecessaryTraceCommand("Form Template List of Values field reorder", cmd.OwnerDocument)
         End If
