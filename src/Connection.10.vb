@@ -442,8 +442,8 @@ Partial Public Class Connection
         Dim invAdjId As Integer = CInt(inventoryAdjustmentElement_.GetAttribute("id"))
         Dim description As String = GetTextOfChildIfThere(inventoryAdjustmentElement_, "description", "")
         Dim quantity As Decimal = Decimal.Parse(GetTextOfChildIfThere(inventoryAdjustmentElement_, "quantity", ""), CultureInfo.InvariantCulture)
-        ' adjustmentDate and quantity must be present. Decimal.Parse of an empty string and .Value of
-        ' an empty date both throw.
+        ' adjustmentDate and quantity must be present. Decimal.Parse of an empty string and .Value
+        ' of an empty date both throw.
         Dim adjustmentDate As DateTime = ParseDate(GetTextOfChildIfThere(inventoryAdjustmentElement_, "adjustmentDate", "")).Value
 
         Dim snElement As XmlElement = GetChildElementIfThere(inventoryAdjustmentElement_, "serialNumber")
