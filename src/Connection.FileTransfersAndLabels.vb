@@ -421,7 +421,7 @@ Partial Public Class Connection
     ''' <returns></returns>
     ''' <remarks></remarks>
     Public Function DownloadLabelsForPurchaseOrder(ByVal labelTemplateId_ As Integer, ByVal targetPath_ As System.IO.FileInfo, ByVal purchaseOrderId_ As Integer, Optional ByVal overwriteExistingFile_ As Boolean = False, Optional ByVal suppressExceptions_ As Boolean = False) As Boolean
-        Return DownloadLabelFile(labelTemplateId_, Nothing, CType(purchaseOrderId_, Integer?), Nothing, targetPath_, overwriteExistingFile_, suppressExceptions_)
+        Return DownloadLabelFile(labelTemplateId_, Nothing, purchaseOrderId_, Nothing, targetPath_, overwriteExistingFile_, suppressExceptions_)
     End Function
 
     ''' <summary>
@@ -434,7 +434,7 @@ Partial Public Class Connection
     ''' <returns></returns>
     ''' <remarks></remarks>
     Public Function DownloadLabelsForPurchaseOrderReceipt(ByVal labelTemplateId_ As Integer, ByVal targetPath_ As System.IO.FileInfo, ByVal purchaseOrderReceiptId_ As Integer, Optional ByVal overwriteExistingFile_ As Boolean = False, Optional ByVal suppressExceptions_ As Boolean = False) As Boolean
-        Return DownloadLabelFile(labelTemplateId_, Nothing, Nothing, CType(purchaseOrderReceiptId_, Integer?), targetPath_, overwriteExistingFile_, suppressExceptions_)
+        Return DownloadLabelFile(labelTemplateId_, Nothing, Nothing, purchaseOrderReceiptId_, targetPath_, overwriteExistingFile_, suppressExceptions_)
     End Function
 
     ''' <summary>

@@ -256,12 +256,12 @@ Partial Public Class Connection
             End If
 
             If Not isPurchaseProductLine Then
-                ' The cast goes through Object. PurchaseOrderLineType must agree with the object's
-                ' runtime type, or this throws InvalidCastException.
-                Dim purchaseMiscellaneousLine As PurchaseOrderMiscellaneousLine = CType(CObj(purchaseOrderLine_), PurchaseOrderMiscellaneousLine)
+                ' PurchaseOrderLineType must agree with the object's runtime type, or this cast
+                ' throws InvalidCastException.
+                Dim purchaseMiscellaneousLine As PurchaseOrderMiscellaneousLine = CType(purchaseOrderLine_, PurchaseOrderMiscellaneousLine)
                 AppendTextElementIfIsValue(elLine, "miscItemDescription", purchaseMiscellaneousLine.MiscItemDescription)
             Else
-                Dim purchaseProductLine As PurchaseOrderProductLine = CType(CObj(purchaseOrderLine_), PurchaseOrderProductLine)
+                Dim purchaseProductLine As PurchaseOrderProductLine = CType(purchaseOrderLine_, PurchaseOrderProductLine)
                 ' A product line cannot be created without a variant, even one identified only by
                 ' product and attribute values.
                 If purchaseProductLine.PurchaseProductVariant Is Nothing Then
@@ -345,7 +345,7 @@ Partial Public Class Connection
             End If
 
             If isPurchaseProductLine Then
-                Dim purchaseProductLine As PurchaseOrderProductLine = CType(CObj(purchaseOrderLine_), PurchaseOrderProductLine)
+                Dim purchaseProductLine As PurchaseOrderProductLine = CType(purchaseOrderLine_, PurchaseOrderProductLine)
                 ' The full measurement list is resent whenever any measurement was modified.
                 If purchaseProductLine.ModifiedMeasurements Then
                     For Each measurement As Measurement In purchaseProductLine.Measurements
@@ -353,7 +353,7 @@ Partial Public Class Connection
                     Next
                 End If
             Else
-                Dim purchaseMiscellaneousLine As PurchaseOrderMiscellaneousLine = CType(CObj(purchaseOrderLine_), PurchaseOrderMiscellaneousLine)
+                Dim purchaseMiscellaneousLine As PurchaseOrderMiscellaneousLine = CType(purchaseOrderLine_, PurchaseOrderMiscellaneousLine)
                 If purchaseMiscellaneousLine.ModifiedMiscItemDescription Then
                     AppendTextElementIfIsValue(elLine, "miscItemDescription", purchaseMiscellaneousLine.MiscItemDescription)
                 End If
@@ -513,9 +513,9 @@ Partial Public Class Connection
                 ' and variants not found are simply absent.
                 If Not dictPvsAlreadySeen.ContainsKey(pv.ProductVariantId) Then
                     If purchaseProducts_ Then
-                        purchaseList.Add(CType(CObj(pv), PurchaseProductVariant))
+                        purchaseList.Add(CType(pv, PurchaseProductVariant))
                     Else
-                        sellList.Add(CType(CObj(pv), SellProductVariant))
+                        sellList.Add(CType(pv, SellProductVariant))
                     End If
                     dictPvsAlreadySeen.Add(pv.ProductVariantId, pv.ProductVariantId)
                 End If

@@ -212,7 +212,7 @@ Partial Public Class Connection
                     ' reply is not read for it.
                     porReceipt_ = New PurchaseOrderReceipt(purchaseOrderReceiptId_, porReceipt_.PurchaseOrderId, porReceipt_.PurchaseOrderLineId, 0, porReceipt_.DeliveryDate, New SerialNumber(serialNumberId.Value))
                 Else
-                    porReceipt_ = New PurchaseOrderReceipt(purchaseOrderReceiptId_, porReceipt_.PurchaseOrderId, porReceipt_.PurchaseOrderLineId, 0, porReceipt_.DeliveryDate, CType(Nothing, SerialNumber))
+                    porReceipt_ = New PurchaseOrderReceipt(purchaseOrderReceiptId_, porReceipt_.PurchaseOrderId, porReceipt_.PurchaseOrderLineId, 0, porReceipt_.DeliveryDate, Nothing)
                 End If
                 ' Only the last reply element per requestId is kept. The loop below copies that
                 ' receipt's id and serial number back onto the caller's request object, so with

@@ -140,8 +140,7 @@ Partial Public Class Connection
 		If string_ IsNot Nothing AndAlso string_.Length > 0 Then
 			Return Decimal.Parse(string_, CultureInfo.InvariantCulture)
 		End If
-		Dim result As Decimal? = Nothing
-		Return result
+		Return Nothing
 	End Function
 
 	Friend Shared Function ParseDate(dateOnlyString_ As String) As Date?
@@ -654,8 +653,7 @@ Partial Public Class Connection
 	End Function
 
 	Public Function GetJobForms(jobId_ As Integer, includeJobPhases_ As Boolean, Optional fieldIndicator_ As GetJobForm_FieldInclusionType_Enum = GetJobForm_FieldInclusionType_Enum.NoFields) As List(Of JobForm)
-		Dim result As List(Of JobForm) = GetJobFormsOrJobForm(jobId_, 0, True, includeJobPhases_, fieldIndicator_)
-		Return result
+		Return GetJobFormsOrJobForm(jobId_, 0, True, includeJobPhases_, fieldIndicator_)
 	End Function
 
 End Class

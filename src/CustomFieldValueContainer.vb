@@ -111,7 +111,7 @@ Public Class CustomFieldValueContainer
     End Function
 
     Public Function GetEnumerator1() As System.Collections.IEnumerator Implements System.Collections.IEnumerable.GetEnumerator
-        Return DirectCast(m_list, IEnumerable).GetEnumerator()
+        Return m_list.GetEnumerator()
     End Function
     Friend Function AddCustomFieldValue(ByVal customFieldTypeId_ As Integer, _
                                         ByVal customFieldTypeName_ As String, _

@@ -51,7 +51,7 @@ Public Class ProductAttributeValueContainer
     ''' </summary>
     Default Public ReadOnly Property Item(ByVal zeroBasedIndex_ As Integer) As ProductAttributeValue
         Get
-            Return CType(m_productAttributeValues(zeroBasedIndex_), ProductAttributeValue)
+            Return m_productAttributeValues(zeroBasedIndex_)
         End Get
     End Property
 

@@ -34,7 +34,7 @@ Public Class ReadonlyMeasurementContainer
     End Property
 
     Public Function GetEnumerator() As IEnumerator(Of Measurement) Implements IEnumerable(Of Measurement).GetEnumerator
-        Return CType(m_measurements.GetEnumerator, System.Collections.Generic.IEnumerator(Of Measurement))
+        Return m_measurements.GetEnumerator
     End Function
 
     ''' <summary>
@@ -42,7 +42,7 @@ Public Class ReadonlyMeasurementContainer
     ''' it.
     ''' </summary>
     Public Function GetEnumerator1() As System.Collections.IEnumerator
-        Return CType(m_measurements.GetEnumerator, System.Collections.IEnumerator)
+        Return m_measurements.GetEnumerator
     End Function
     Private Function GetEnumerator2() As System.Collections.IEnumerator Implements System.Collections.IEnumerable.GetEnumerator
         Return GetEnumerator1()
