@@ -321,16 +321,16 @@ Partial Public Class Connection
         ValidateConnected()
         Dim results_ As New List(Of LabelTemplate)
         ' Do nothing if no IDs specified and we're not getting all.
-        Dim idsSpecified_ As Boolean = True
+        Dim nothingToSend_ As Boolean = True
         ' labelTemplateQuery
         Dim commandDoc_ As XmlElement = CreateCommandDocument("labelTemplateQuery", "4")
         ' filter
         If Not labelTemplateIds_ Is Nothing Then
             Dim filterElement_ As XmlElement = AppendElement(commandDoc_, "filter")
             For Each labelTemplateId_ As Integer In labelTemplateIds_
-                ' idsSpecified_ starts True and is cleared by the first ID, so a True value below
+                ' nothingToSend_ starts True and is cleared by the first ID, so a True value below
                 ' means there is nothing to query.
-                idsSpecified_ = False
+                nothingToSend_ = False
                 ' ...... labelTemplate
                 With AppendElement(filterElement_, "labelTemplate")
                     ' ......... id=...
@@ -341,10 +341,10 @@ Partial Public Class Connection
         End If
         ' When labelTemplateIds_ is Nothing, no filter element is added, so this path asks for
         ' every template.
-        If idsSpecified_ And getAll_ Then
-            idsSpecified_ = False
+        If nothingToSend_ And getAll_ Then
+            nothingToSend_ = False
         End If
-        If Not idsSpecified_ Then
+        If Not nothingToSend_ Then
             ' include
             Dim includeElement_ As XmlElement = AppendElement(commandDoc_, "include")
             AppendElements(includeElement_, New String() {"all"})

@@ -141,7 +141,7 @@ Partial Public Class Connection
         Dim ret As New List(Of SerialNumberImport)
 
         Dim command As XmlElement
-        Dim gotAnId As Boolean = True
+        Dim nothingToSend As Boolean = True
 
         command = CreateCommandDocument("serialNumberImportQuery", "4")
         Dim filter As XmlElement = AppendElement(command, "filter")
@@ -150,7 +150,7 @@ Partial Public Class Connection
         If serialNumberImportIds_ IsNot Nothing Then
             Dim id As Integer
             For Each id In serialNumberImportIds_
-                gotAnId = False
+                nothingToSend = False
                 AppendElement(filter, "serialNumberImport").SetAttribute("id", id.ToString)
             Next id
         End If
@@ -160,7 +160,7 @@ Partial Public Class Connection
         ' The query is sent only after at least one id has been appended to the filter. A
         ' Nothing or empty id list returns an empty list without contacting the server, so
         ' this cannot be used to fetch every import.
-        If Not gotAnId Then
+        If Not nothingToSend Then
             ValidateConnected()
 
             Dim include As XmlElement = AppendElement(command, "include")
@@ -402,7 +402,7 @@ Partial Public Class Connection
         Dim ret As New List(Of SerialNumberInventoryAdjustment)
 
         Dim command As XmlElement
-        Dim gotAnId As Boolean = True
+        Dim nothingToSend As Boolean = True
 
         command = CreateCommandDocument("serialNumberInventoryAdjustmentQuery", "4")
         Dim filter As XmlElement = AppendElement(command, "filter")
@@ -410,7 +410,7 @@ Partial Public Class Connection
         If serialNumberInventoryAdjustmentIds_ IsNot Nothing Then
             Dim id As Integer
             For Each id In serialNumberInventoryAdjustmentIds_
-                gotAnId = False
+                nothingToSend = False
                 AppendElement(filter, "serialNumberInventoryAdjustment").SetAttribute("id", id.ToString)
             Next id
         End If
@@ -419,7 +419,7 @@ Partial Public Class Connection
 
         ' As with imports, nothing is sent unless at least one adjustment id was given, and a
         ' Nothing or empty list yields an empty result.
-        If Not gotAnId Then
+        If Not nothingToSend Then
             ValidateConnected()
 
             Dim include As XmlElement = AppendElement(command, "include")
@@ -569,7 +569,7 @@ Partial Public Class Connection
         Dim ret As New List(Of PurchaseProductVariantInventoryAdjustment)
 
         Dim command As XmlElement
-        Dim gotAnId As Boolean = True
+        Dim nothingToSend As Boolean = True
 
         command = CreateCommandDocument("purchaseProductVariantInventoryAdjustmentQuery", "4")
         Dim filter As XmlElement = AppendElement(command, "filter")
@@ -578,7 +578,7 @@ Partial Public Class Connection
         If purchaseProductVariantInventoryAdjustmentIds_ IsNot Nothing Then
             Dim id As Integer
             For Each id In purchaseProductVariantInventoryAdjustmentIds_
-                gotAnId = False
+                nothingToSend = False
                 AppendElement(filter, "purchaseProductVariantInventoryAdjustment").SetAttribute("id", id.ToString)
             Next id
         End If
@@ -588,7 +588,7 @@ Partial Public Class Connection
 
         ' Nothing is sent unless at least one id was given; a Nothing or empty list yields an
         ' empty result.
-        If Not gotAnId Then
+        If Not nothingToSend Then
             ValidateConnected()
             Dim include As XmlElement = AppendElement(command, "include")
             AppendElement(include, "all")

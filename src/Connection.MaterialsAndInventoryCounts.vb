@@ -23,11 +23,11 @@ Partial Public Class Connection
 
     Public Sub DeleteSerialNumberAllocations(ByVal serialNumberAllocations_ As IEnumerable(Of SerialNumberAllocation))
         Dim doc As XmlElement = CreateCommandDocument("serialNumberAllocationDelete", "4")
-        ' hasAny starts True and becomes False at the first allocation. The command is sent only
+        ' nothingToSend starts True and becomes False at the first allocation. The command is sent only
         ' when it is False, so an empty sequence makes no server call.
-        Dim hasAny As Boolean = True
+        Dim nothingToSend As Boolean = True
         For Each serialNumberAllocation As SerialNumberAllocation In serialNumberAllocations_
-            hasAny = False
+            nothingToSend = False
 
             Dim serialNumberAllocationElement As XmlElement = AppendElement(doc, "serialNumberAllocation")
             Dim jobActivityElement As XmlElement = AppendElement(serialNumberAllocationElement, "jobActivity")
@@ -35,7 +35,7 @@ Partial Public Class Connection
             AppendSerialNumberSpecification(serialNumberAllocationElement, serialNumberAllocation)
         Next
 
-        If Not hasAny Then
+        If Not nothingToSend Then
             ' The connection is checked only once there is something to send, so deleting an empty
             ' set needs no connection.
             ValidateConnected()
@@ -86,9 +86,9 @@ Partial Public Class Connection
         Dim doc As XmlElement = CreateCommandDocument("jobActivityMaterialUpdate", "4")
         ' Same pattern as the serial number delete: the update is sent only if at least one
         ' material was enumerated.
-        Dim hasAny As Boolean = True
+        Dim nothingToSend As Boolean = True
         For Each material As JobActivityMaterial In jobActivityMaterial_
-            hasAny = False
+            nothingToSend = False
             Dim jobActivityMaterialElement As XmlElement = AppendElement(doc, "jobActivityMaterial")
             AppendElement(jobActivityMaterialElement, "jobActivity").SetAttribute("id", material.JobActivityId.ToString)
             Dim purchaseProductVariantAllocationElement As XmlElement = AppendElement(jobActivityMaterialElement, "purchaseProductVariantAllocation")
@@ -125,7 +125,7 @@ Partial Public Class Connection
                 AppendObjectAsTextElement(serialNumberAllocationElement, "quantity", serialNumberAllocation.Quantity.ToString("###0.#####", CultureInfo.InvariantCulture), True)
             Next
         Next
-        If Not hasAny Then
+        If Not nothingToSend Then
             Dim resultsDoc As XmlDocument = ExecuteAndIfNecessaryTraceCommand("JobActivityMaterial update", doc.OwnerDocument)
         End If
     End Sub
@@ -164,22 +164,22 @@ Partial Public Class Connection
     ''' </summary>
     Private Function GetJobActivityMaterial(ByVal jobIds_ As IEnumerable(Of Integer), ByVal jobActivityIds_ As IEnumerable(Of Integer)) As List(Of JobActivityMaterial)
         Dim result As New List(Of JobActivityMaterial)
-        Dim hasAny As Boolean = True
+        Dim nothingToSend As Boolean = True
         Dim doc As XmlElement = CreateCommandDocument("jobActivityMaterialQuery", "4")
         Dim filter As XmlElement = AppendElement(doc, "filter")
         If jobIds_ IsNot Nothing Then
             For Each jobId As Integer In jobIds_
-                hasAny = False
+                nothingToSend = False
                 AppendElement(filter, "job").SetAttribute("id", jobId.ToString)
             Next
         End If
         If jobActivityIds_ IsNot Nothing Then
             For Each jobActivityId As Integer In jobActivityIds_
-                hasAny = False
+                nothingToSend = False
                 AppendElement(filter, "jobActivity").SetAttribute("id", jobActivityId.ToString)
             Next
         End If
-        If Not hasAny Then
+        If Not nothingToSend Then
             ValidateConnected()
             ' The include element is added only after the filter is known to be non-empty, so it
             ' is never built for a request that is not sent.
@@ -269,20 +269,20 @@ Partial Public Class Connection
     Private Function GetInventoryCounts(ByVal inventoryCountIds_ As IEnumerable(Of Integer), ByVal all_ As Boolean) As List(Of InventoryCount)
         Dim result As New List(Of InventoryCount)
         Dim doc As XmlElement
-        Dim hasAny As Boolean = False
+        Dim nothingToSend As Boolean = False
         doc = CreateCommandDocument("inventoryCountQuery", "4")
         If all_ Then
         Else
-            hasAny = True
+            nothingToSend = True
             If inventoryCountIds_ IsNot Nothing Then
                 Dim filter As XmlElement = AppendElement(doc, "filter")
                 For Each inventoryCountId As Integer In inventoryCountIds_
-                    hasAny = False
+                    nothingToSend = False
                     AppendElement(filter, "inventoryCount").SetAttribute("id", inventoryCountId.ToString)
                 Next
             End If
         End If
-        If Not hasAny Then
+        If Not nothingToSend Then
             ValidateConnected()
             Dim include As XmlElement = AppendElement(doc, "include")
             AppendElement(include, "all")
@@ -443,17 +443,17 @@ Partial Public Class Connection
         ' Nothing returns an empty list without building a command or checking the connection.
         If inventoryCountDetailIds_ Is Nothing Then Return result
         Dim doc As XmlElement = CreateCommandDocument("inventoryCountDetailQuery", "4")
-        Dim hasAny As Boolean = True
+        Dim nothingToSend As Boolean = True
 
         Dim filter As XmlElement = AppendElement(doc, "filter")
         For Each inventoryCountDetailId As Guid In inventoryCountDetailIds_
-            hasAny = False
+            nothingToSend = False
             ' Guids are sent in the 36-character hyphenated uppercase form, for example
             ' "0F8FAD5B-D9CB-469F-A165-70867728950E".
             AppendElement(filter, "inventoryCountDetail").SetAttribute("id", inventoryCountDetailId.ToString("D").ToUpper)
         Next
 
-        If hasAny Then Return result 'don't waste time querying the server if there is nothing filtered for
+        If nothingToSend Then Return result 'don't waste time querying the server if there is nothing filtered for
 
         ValidateConnected()
         Dim include As XmlElement = AppendElement(doc, "include")

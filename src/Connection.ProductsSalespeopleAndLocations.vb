@@ -21,24 +21,24 @@ Partial Public Class Connection
             sellProducts = New List(Of SellProduct)
             GetPurchaseOrSellProducts = sellProducts
         End If
-        Dim getAllProducts As Boolean = False
+        Dim nothingToSend As Boolean = False
         Dim productQueryElement As XmlElement = CreateCommandDocument(PurchaseOrSell & "ProductQuery", "4")
 
         ' Nothing means no filter, so every product is returned. A collection with no ids leaves
-        ' getAllProducts True, so the query is skipped, the server is never contacted and the
+        ' nothingToSend True, so the query is skipped, the server is never contacted and the
         ' empty list comes back.
         If productIds_ IsNot Nothing Then
-            getAllProducts = True
+            nothingToSend = True
             Dim filterElement As XmlElement = AppendElement(productQueryElement, "filter")
             For Each i As Integer In productIds_
                 ' Any single id clears the flag. For example, ids {5, 9} give a filter with two
                 ' product elements, id="5" and id="9".
-                getAllProducts = False
+                nothingToSend = False
                 AppendElement(filterElement, PurchaseOrSell & "Product").SetAttribute("id", i.ToString)
             Next
         End If
 
-        If Not getAllProducts Then
+        If Not nothingToSend Then
             ValidateConnected()
 
             Dim includeElement As XmlElement = AppendElement(productQueryElement, "include")
@@ -228,21 +228,21 @@ Partial Public Class Connection
 
     Private Function GetProductFamilies(ByVal productFamilyIds_ As IEnumerable(Of Integer)) As List(Of ProductFamily)
         GetProductFamilies = New List(Of ProductFamily)
-        Dim getAllProductFamilies As Boolean = False
+        Dim nothingToSend As Boolean = False
         Dim productFamilyQueryElement As XmlElement = CreateCommandDocument("productFamilyQuery", "4")
 
         ' Same rule as for products. Nothing asks for all families, and an empty collection
         ' returns an empty list without a server call.
         If productFamilyIds_ IsNot Nothing Then
-            getAllProductFamilies = True
+            nothingToSend = True
             Dim filterElement As XmlElement = AppendElement(productFamilyQueryElement, "filter")
             For Each i As Integer In productFamilyIds_
-                getAllProductFamilies = False
+                nothingToSend = False
                 AppendElement(filterElement, "productFamily").SetAttribute("id", i.ToString)
             Next
         End If
 
-        If Not getAllProductFamilies Then
+        If Not nothingToSend Then
             ValidateConnected()
 
             Dim includeElement As XmlElement = AppendElement(productFamilyQueryElement, "include")
@@ -286,15 +286,15 @@ Partial Public Class Connection
 
     Private Function GetProductLines(ByVal productLineIds_ As IEnumerable(Of Integer), ByVal productFamilyIds_ As IEnumerable(Of Integer)) As List(Of ProductLine)
         GetProductLines = New List(Of ProductLine)
-        Dim getAllProductLines As Boolean = False
+        Dim nothingToSend As Boolean = False
         Dim productLineQueryElement As XmlElement = CreateCommandDocument("productLineQuery", "4")
 
         Dim filterElement As XmlElement = Nothing
         If productLineIds_ IsNot Nothing Then
-            getAllProductLines = True
+            nothingToSend = True
             filterElement = AppendElement(productLineQueryElement, "filter")
             For Each i As Integer In productLineIds_
-                getAllProductLines = False
+                nothingToSend = False
                 AppendElement(filterElement, "productLine").SetAttribute("id", i.ToString)
             Next
         End If
@@ -303,20 +303,20 @@ Partial Public Class Connection
         ' stops the query even when line ids were given. The public overloads always pass Nothing
         ' for one of the two lists.
         If productFamilyIds_ IsNot Nothing Then
-            getAllProductLines = True
+            nothingToSend = True
             ' Line ids and family ids share one filter element rather than getting one each.
             If filterElement Is Nothing Then
                 filterElement = AppendElement(productLineQueryElement, "filter")
             End If
             For Each i As Integer In productFamilyIds_
-                getAllProductLines = False
+                nothingToSend = False
                 AppendElement(filterElement, "productFamily").SetAttribute("id", i.ToString)
             Next
         End If
 
         ' With both arguments Nothing there is no filter and all product lines are returned. With
         ' an empty collection nothing is sent and the list stays empty.
-        If Not getAllProductLines Then
+        If Not nothingToSend Then
             ValidateConnected()
             Dim includeElement As XmlElement = AppendElement(productLineQueryElement, "include")
             AppendElement(includeElement, "name")
@@ -592,21 +592,21 @@ Partial Public Class Connection
 
     Private Function GetShipToLocations(ByVal shipToLocationIds_ As IEnumerable(Of Integer)) As List(Of ShipToLocation)
         GetShipToLocations = New List(Of ShipToLocation)
-        Dim getAllShipToLocations As Boolean = False
+        Dim nothingToSend As Boolean = False
         Dim shipToLocationQueryElement As XmlElement = CreateCommandDocument("shipToLocationQuery", "4")
 
         ' Same rule as for products. Nothing asks for all ship-to locations, and an empty
         ' collection returns an empty list without a server call.
         If shipToLocationIds_ IsNot Nothing Then
-            getAllShipToLocations = True
+            nothingToSend = True
             Dim filterElement As XmlElement = AppendElement(shipToLocationQueryElement, "filter")
             For Each i As Integer In shipToLocationIds_
-                getAllShipToLocations = False
+                nothingToSend = False
                 AppendElement(filterElement, "shipToLocation").SetAttribute("id", i.ToString)
             Next
         End If
 
-        If Not getAllShipToLocations Then
+        If Not nothingToSend Then
             ValidateConnected()
 
             Dim includeElement As XmlElement = AppendElement(shipToLocationQueryElement, "include")

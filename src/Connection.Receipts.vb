@@ -15,32 +15,32 @@ Partial Public Class Connection
         Dim porOrUSNId As Integer
         Dim purchaseOrderId As Integer
         Dim purchaseOrderLineId As Integer
-        Dim getAllResults As Boolean = True
+        Dim nothingToSend As Boolean = True
 
         Dim commandDoc As Xml.XmlElement = CreateCommandDocument(firstTagname & "Query", "4")
         Dim filterElement As XmlElement = AppendElement(commandDoc, "filter")
 
         If porOrUSNIds_ IsNot Nothing Then
             For Each porOrUSNId In porOrUSNIds_
-                getAllResults = False
+                nothingToSend = False
                 AppendElement(filterElement, firstTagname).SetAttribute("id", porOrUSNId.ToString())
             Next
         End If
         If purchaseOrderIds_ IsNot Nothing Then
             For Each purchaseOrderId In purchaseOrderIds_
-                getAllResults = False
+                nothingToSend = False
                 CType(AppendElement(filterElement, "purchaseOrder"), Xml.XmlElement).SetAttribute("id", purchaseOrderId.ToString())
             Next
         End If
         If purchaseOrderLineIds_ IsNot Nothing Then
             For Each purchaseOrderLineId In purchaseOrderLineIds_
-                getAllResults = False
+                nothingToSend = False
                 CType(AppendElement(filterElement, "purchaseOrderLine"), Xml.XmlElement).SetAttribute("id", purchaseOrderLineId.ToString())
             Next
         End If
         ' If every id list is null or empty, no query is sent and an empty list is returned, not
         ' every record. The connection is checked only when a query is actually sent.
-        If Not getAllResults Then
+        If Not nothingToSend Then
             ValidateConnected()
             Dim includeElement As XmlElement = AppendElement(commandDoc, "include")
             AppendElement(includeElement, "all")
@@ -447,9 +447,9 @@ Partial Public Class Connection
 
         Dim result = New List(Of SerialNumber)
         Dim getAllFields As Boolean = True
-        ' In id mode, getAllResults stays True unless at least one id is given, so a null or empty
+        ' In id mode, nothingToSend stays True unless at least one id is given, so a null or empty
         ' id list sends no query and returns an empty list. In filter mode a query is always sent.
-        Dim getAllResults As Boolean = queryById_
+        Dim nothingToSend As Boolean = queryById_
         ' The connection is checked before any early exit, so even an empty id query fails when
         ' not connected.
         ValidateConnected()
@@ -470,7 +470,7 @@ Partial Public Class Connection
             If serialNumberIds_ IsNot Nothing Then
                 Dim serialNumberId_ As Integer
                 For Each serialNumberId_ In serialNumberIds_
-                    getAllResults = False
+                    nothingToSend = False
                     AppendElement(filterElement, "serialNumber").SetAttribute("id", serialNumberId_.ToString())
                 Next
             End If
@@ -482,7 +482,7 @@ Partial Public Class Connection
             AppendBuiltInTextFilters(Of SerialNumberFilter.SerialNumberTextFilterFields_Enum)(filterElement, serialNumberFilter_.TextFilters)
             AppendBuiltInListOfValuesFilters(Of SerialNumberFilter.SerialNumberListOfValuesFilterFields_Enum)(filterElement, serialNumberFilter_.ListOfValuesFilters)
         End If
-        If Not getAllResults Then
+        If Not nothingToSend Then
             Dim resultsDoc As XmlDocument = ExecuteAndIfNecessaryTraceCommand("Serial Number query", commandDoc.OwnerDocument)
 
             ' The total is read only when TotalRecords already holds a value, which lets the

@@ -222,20 +222,20 @@ Partial Public Class Connection
         Dim assignees_ = New List(Of Assignee)
 
         Dim command_ = CreateCommandDocument("assigneeQuery", "4")
-        Dim allFailed_ = False
+        Dim nothingToSend_ = False
         Dim responseElement_ As XmlElement
         ' Nothing means no filter, so every assignee is returned. An empty collection leaves
-        ' allFailed_ True, so no request is sent and an empty list comes back.
+        ' nothingToSend_ True, so no request is sent and an empty list comes back.
         If assigneeIds_ IsNot Nothing Then
-            allFailed_ = True
+            nothingToSend_ = True
             Dim filterElement_ = AppendElement(command_, "filter")
             For Each id_ In assigneeIds_
-                allFailed_ = False
+                nothingToSend_ = False
                 AppendElement(filterElement_, "assignee").SetAttribute("id", id_.ToString)
             Next id_
         End If
 
-        If allFailed_ = False Then
+        If nothingToSend_ = False Then
             ' Checked only when a request is actually sent, so an empty id collection returns an
             ' empty list even while disconnected.
             ValidateConnected()
@@ -285,20 +285,20 @@ Partial Public Class Connection
         Dim processes_ = New List(Of JTProcess)
 
         Dim command_ = CreateCommandDocument("processQuery", "4")
-        Dim allFailed_ = False
+        Dim nothingToSend_ = False
         Dim responseElement_ As XmlElement
         ' Same rule as assignees: Nothing returns every process and an empty collection sends no
         ' request.
         If processIds_ IsNot Nothing Then
-            allFailed_ = True
+            nothingToSend_ = True
             Dim filterElement_ = AppendElement(command_, "filter")
             For Each id_ In processIds_
-                allFailed_ = False
+                nothingToSend_ = False
                 AppendElement(filterElement_, "process").SetAttribute("id", id_.ToString)
             Next id_
         End If
 
-        If allFailed_ = False Then
+        If nothingToSend_ = False Then
             ValidateConnected()
             AppendElements(AppendElement(command_, "include"), "name", "seqNum", "pluralName", "isInactive")
             Dim response_ = ExecuteAndIfNecessaryTraceCommand("Process query", command_.OwnerDocument)
@@ -341,20 +341,20 @@ Partial Public Class Connection
         Dim unitOfMeasures_ = New List(Of UnitOfMeasure)
 
         Dim command_ = CreateCommandDocument("unitOfMeasureQuery", "4")
-        Dim allFailed_ = False
+        Dim nothingToSend_ = False
         Dim responseElement_ As XmlElement
         ' Same rule as assignees: Nothing returns every unit and an empty collection sends no
         ' request.
         If unitOfMeasureIds_ IsNot Nothing Then
-            allFailed_ = True
+            nothingToSend_ = True
             Dim filterElement_ = AppendElement(command_, "filter")
             For Each id_ In unitOfMeasureIds_
-                allFailed_ = False
+                nothingToSend_ = False
                 AppendElement(filterElement_, "unitOfMeasure").SetAttribute("id", id_.ToString)
             Next id_
         End If
 
-        If allFailed_ = False Then
+        If nothingToSend_ = False Then
             ValidateConnected()
             AppendElements(AppendElement(command_, "include"), "name", "seqNum", "multiplier", "divisor", "measurementLabel", "measurementQty")
             Dim response_ = ExecuteAndIfNecessaryTraceCommand("UnitOfMeasure query", command_.OwnerDocument)
@@ -443,43 +443,43 @@ Partial Public Class Connection
         Dim pageViews_ = New List(Of PageView)
 
         Dim command_ = CreateCommandDocument("pageViewQuery", "4")
-        Dim allFailed_ = False
+        Dim nothingToSend_ = False
         ' The filter element is written even when no criterion is set.
         Dim filterElement_ = AppendElement(command_, "filter")
         Dim responseElement_ As XmlElement
 
         If pageViewFilter_.PageViewIds IsNot Nothing Then
-            allFailed_ = True
+            nothingToSend_ = True
             For Each id_ In pageViewFilter_.PageViewIds
-                allFailed_ = False
+                nothingToSend_ = False
                 AppendElement(filterElement_, "pageView").SetAttribute("id", id_.ToString)
             Next id_
         End If
 
-        ' Each non-Nothing filter collection first sets allFailed_ to True, and any item in it
+        ' Each non-Nothing filter collection first sets nothingToSend_ to True, and any item in it
         ' clears the flag again, so the last non-Nothing collection decides whether a query runs.
         ' Ids {5} with an empty Pages collection send nothing and return an empty list, while
         ' empty ids with Pages {Jobs} run the query.
         If pageViewFilter_.PageViewTypes IsNot Nothing Then
-            allFailed_ = True
+            nothingToSend_ = True
             Dim includedPageViewTypesElement_ = AppendElement(filterElement_, "includedPageViewTypes")
             For Each pageViewType_ In pageViewFilter_.PageViewTypes
-                allFailed_ = False
+                nothingToSend_ = False
                 AppendTextElementIfIsValue(includedPageViewTypesElement_, "pageViewType", PageView.GetViewTypeName(pageViewType_))
             Next pageViewType_
         End If
 
         If pageViewFilter_.Pages IsNot Nothing Then
-            allFailed_ = True
+            nothingToSend_ = True
             Dim includedPagesElement_ = AppendElement(filterElement_, "includedPages")
             For Each page_ In pageViewFilter_.Pages
-                allFailed_ = False
+                nothingToSend_ = False
                 AppendTextElementIfIsValue(includedPagesElement_, "page", PageView.GetPageName(page_))
             Next page_
         End If
 
 
-        If allFailed_ = False Then
+        If nothingToSend_ = False Then
             ValidateConnected()
             AppendElement(AppendElement(command_, "include"), "all")
             Dim response_ = ExecuteAndIfNecessaryTraceCommand("PageView query", command_.OwnerDocument)
@@ -544,10 +544,10 @@ Partial Public Class Connection
         ValidateConnected()
 
         Dim command_ = CreateCommandDocument("purchaseProductVariantAllocationUpdate", "4")
-        Dim allFailed_ = True
+        Dim nothingToSend_ = True
 
         For Each purchaseProductVariantAllocation_ In purchaseProductVariantAllocations_
-            allFailed_ = False
+            nothingToSend_ = False
             Dim purchaseProductVariantAllocationElement_ = AppendElement(command_, "purchaseProductVariantAllocation")
             AppendElement(purchaseProductVariantAllocationElement_, "jobActivity").SetAttribute("id", purchaseProductVariantAllocation_.JobActivityId.ToString)
 
@@ -585,7 +585,7 @@ Partial Public Class Connection
             AppendObjectAsTextElement(purchaseProductVariantAllocationElement_, "quantity", purchaseProductVariantAllocation_.Quantity.ToString("###0.#####", CultureInfo.InvariantCulture), True)
         Next purchaseProductVariantAllocation_
 
-        If allFailed_ = False Then
+        If nothingToSend_ = False Then
             Dim response_ = ExecuteAndIfNecessaryTraceCommand("PurchaseProductVariantAllocation update", command_.OwnerDocument)
         End If
 
@@ -601,16 +601,16 @@ Partial Public Class Connection
         ValidateConnected()
 
         Dim command_ = CreateCommandDocument("serialNumberAllocationUpdate", "4")
-        Dim allFailed_ = True
+        Dim nothingToSend_ = True
         For Each serialNumberAllocation_ In serialNumberAllocations_
-            allFailed_ = False
+            nothingToSend_ = False
             Dim serialNumberAllocationElement_ = AppendElement(command_, "serialNumberAllocation")
             AppendElement(serialNumberAllocationElement_, "jobActivity").SetAttribute("id", serialNumberAllocation_.JobActivityId.ToString)
             AppendSerialNumberSpecification(serialNumberAllocationElement_, serialNumberAllocation_)
             ' Same quantity format as material allocations, at most five decimals.
             AppendObjectAsTextElement(serialNumberAllocationElement_, "quantity", serialNumberAllocation_.Quantity.ToString("###0.#####", CultureInfo.InvariantCulture), True)
         Next serialNumberAllocation_
-        If allFailed_ = False Then
+        If nothingToSend_ = False Then
             Dim response_ = ExecuteAndIfNecessaryTraceCommand("SerialNumberAllocation update", command_.OwnerDocument)
         End If
 

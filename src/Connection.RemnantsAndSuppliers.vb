@@ -287,26 +287,26 @@ Partial Public Class Connection
 	Private Function GetSuppliers(ByVal supplierIds_ As IEnumerable(Of Integer)) As List(Of Supplier)
 		Dim suppliers_ As New List(Of Supplier)
 		Dim command As XmlElement
-		Dim noFilters As Boolean
+		Dim nothingToSend As Boolean
 		' gettingAllSuppliers_ is never changed here, so custom field includes are requested on
 		' every supplier query, filtered or not.
 		Dim gettingAllSuppliers_ As Boolean = True
-		noFilters = False
+		nothingToSend = False
 		command = CreateCommandDocument("supplierQuery", "4")
 
-		' If supplierIds_ is Nothing, noFilters stays False, no filter element is sent and every
-		' supplier is queried. If the list is given but empty, noFilters stays True, so no request
+		' If supplierIds_ is Nothing, nothingToSend stays False, no filter element is sent and every
+		' supplier is queried. If the list is given but empty, nothingToSend stays True, so no request
 		' is made and an empty list comes back without any connection check.
 		If supplierIds_ IsNot Nothing Then
-			noFilters = True
+			nothingToSend = True
 			Dim filter As XmlElement = AppendElement(command, "filter")
 			For Each supplierId As Integer In supplierIds_
-				noFilters = False
+				nothingToSend = False
 				AppendElement(filter, "supplier").SetAttribute("id", supplierId.ToString)
 			Next
 		End If
 
-		If Not noFilters Then ' in other words, if all suppliers are wanted or there is at least one filter
+		If Not nothingToSend Then ' in other words, if all suppliers are wanted or there is at least one filter
 			ValidateConnected()
 			Dim include As XmlElement = AppendElement(command, "include")
 			AppendElements(include, New String() {"name", "taxRate", "notes", "isInactive"})
