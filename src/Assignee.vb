@@ -151,8 +151,8 @@ Public Class AssigneeContainer
       Get
          If m_mapById Is Nothing Then
             m_mapById = New Dictionary(Of Int32, Assignee)
-            For Each ij_ As Assignee In m_list
-               m_mapById.Add(ij_.AssigneeId, ij_)
+            For Each assignee_ As Assignee In m_list
+               m_mapById.Add(assignee_.AssigneeId, assignee_)
             Next
          End If
          Return m_mapById

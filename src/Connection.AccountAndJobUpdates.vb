@@ -526,9 +526,9 @@ Partial Public Class Connection
 
             For Each formFieldValue As JobFormFieldValue In formFieldValues_
                 If formFieldValue.ModifiedValue Then
-                    Dim jobFormFieldValue As XmlElement = modXMLHelperFunctions.AppendElement(formFieldsElement, "formFieldValue")
-                    jobFormFieldValue.SetAttribute("id", formFieldValue.JobFormFieldId.ToString)
-                    Dim valueElement As XmlElement = modXMLHelperFunctions.AppendObjectAsTextElement(jobFormFieldValue, "value", formFieldValue.FieldValue, True)
+                    Dim formFieldValueElement As XmlElement = modXMLHelperFunctions.AppendElement(formFieldsElement, "formFieldValue")
+                    formFieldValueElement.SetAttribute("id", formFieldValue.JobFormFieldId.ToString)
+                    Dim valueElement As XmlElement = modXMLHelperFunctions.AppendObjectAsTextElement(formFieldValueElement, "value", formFieldValue.FieldValue, True)
                     If formFieldValue.FieldValueId IsNot Nothing Then
                         valueElement.SetAttribute("id", formFieldValue.FieldValueId.ToString)
                     End If
@@ -800,13 +800,13 @@ Partial Public Class Connection
     Public Function GetAccountPriceList(ByVal accountId_ As Integer, _
                                         ByVal priceListId_ As Integer) As AccountPriceList
         'should only ever return one
-        Dim either As List(Of AccountPriceList) = Me.GetAccountPriceLists(accountId_, priceListId_)
+        Dim accountPriceLists As List(Of AccountPriceList) = Me.GetAccountPriceLists(accountId_, priceListId_)
         ' An empty result returns Nothing rather than throwing. When several match, only the first
         ' is returned.
-        If either.Count = 0 Then
+        If accountPriceLists.Count = 0 Then
             Return Nothing
         Else
-            Return either.Item(0)
+            Return accountPriceLists.Item(0)
         End If
     End Function
 

@@ -379,7 +379,7 @@ Partial Public Class Connection
     End Function
 
     Private Function CreateJobActivity(ByVal jobActivity_ As JobActivity, _
-                                       ByVal jobCreationType_ As JobActivityCreationType_Enum, _
+                                       ByVal creationType_ As JobActivityCreationType_Enum, _
                                        Optional ByVal existingSeriesId_ As Integer = 0, _
                                        Optional ByVal newSeriesLength_ As Integer = 0, _
                                        Optional ByVal newSeriesName_ As String = "") As Integer
@@ -408,7 +408,7 @@ Partial Public Class Connection
             AppendJobPhasesForCreateOrUpdate(jobActivityElem, jobActivity_.JobPhases)
         End If
         ' jactNoSeries has no case, so no jobActivitySeries element is written.
-        Select Case jobCreationType_
+        Select Case creationType_
             Case JobActivityCreationType_Enum.jactExistingSeries
                 AppendElement(AppendElement(jobActivityElem, "jobActivitySeries"), "existing").SetAttribute("id", existingSeriesId_.ToString)
 

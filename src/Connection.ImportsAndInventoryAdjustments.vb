@@ -155,7 +155,7 @@ Partial Public Class Connection
             Next id
         End If
 
-        Dim includeElement As XmlElement
+        Dim importElement As XmlElement
 
         ' The query is sent only after at least one id has been appended to the filter. A
         ' Nothing or empty id list returns an empty list without contacting the server, so
@@ -167,11 +167,11 @@ Partial Public Class Connection
             AppendElement(include, "all")
             Dim result As XmlDocument = ExecuteAndIfNecessaryTraceCommand("Serial number import query", command.OwnerDocument)
 
-            For Each includeElement In result.DocumentElement.SelectNodes("serialNumberImportQuery/serialNumberImport")
+            For Each importElement In result.DocumentElement.SelectNodes("serialNumberImportQuery/serialNumberImport")
 
-                ret.Add(GetImportFromImportElement(includeElement))
+                ret.Add(GetImportFromImportElement(importElement))
 
-            Next includeElement
+            Next importElement
         End If
 
         Return ret
@@ -415,7 +415,7 @@ Partial Public Class Connection
             Next id
         End If
 
-        Dim includeElement As XmlElement
+        Dim adjustmentElement As XmlElement
 
         ' As with imports, nothing is sent unless at least one adjustment id was given, and a
         ' Nothing or empty list yields an empty result.
@@ -426,11 +426,11 @@ Partial Public Class Connection
             AppendElement(include, "all")
             Dim result As XmlDocument = ExecuteAndIfNecessaryTraceCommand("Serial number inventory adjustment query", command.OwnerDocument)
 
-            For Each includeElement In result.DocumentElement.SelectNodes("serialNumberInventoryAdjustmentQuery/serialNumberInventoryAdjustment")
+            For Each adjustmentElement In result.DocumentElement.SelectNodes("serialNumberInventoryAdjustmentQuery/serialNumberInventoryAdjustment")
 
-                ret.Add(GetSerialNumberInventoryAdjustmentFromInventoryAdjustmentElement(includeElement))
+                ret.Add(GetSerialNumberInventoryAdjustmentFromInventoryAdjustmentElement(adjustmentElement))
 
-            Next includeElement
+            Next adjustmentElement
         End If
 
         Return ret
@@ -483,9 +483,9 @@ Partial Public Class Connection
 
         ValidateConnected()
 
-        Dim strCreate As String = IIFG(create_, "Create", "Update")
+        Dim strCreateOrUpdate As String = IIFG(create_, "Create", "Update")
 
-        Dim cmd As XmlElement = CreateCommandDocument("serialNumberInventoryAdjustment" & strCreate, "4")
+        Dim cmd As XmlElement = CreateCommandDocument("serialNumberInventoryAdjustment" & strCreateOrUpdate, "4")
 
         Dim sniai As XmlElement = AppendElement(cmd, "serialNumberInventoryAdjustment")
         Dim snElement As XmlElement = AddUpdateSerialNumberElementsIfNecessary(sniai, serialNumberInventoryAdjustment_.SerialNumber)
@@ -520,9 +520,9 @@ Partial Public Class Connection
             AppendTextElementIfIsValue(sniai, "quantity", serialNumberInventoryAdjustment_.Quantity.ToString(CultureInfo.InvariantCulture))
         End If
 
-        Dim result As XmlDocument = ExecuteAndIfNecessaryTraceCommand("Serial number inventory adjustment " & strCreate, cmd.OwnerDocument)
+        Dim result As XmlDocument = ExecuteAndIfNecessaryTraceCommand("Serial number inventory adjustment " & strCreateOrUpdate, cmd.OwnerDocument)
 
-        Dim resElement As XmlElement = DirectCast(result.DocumentElement.SelectSingleNode("serialNumberInventoryAdjustment" & strCreate & "/*"), XmlElement)
+        Dim resElement As XmlElement = DirectCast(result.DocumentElement.SelectSingleNode("serialNumberInventoryAdjustment" & strCreateOrUpdate & "/*"), XmlElement)
 
         ' Only a create takes an id from the response. An update keeps the id it already had.
         If create_ Then serialNumberInventoryAdjustment_.SetSerialNumberInventoryAdjustmentId(CInt(resElement.GetAttribute("id")))
@@ -584,7 +584,7 @@ Partial Public Class Connection
         End If
 
 
-        Dim includeElement As XmlElement
+        Dim adjustmentElement As XmlElement
 
         ' Nothing is sent unless at least one id was given; a Nothing or empty list yields an
         ' empty result.
@@ -594,11 +594,11 @@ Partial Public Class Connection
             AppendElement(include, "all")
             Dim result As XmlDocument = ExecuteAndIfNecessaryTraceCommand("Purchase product variant inventory adjustment query", command.OwnerDocument)
 
-            For Each includeElement In result.DocumentElement.SelectNodes("purchaseProductVariantInventoryAdjustmentQuery/purchaseProductVariantInventoryAdjustment")
+            For Each adjustmentElement In result.DocumentElement.SelectNodes("purchaseProductVariantInventoryAdjustmentQuery/purchaseProductVariantInventoryAdjustment")
 
-                ret.Add(GetPurchaseProductVariantInventoryAdjustmentFromInventoryAdjustmentElement(includeElement))
+                ret.Add(GetPurchaseProductVariantInventoryAdjustmentFromInventoryAdjustmentElement(adjustmentElement))
 
-            Next includeElement
+            Next adjustmentElement
         End If
 
         Return ret

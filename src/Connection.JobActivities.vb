@@ -91,19 +91,19 @@ Partial Public Class Connection
 
         xmlDocument = ExecuteAndIfNecessaryTraceCommand("Job Form query", queryElem.OwnerDocument)
 
-        Dim jobForms_Element As XmlElement
+        Dim jobFormElement As XmlElement
 
-        Dim clientKey As String
+        Dim jobFormXPath As String
 
         ' Forms queried by job come nested under job/jobForms. A form queried by its own id sits
         ' directly under the query element. The path must match the filter chosen above.
         If useJobId_ Then
-            clientKey = "jobFormQuery/job/jobForms/jobForm"
+            jobFormXPath = "jobFormQuery/job/jobForms/jobForm"
         Else 'useJobId_ 
-            clientKey = "jobFormQuery/jobForm"
+            jobFormXPath = "jobFormQuery/jobForm"
         End If 'useJobId_ 
 
-        For Each jobForms_Element In xmlDocument.DocumentElement.SelectNodes(clientKey)
+        For Each jobFormElement In xmlDocument.DocumentElement.SelectNodes(jobFormXPath)
 
 
             Dim formTemplateId_ As Integer
@@ -113,9 +113,9 @@ Partial Public Class Connection
             Dim jobFormFieldElem As XmlElement
             Dim jobFormFieldId As Integer
             Dim formFieldName As String
-            Dim formFieldValue As XmlElement
+            Dim formFieldValueElement As XmlElement
             Dim valueText As String = ""
-            Dim v_fieldId As Nullable(Of Integer)
+            Dim fieldValueId As Nullable(Of Integer)
             Dim dataType As String
             Dim jobFormFieldValue As JobFormFieldValue
             Dim formTemplateName_ As String
@@ -124,11 +124,11 @@ Partial Public Class Connection
 
             ' Any attribute read with CInt must be present. GetAttribute gives an empty string
             ' when the attribute is absent, and CInt of that throws.
-            jobFormId_from_jobFormElement_ = CInt(jobForms_Element.GetAttribute("id"))
-            formTemplateElem = GetChildElementIfThere(jobForms_Element, "formTemplate")
+            jobFormId_from_jobFormElement_ = CInt(jobFormElement.GetAttribute("id"))
+            formTemplateElem = GetChildElementIfThere(jobFormElement, "formTemplate")
             formTemplateId_ = CInt(formTemplateElem.GetAttribute("id"))
             formTemplateName_ = GetTextOfChildIfThere(formTemplateElem, "name")
-            jobId_in_form = CInt(GetChildElementIfThere(jobForms_Element, "job").GetAttribute("id"))
+            jobId_in_form = CInt(GetChildElementIfThere(jobFormElement, "job").GetAttribute("id"))
 
             Dim jobForm As JobForm
             jobForm = New JobForm(jobFormId_from_jobFormElement_)
@@ -137,28 +137,28 @@ Partial Public Class Connection
             ' stays empty.
             If includeTheFields_ Then
 
-                For Each jobFormFieldElem In jobForms_Element.SelectNodes("formFields/formField")
+                For Each jobFormFieldElem In jobFormElement.SelectNodes("formFields/formField")
                     jobFormFieldId = CInt(jobFormFieldElem.GetAttribute("id"))
                     formFieldName = GetTextOfChildIfThere(jobFormFieldElem, "name")
-                    formFieldValue = GetChildElementIfThere(jobFormFieldElem, "value")
+                    formFieldValueElement = GetChildElementIfThere(jobFormFieldElem, "value")
                     ' VB locals declared in a loop body keep their value between passes. Without
                     ' this reset, a field with no value element would inherit the previous field's
                     ' text and id.
                     valueText = ""
-                    v_fieldId = Nothing
-                    If Not formFieldValue Is Nothing Then
+                    fieldValueId = Nothing
+                    If Not formFieldValueElement Is Nothing Then
 
                         ' Line breaks in multi-line text are normalised on the way in, so values
                         ' compare consistently with what the caller set.
-                        valueText = CanonicalizeMultiLineTextFromResponse(formFieldValue.InnerText)
+                        valueText = CanonicalizeMultiLineTextFromResponse(formFieldValueElement.InnerText)
                         ' The value id is optional. A value without it, or a field without a value
                         ' element, yields a Nothing id and an empty string.
-                        If formFieldValue.HasAttribute("id") Then v_fieldId = CInt(formFieldValue.GetAttribute("id"))
+                        If formFieldValueElement.HasAttribute("id") Then fieldValueId = CInt(formFieldValueElement.GetAttribute("id"))
                     End If
                     dataType = jobFormFieldElem.GetAttribute("dataType")
 
                     jobFormFieldValue = jobForm.FieldValues.AddJobFormFieldValue(jobFormFieldId, formFieldName, dataType)
-                    jobFormFieldValue.SetFieldIdAndValue(v_fieldId, valueText)
+                    jobFormFieldValue.SetFieldIdAndValue(fieldValueId, valueText)
 
                 Next jobFormFieldElem
 
@@ -167,12 +167,12 @@ Partial Public Class Connection
 
             ' A False return means the reply had no jobPhases element. Setting Nothing lets
             ' callers tell "not returned" apart from an empty phase list.
-            If Not GetJobPhasesIfThere(jobForm.JobPhases, jobForms_Element, jobId_in_form) Then
+            If Not GetJobPhasesIfThere(jobForm.JobPhases, jobFormElement, jobId_in_form) Then
                 jobForm.SetJobPhases(Nothing)
             End If
 
 
-            jobForm.JobFormName = GetTextOfChildIfThere(jobForms_Element, "name")
+            jobForm.JobFormName = GetTextOfChildIfThere(jobFormElement, "name")
             jobForm.SetJobId(jobId_in_form)
             jobForm.SetFormTemplateId(formTemplateId_)
             jobForm.SetFormTemplateName(formTemplateName_)
@@ -183,7 +183,7 @@ Partial Public Class Connection
             ' Forms are returned in reply order. By form id the list has at most one entry, and it
             ' is empty when nothing matched.
             JobFormList_.Add(jobForm)
-        Next ' jobForms_Element
+        Next ' jobFormElement
 
         Return JobFormList_
     End Function
@@ -765,7 +765,7 @@ Partial Public Class Connection
         xmlDocument = ExecuteAndIfNecessaryTraceCommand("Job activity series query", queryElem.OwnerDocument)
 
         Dim activitySeriesElem As XmlElement
-        Dim jobActivity_Element As XmlElement
+        Dim activityTypeElement As XmlElement
         Dim activitySeriesId As Integer
         Dim activityTypeId As Integer
         Dim activitySeriesLength As Integer
@@ -780,11 +780,10 @@ Partial Public Class Connection
             Return Nothing
         End If
 
-        ' This variable holds the series' activityType element, whose id and name are read below.
-        jobActivity_Element = GetChildElementIfThere(activitySeriesElem, "activityType")
+        activityTypeElement = GetChildElementIfThere(activitySeriesElem, "activityType")
 
         activitySeriesId = CInt(activitySeriesElem.GetAttribute("id"))
-        activityTypeId = CInt(jobActivity_Element.GetAttribute("id"))
+        activityTypeId = CInt(activityTypeElement.GetAttribute("id"))
 
         ' workDays and length are required attributes; CInt throws if either is missing.
         scheduleWorkDays = CInt(activitySeriesElem.GetAttribute("workDays"))
@@ -796,7 +795,7 @@ Partial Public Class Connection
         jobElement = GetChildElementIfThere(activitySeriesElem, "job")
         jobId = CInt(jobElement.GetAttribute("id"))
         jobName = GetTextOfChildIfThere(jobElement, "name")
-        activityTypeName = GetTextOfChildIfThere(jobActivity_Element, "name")
+        activityTypeName = GetTextOfChildIfThere(activityTypeElement, "name")
         result = New JobActivitySeries(activitySeriesId, GetTextOfChildIfThere(activitySeriesElem, "name"), _
                                        jobId, jobName, _
                                        activityTypeId, activityTypeName, _

@@ -153,11 +153,11 @@ Partial Public Class Connection
       Dim textValue = GetTextOfChildIfThere(customFieldValueElt, "text", "")
       Dim valueElement = GetChildElementIfThere(customFieldValueElt, "value")
 
-      Dim fieldId As Integer? = Nothing
+      Dim fieldValueId As Integer? = Nothing
 
-      ' fieldId stays Nothing unless a value child exists and carries an id attribute.
+      ' fieldValueId stays Nothing unless a value child exists and carries an id attribute.
       If valueElement IsNot Nothing AndAlso valueElement.HasAttribute("id") Then
-        fieldId = CInt(valueElement.GetAttribute("id"))
+        fieldValueId = CInt(valueElement.GetAttribute("id"))
       End If
 
       Dim valueValue = GetTextOfChildIfThere(customFieldValueElt, "value", "")
@@ -173,7 +173,7 @@ Partial Public Class Connection
                                                                 numberValue & _
                                                                 dateValue & _
                                                                 url)
-      customFieldValue.SetFieldIdAndValue(fieldId, finalValue)
+      customFieldValue.SetFieldIdAndValue(fieldValueId, finalValue)
       ' Flags are cleared after the value is set, so values read from the reply do not count as
       ' changes.
       customFieldValue.ClearUpdateFlags()

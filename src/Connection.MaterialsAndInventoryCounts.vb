@@ -95,24 +95,24 @@ Partial Public Class Connection
             Dim ppvProductAttributeValues As ProductAttributeValueContainer = Nothing
             ' By default the allocation refers to the material's current variant id, with a
             ' product id of 0 and no attribute values.
-            Dim lastSavedPPVId As Integer = material.PurchaseProductVariantId
-            Dim lastSavedPPVProductId As Integer
-            Dim useCreateInfo As Boolean = False
+            Dim ppvId As Integer = material.PurchaseProductVariantId
+            Dim productId As Integer
+            Dim usePPVId As Boolean = False
             If material.PurchaseProductVariantForCreate Is Nothing Then
-                useCreateInfo = True
+                usePPVId = True
             Else
-                lastSavedPPVProductId = material.PurchaseProductVariantForCreate.ProductId
+                productId = material.PurchaseProductVariantForCreate.ProductId
                 ppvProductAttributeValues = material.PurchaseProductVariantForCreate.ProductAttributeValues
                 ' When the create info names a variant (a non-zero ProductVariantId) or has no
                 ' product (ProductId is 0), its variant id replaces the current one. Otherwise the
                 ' current variant id is kept, and the product id and attribute values from the
                 ' create info are sent.
                 If material.PurchaseProductVariantForCreate.ProductVariantId <> 0 Or material.PurchaseProductVariantForCreate.ProductId = 0 Then
-                    useCreateInfo = True
-                    lastSavedPPVId = material.PurchaseProductVariantForCreate.ProductVariantId
+                    usePPVId = True
+                    ppvId = material.PurchaseProductVariantForCreate.ProductVariantId
                 End If
             End If
-            AppendPPVCommandElements(purchaseProductVariantAllocationElement, lastSavedPPVId, lastSavedPPVProductId, ppvProductAttributeValues, useCreateInfo)
+            AppendPPVCommandElements(purchaseProductVariantAllocationElement, ppvId, productId, ppvProductAttributeValues, usePPVId)
             ' The format drops trailing zeros, keeps a leading zero and rounds to five decimals.
             ' For example, 12.50 gives "12.5", 3 gives "3", 0.5 gives "0.5" and 0.123456 gives
             ' "0.12346".

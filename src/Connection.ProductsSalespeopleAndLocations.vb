@@ -58,7 +58,7 @@ Partial Public Class Connection
             For Each productElement As XmlElement In productQueryDoc.DocumentElement.SelectNodes(PurchaseOrSell & "ProductQuery/" & PurchaseOrSell & "Product")
                 ' The same flag is passed to the parser, so the element becomes the subclass that
                 ' matches the list it is added to.
-                Dim product As Product = GetPurchaseOrSellProductFromPurchaseProductElement(productElement, purchaseProducts_)
+                Dim product As Product = GetPurchaseOrSellProductFromProductElement(productElement, purchaseProducts_)
                 If purchaseProducts_ Then
                     purchaseProducts.Add(product)
                 Else
@@ -77,7 +77,7 @@ Partial Public Class Connection
         ' Only "1" counts as true. Any other value, such as "true" or "0", gives False.
         Return tempStr = "1"
     End Function
-    Private Function GetPurchaseOrSellProductFromPurchaseProductElement(ByVal productElement_ As XmlElement, ByVal purchaseProduct_ As Boolean) As Product
+    Private Function GetPurchaseOrSellProductFromProductElement(ByVal productElement_ As XmlElement, ByVal purchaseProduct_ As Boolean) As Product
         Dim productAttributeTypeElement As XmlElement
         Dim product As PurchaseProduct = Nothing
         Dim sellProduct As SellProduct = Nothing
@@ -96,7 +96,7 @@ Partial Public Class Connection
         Dim productFamilyName As String = GetTextOfChildIfThere(productFamilyElement, "name", "")
 
         Dim unitOfMeasureId As Integer = Integer.Parse(unitOfMeasureElement.GetAttribute("id"))
-        Dim unitOfMeasure As String = GetTextOfChildIfThere(unitOfMeasureElement, "name", "")
+        Dim unitOfMeasureName As String = GetTextOfChildIfThere(unitOfMeasureElement, "name", "")
 
         ' variantCount must be present because it is included in the query. An empty attribute
         ' makes Integer.Parse throw.
@@ -110,14 +110,14 @@ Partial Public Class Connection
             product = New PurchaseProduct(productId, productName, productLineId, productLineName, _
                                           productFamilyId, productFamilyName, isInventoried, serialized, _
                                           isTaxable, printBarcode, variantCount, unitOfMeasureId, _
-                                          unitOfMeasure, isInactive)
-            GetPurchaseOrSellProductFromPurchaseProductElement = product
+                                          unitOfMeasureName, isInactive)
+            GetPurchaseOrSellProductFromProductElement = product
         Else
             sellProduct = New SellProduct(productId, productName, productLineId, productLineName, _
                                           productFamilyId, productFamilyName, isInventoried, serialized, _
                                           isTaxable, printBarcode, variantCount, unitOfMeasureId, _
-                                          unitOfMeasure, isInactive)
-            GetPurchaseOrSellProductFromPurchaseProductElement = sellProduct
+                                          unitOfMeasureName, isInactive)
+            GetPurchaseOrSellProductFromProductElement = sellProduct
         End If
 
         ' Matches only direct productAttributeType children. With none, the product keeps an empty
@@ -127,13 +127,13 @@ Partial Public Class Connection
             Dim productAttributeTypeName As String = GetTextOfChildIfThere(productAttributeTypeElement, "name", "")
             Dim description As String = GetTextOfChildIfThere(productAttributeTypeElement, "description", "")
             Dim isCustomSort As Boolean = GetBooleanFromAttribute(productAttributeTypeElement, "isCustomSort")
-            GetPurchaseOrSellProductFromPurchaseProductElement.ProductAttributeTypes.AddProductAttributeType( _
+            GetPurchaseOrSellProductFromProductElement.ProductAttributeTypes.AddProductAttributeType( _
                 new ProductAttributeType(productAttributeTypeId, productAttributeTypeName, description, isCustomSort))
         Next
 
         ' The flags are cleared last, after the attribute types are added, so a freshly read
         ' product starts with no pending modifications.
-        GetPurchaseOrSellProductFromPurchaseProductElement.ClearUpdateFlags()
+        GetPurchaseOrSellProductFromProductElement.ClearUpdateFlags()
 
     End Function
 
@@ -146,16 +146,16 @@ Partial Public Class Connection
     Public Sub DeleteAssignee(ByVal assigneeId_ As Integer)
         ValidateConnected()
 
-        Dim connectionElement As XmlElement = CreateCommandDocument("assigneeDelete", "4")
-        AppendElement(connectionElement, "assignee").SetAttribute("id", assigneeId_.ToString)
+        Dim commandElement As XmlElement = CreateCommandDocument("assigneeDelete", "4")
+        AppendElement(commandElement, "assignee").SetAttribute("id", assigneeId_.ToString)
 
-        Dim responseDocument As XmlDocument = ExecuteAndIfNecessaryTraceCommand("Assignee delete", connectionElement.OwnerDocument)
+        Dim responseDocument As XmlDocument = ExecuteAndIfNecessaryTraceCommand("Assignee delete", commandElement.OwnerDocument)
     End Sub
     Public Function CreateAssignee(ByVal assignee_ As Assignee) As Integer
         ValidateConnected()
 
-        Dim connectionElement As XmlElement = CreateCommandDocument("assigneeCreate", "4")
-        Dim assigneeElement = AppendElement(connectionElement, "assignee")
+        Dim commandElement As XmlElement = CreateCommandDocument("assigneeCreate", "4")
+        Dim assigneeElement = AppendElement(commandElement, "assignee")
 
         ' isInactive is written only when True. An active assignee is sent with no isInactive
         ' attribute.
@@ -166,7 +166,7 @@ Partial Public Class Connection
         Call AppendObjectAsTextElement(assigneeElement, "description", assignee_.Description, True)
         Call AppendObjectAsTextElement(assigneeElement, "displayColor", assignee_.DisplayColor, False)
 
-        Dim responseDocument As XmlDocument = ExecuteAndIfNecessaryTraceCommand("Assignee create", connectionElement.OwnerDocument)
+        Dim responseDocument As XmlDocument = ExecuteAndIfNecessaryTraceCommand("Assignee create", commandElement.OwnerDocument)
         ' The response must contain assigneeCreate/assignee with an id. CInt throws if it is
         ' missing.
         Dim resultElement As XmlElement = _
@@ -182,8 +182,8 @@ Partial Public Class Connection
     Public Sub UpdateAssignee(ByVal assignee_ As Assignee)
         ValidateConnected()
 
-        Dim connectionElement As XmlElement = CreateCommandDocument("assigneeUpdate", "4")
-        Dim assigneeElement = AppendElement(connectionElement, "assignee")
+        Dim commandElement As XmlElement = CreateCommandDocument("assigneeUpdate", "4")
+        Dim assigneeElement = AppendElement(commandElement, "assignee")
 
         assigneeElement.SetAttribute("id", assignee_.AssigneeId.ToString)
         ' Only fields flagged as modified are sent. Unmodified fields are left out of the command,
@@ -202,7 +202,7 @@ Partial Public Class Connection
             Call AppendObjectAsTextElement(assigneeElement, "displayColor", assignee_.DisplayColor, True)
         End If
 
-        Dim responseDocument As XmlDocument = ExecuteAndIfNecessaryTraceCommand("Assignee update", connectionElement.OwnerDocument)
+        Dim responseDocument As XmlDocument = ExecuteAndIfNecessaryTraceCommand("Assignee update", commandElement.OwnerDocument)
         ' Flags are cleared only after the command returns. If the call throws, the pending
         ' changes stay flagged.
         assignee_.ClearUpdateFlags()
@@ -388,10 +388,10 @@ Partial Public Class Connection
     Public Sub DeleteSalesperson(ByVal salespersonId_ As Integer)
         ValidateConnected()
 
-        Dim connectionElement As XmlElement = CreateCommandDocument("salespersonDelete", "4")
-        AppendElement(connectionElement, "salesperson").SetAttribute("id", salespersonId_.ToString)
+        Dim commandElement As XmlElement = CreateCommandDocument("salespersonDelete", "4")
+        AppendElement(commandElement, "salesperson").SetAttribute("id", salespersonId_.ToString)
 
-        Dim responseDocument As XmlDocument = ExecuteAndIfNecessaryTraceCommand("Salesperson delete", connectionElement.OwnerDocument)
+        Dim responseDocument As XmlDocument = ExecuteAndIfNecessaryTraceCommand("Salesperson delete", commandElement.OwnerDocument)
     End Sub
 
     Private Function GetSalespersonFromSalespersonElement(ByVal salesPersonElement_ As XmlElement) As Salesperson
@@ -413,8 +413,8 @@ Partial Public Class Connection
     Public Function CreateSalesperson(ByVal salesperson_ As Salesperson) As Integer
         ValidateConnected()
 
-        Dim connectionElement As XmlElement = CreateCommandDocument("salespersonCreate", "4")
-        Dim salespersonElement = AppendElement(connectionElement, "salesperson")
+        Dim commandElement As XmlElement = CreateCommandDocument("salespersonCreate", "4")
+        Dim salespersonElement = AppendElement(commandElement, "salesperson")
 
         ' isInactive is written only when True, as for assignees.
         If salesperson_.IsInactive Then
@@ -423,7 +423,7 @@ Partial Public Class Connection
         Call AppendObjectAsTextElement(salespersonElement, "name", salesperson_.SalespersonName, True)
         Call AppendObjectAsTextElement(salespersonElement, "accountingId", salesperson_.AccountingId, True)
 
-        Dim responseDocument As XmlDocument = ExecuteAndIfNecessaryTraceCommand("Salesperson create", connectionElement.OwnerDocument)
+        Dim responseDocument As XmlDocument = ExecuteAndIfNecessaryTraceCommand("Salesperson create", commandElement.OwnerDocument)
         ' The response must contain salespersonCreate/salesperson with an id. CInt throws if it is
         ' missing.
         Dim resultElement As XmlElement = _
@@ -438,8 +438,8 @@ Partial Public Class Connection
     Public Sub UpdateSalesperson(ByVal salesperson_ As Salesperson)
         ValidateConnected()
 
-        Dim connectionElement As XmlElement = CreateCommandDocument("salespersonUpdate", "4")
-        Dim salespersonElement = AppendElement(connectionElement, "salesperson")
+        Dim commandElement As XmlElement = CreateCommandDocument("salespersonUpdate", "4")
+        Dim salespersonElement = AppendElement(commandElement, "salesperson")
 
         salespersonElement.SetAttribute("id", salesperson_.SalespersonId.ToString)
         ' Only modified fields are sent. isInactive goes out as "1" or "0" so it can be switched
@@ -454,7 +454,7 @@ Partial Public Class Connection
             Call AppendObjectAsTextElement(salespersonElement, "accountingId", salesperson_.AccountingId, True)
         End If
 
-        Dim responseDocument As XmlDocument = ExecuteAndIfNecessaryTraceCommand("Salesperson update", connectionElement.OwnerDocument)
+        Dim responseDocument As XmlDocument = ExecuteAndIfNecessaryTraceCommand("Salesperson update", commandElement.OwnerDocument)
         ' Flags are cleared only after the command returns. If the call throws, the pending
         ' changes stay flagged.
         salesperson_.ClearUpdateFlags()
@@ -504,10 +504,10 @@ Partial Public Class Connection
     Public Sub DeleteInventoryLocation(ByVal inventoryLocationId_ As Integer)
         ValidateConnected()
 
-        Dim connectionElement As XmlElement = CreateCommandDocument("inventoryLocationDelete", "4")
-        AppendElement(connectionElement, "inventoryLocation").SetAttribute("id", inventoryLocationId_.ToString)
+        Dim commandElement As XmlElement = CreateCommandDocument("inventoryLocationDelete", "4")
+        AppendElement(commandElement, "inventoryLocation").SetAttribute("id", inventoryLocationId_.ToString)
 
-        Dim responseDocument As XmlDocument = ExecuteAndIfNecessaryTraceCommand("InventoryLocation delete", connectionElement.OwnerDocument)
+        Dim responseDocument As XmlDocument = ExecuteAndIfNecessaryTraceCommand("InventoryLocation delete", commandElement.OwnerDocument)
     End Sub
 
     Private Function GetInventoryLocationFromInventoryLocationElement(ByVal inventoryLocationElement_ As XmlElement) As InventoryLocation
@@ -528,8 +528,8 @@ Partial Public Class Connection
     Public Function CreateInventoryLocation(ByVal inventoryLocation_ As InventoryLocation) As Integer
         ValidateConnected()
 
-        Dim connectionElement As XmlElement = CreateCommandDocument("inventoryLocationCreate", "4")
-        Dim inventoryLocationElement = AppendElement(connectionElement, "inventoryLocation")
+        Dim commandElement As XmlElement = CreateCommandDocument("inventoryLocationCreate", "4")
+        Dim inventoryLocationElement = AppendElement(commandElement, "inventoryLocation")
 
         ' isInactive is written only when True, as for assignees.
         If inventoryLocation_.IsInactive Then
@@ -537,7 +537,7 @@ Partial Public Class Connection
         End If
         Call AppendObjectAsTextElement(inventoryLocationElement, "name", inventoryLocation_.InventoryLocationName, True)
 
-        Dim responseDocument As XmlDocument = ExecuteAndIfNecessaryTraceCommand("InventoryLocation create", connectionElement.OwnerDocument)
+        Dim responseDocument As XmlDocument = ExecuteAndIfNecessaryTraceCommand("InventoryLocation create", commandElement.OwnerDocument)
         ' The response must contain inventoryLocationCreate/inventoryLocation with an id. CInt
         ' throws if it is missing.
         Dim resultElement As XmlElement = _
@@ -552,8 +552,8 @@ Partial Public Class Connection
     Public Sub UpdateInventoryLocation(ByVal inventoryLocation_ As InventoryLocation)
         ValidateConnected()
 
-        Dim connectionElement As XmlElement = CreateCommandDocument("inventoryLocationUpdate", "4")
-        Dim inventoryLocationElement = AppendElement(connectionElement, "inventoryLocation")
+        Dim commandElement As XmlElement = CreateCommandDocument("inventoryLocationUpdate", "4")
+        Dim inventoryLocationElement = AppendElement(commandElement, "inventoryLocation")
 
         inventoryLocationElement.SetAttribute("id", inventoryLocation_.InventoryLocationId.ToString)
         ' Only modified fields are sent. isInactive goes out as "1" or "0" so it can be switched
@@ -565,7 +565,7 @@ Partial Public Class Connection
             Call AppendObjectAsTextElement(inventoryLocationElement, "name", inventoryLocation_.InventoryLocationName, True)
         End If
 
-        Dim responseDocument As XmlDocument = ExecuteAndIfNecessaryTraceCommand("InventoryLocation update", connectionElement.OwnerDocument)
+        Dim responseDocument As XmlDocument = ExecuteAndIfNecessaryTraceCommand("InventoryLocation update", commandElement.OwnerDocument)
         ' Flags are cleared only after the command returns. If the call throws, the pending
         ' changes stay flagged.
         inventoryLocation_.ClearUpdateFlags()

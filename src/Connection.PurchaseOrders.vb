@@ -626,8 +626,8 @@ Partial Public Class Connection
                 ByVal pagingOptions_ As PagingOptions) _
             As List(Of PurchaseOrder)
 
-        'Store whether this is a simple, id-specified query
-        Dim simplePurchaseOrderIdOnlyQuery As Boolean = True
+        'Store whether custom field values are asked for
+        Dim includeCustomFields As Boolean = True
 
         'Create the new list to store the purchase orders
         Dim purchaseOrderList As New List(Of PurchaseOrder)
@@ -776,7 +776,7 @@ Partial Public Class Connection
         End If
 
         'Add custom fields if necessary
-        If simplePurchaseOrderIdOnlyQuery Then
+        If includeCustomFields Then
             ' This requests custom field values, which are read back into each purchase order by
             ' SetCustomFieldValues during parsing.
             AddObjectCustomFieldIncludeElements( _

@@ -50,33 +50,33 @@ Partial Public Class Connection
             For Each porOrUSNElement In resultsDoc.DocumentElement.SelectNodes(firstTagname & "Query/" & firstTagname)
                 ' Each item is a PurchaseOrderReceipt when receipts_ is True and an
                 ' UnreceivedSerialNumber otherwise, so callers must cast by the flag they passed.
-                result.Add(GetPurchaseOrderReceiptFromPurchaseOrderReceiptElement(porOrUSNElement, receipts_))
+                result.Add(GetPurchaseOrderReceiptOrUnreceivedSerialNumberFromElement(porOrUSNElement, receipts_))
             Next
         End If
 
         Return result
     End Function
-    Private Function GetPurchaseOrderReceiptFromPurchaseOrderReceiptElement(ByVal purchaseOrderReceiptElement_ As XmlElement, ByVal receipt_ As Boolean) As Object
-        Dim purchaseOrderReceiptId As Integer = CInt(purchaseOrderReceiptElement_.GetAttribute("id"))
+    Private Function GetPurchaseOrderReceiptOrUnreceivedSerialNumberFromElement(ByVal porOrUSNElement_ As XmlElement, ByVal receipt_ As Boolean) As Object
+        Dim purchaseOrderReceiptId As Integer = CInt(porOrUSNElement_.GetAttribute("id"))
         Dim purchaseOrderId As Integer
         Dim purchaseOrderLineId As Integer
 
         ' Both the purchase order and purchase order line ids are read as required. If either is
         ' missing, .Value throws.
-        purchaseOrderId = GetNullableIntFromAttribute(purchaseOrderReceiptElement_, "id", True, "purchaseOrder").Value
-        purchaseOrderLineId = GetNullableIntFromAttribute(purchaseOrderReceiptElement_, "id", True, "purchaseOrderLine").Value
+        purchaseOrderId = GetNullableIntFromAttribute(porOrUSNElement_, "id", True, "purchaseOrder").Value
+        purchaseOrderLineId = GetNullableIntFromAttribute(porOrUSNElement_, "id", True, "purchaseOrderLine").Value
 
         ' The reply must carry quantity, because the empty default given to Decimal.Parse cannot be
         ' converted.
-        Dim quantity As Decimal = Decimal.Parse(GetTextOfChildIfThere(purchaseOrderReceiptElement_, "quantity", ""), CultureInfo.InvariantCulture)
+        Dim quantity As Decimal = Decimal.Parse(GetTextOfChildIfThere(porOrUSNElement_, "quantity", ""), CultureInfo.InvariantCulture)
         Dim deliveryDate As Date
         ' Only receipts have a delivery date. Unreceived serial numbers leave it at Date's
         ' default.
         If receipt_ Then
-            deliveryDate = ParseDate(GetTextOfChildIfThere(purchaseOrderReceiptElement_, "deliveryDate", "")).Value
+            deliveryDate = ParseDate(GetTextOfChildIfThere(porOrUSNElement_, "deliveryDate", "")).Value
         End If
         Dim serialNumber As SerialNumber = Nothing
-        Dim serialNumberElement As Xml.XmlElement = GetChildElementIfThere(purchaseOrderReceiptElement_, "serialNumber")
+        Dim serialNumberElement As Xml.XmlElement = GetChildElementIfThere(porOrUSNElement_, "serialNumber")
         If serialNumberElement IsNot Nothing Then
             serialNumber = GetSerialNumberFromSerialNumberElement(serialNumberElement)
         End If
@@ -138,23 +138,23 @@ Partial Public Class Connection
     End Function
     Public Function CreatePurchaseOrderReceipts(ByVal purchaseOrderReceipts_ As IEnumerable(Of PurchaseOrderReceipt)) As List(Of PurchaseOrderReceipt)
         ValidateConnected()
-        Dim cporReceiptInd_ As New List(Of PurchaseOrderReceipt)
+        Dim receiptsToCreate_ As New List(Of PurchaseOrderReceipt)
         Dim porReceipt_ As PurchaseOrderReceipt
         ' Only receipts created from a purchase order, purchase order line or unreceived serial
         ' number are sent. Any other entry is skipped without error and never appears in the
         ' result.
         For Each porReceipt_ In purchaseOrderReceipts_
             If porReceipt_.IdTypeUsedAtCreation = PurchaseOrderReceipt.IdType_Enum.PurchaseOrder_IdType Or porReceipt_.IdTypeUsedAtCreation = PurchaseOrderReceipt.IdType_Enum.PurchaseOrderLine_IdType Or porReceipt_.IdTypeUsedAtCreation = PurchaseOrderReceipt.IdType_Enum.UnreceivedSerialNumber_IdType Then
-                cporReceiptInd_.Add(porReceipt_)
+                receiptsToCreate_.Add(porReceipt_)
             End If
         Next
         Dim commandDoc As Xml.XmlElement = CreateCommandDocument("purchaseOrderReceiptCreate", "4")
         Dim i_ As Integer
         Dim purchaseOrderReceiptElement As XmlElement
-        ' cporReceiptInd_ is walked by index, not For Each, because the index itself becomes the
+        ' receiptsToCreate_ is walked by index, not For Each, because the index itself becomes the
         ' requestId.
-        For i_ = 0 To cporReceiptInd_.Count - 1
-            porReceipt_ = cporReceiptInd_(i_)
+        For i_ = 0 To receiptsToCreate_.Count - 1
+            porReceipt_ = receiptsToCreate_(i_)
             purchaseOrderReceiptElement = AppendElement(commandDoc, "purchaseOrderReceipt")
             purchaseOrderReceiptElement.SetAttribute("requestId", i_.ToString())
             If porReceipt_.IdTypeUsedAtCreation = PurchaseOrderReceipt.IdType_Enum.UnreceivedSerialNumber_IdType Then
@@ -178,9 +178,9 @@ Partial Public Class Connection
         Next
         Dim resultsDoc As XmlDocument = ExecuteAndIfNecessaryTraceCommand("Purchase Order Receipt create", commandDoc.OwnerDocument)
 
-        Dim indexToPo_ As Dictionary(Of Integer, PurchaseOrderReceipt) = New Dictionary(Of Integer, PurchaseOrderReceipt)
+        Dim indexToReceipt_ As Dictionary(Of Integer, PurchaseOrderReceipt) = New Dictionary(Of Integer, PurchaseOrderReceipt)
         Dim result As New List(Of PurchaseOrderReceipt)
-        Dim resultCporReceipt As PurchaseOrderReceipt
+        Dim resultReceipt As PurchaseOrderReceipt
 
         For Each purchaseOrderReceiptElement In resultsDoc.DocumentElement.SelectNodes("purchaseOrderReceiptCreate/purchaseOrderReceipt")
             Dim recordIndex_ As Integer
@@ -189,7 +189,7 @@ Partial Public Class Connection
             Console.WriteLine("Got a PORelement.")
             purchaseOrderReceiptId_ = CInt(purchaseOrderReceiptElement.GetAttribute("id"))
             recordIndex_ = CInt(purchaseOrderReceiptElement.GetAttribute("requestId"))
-            porReceipt_ = cporReceiptInd_.Item(recordIndex_)
+            porReceipt_ = receiptsToCreate_.Item(recordIndex_)
             Dim serialNumberId As Integer?
             ' The serial number id is optional here, since a receipt may come back without one.
             serialNumberId = GetNullableIntFromAttribute(purchaseOrderReceiptElement, "id", False, "serialNumber")
@@ -218,10 +218,10 @@ Partial Public Class Connection
                 ' receipt's id and serial number back onto the caller's request object, so with
                 ' three replies for requestId 0 the request ends up holding the third receipt's
                 ' id.
-                If indexToPo_.ContainsKey(recordIndex_) Then
-                    indexToPo_.Remove(recordIndex_)
+                If indexToReceipt_.ContainsKey(recordIndex_) Then
+                    indexToReceipt_.Remove(recordIndex_)
                 End If
-                indexToPo_.Add(recordIndex_, porReceipt_)
+                indexToReceipt_.Add(recordIndex_, porReceipt_)
             End If
             result.Add(porReceipt_)
             ' Clearing the flags after the reply stops a later update from resending the fields
@@ -229,11 +229,11 @@ Partial Public Class Connection
             porReceipt_.ClearUpdateFlags()
         Next
         Dim index_ As Integer
-        For Each index_ In indexToPo_.Keys
-            porReceipt_ = cporReceiptInd_(index_)
-            resultCporReceipt = indexToPo_(index_)
-            porReceipt_.SetPurchaseOrderReceiptId(resultCporReceipt.PurchaseOrderReceiptId)
-            porReceipt_.SetSerialNumber(resultCporReceipt.SerialNumber)
+        For Each index_ In indexToReceipt_.Keys
+            porReceipt_ = receiptsToCreate_(index_)
+            resultReceipt = indexToReceipt_(index_)
+            porReceipt_.SetPurchaseOrderReceiptId(resultReceipt.PurchaseOrderReceiptId)
+            porReceipt_.SetSerialNumber(resultReceipt.SerialNumber)
         Next
         Return result
     End Function
@@ -310,19 +310,19 @@ Partial Public Class Connection
     End Function
     Public Function CreateUnreceivedSerialNumbers(ByVal unreceivedSerialNumbers_ As IEnumerable(Of UnreceivedSerialNumber)) As List(Of UnreceivedSerialNumber)
         ValidateConnected()
-        Dim cUsnInd_ As New List(Of UnreceivedSerialNumber)
+        Dim unreceivedSerialNumbersToCreate_ As New List(Of UnreceivedSerialNumber)
         Dim usn_ As UnreceivedSerialNumber
         For Each usn_ In unreceivedSerialNumbers_
-            cUsnInd_.Add(usn_)
+            unreceivedSerialNumbersToCreate_.Add(usn_)
         Next
         Dim commandDoc As Xml.XmlElement = CreateCommandDocument("unreceivedSerialNumberCreate", "4")
         Dim i_ As Integer
         Dim unreceivedSerialNumberElement As XmlElement
-        For i_ = 0 To cUsnInd_.Count - 1
-            usn_ = cUsnInd_(i_)
+        For i_ = 0 To unreceivedSerialNumbersToCreate_.Count - 1
+            usn_ = unreceivedSerialNumbersToCreate_(i_)
             unreceivedSerialNumberElement = AppendElement(commandDoc, "unreceivedSerialNumber")
-            ' requestId is the index into cUsnInd_ and is used to find the request object again
-            ' when the reply comes back.
+            ' requestId is the index into unreceivedSerialNumbersToCreate_ and is used to find the
+            ' request object again when the reply comes back.
             unreceivedSerialNumberElement.SetAttribute("requestId", i_.ToString())
             CType(AppendElement(unreceivedSerialNumberElement, "purchaseOrderLine"), Xml.XmlElement).SetAttribute("id", usn_.PurchaseOrderLineId.ToString())
 
@@ -335,7 +335,7 @@ Partial Public Class Connection
 
         Dim indexToUsn_ As Dictionary(Of Integer, UnreceivedSerialNumber) = New Dictionary(Of Integer, UnreceivedSerialNumber)
         Dim result As New List(Of UnreceivedSerialNumber)
-        Dim resultCusnReceipt As UnreceivedSerialNumber
+        Dim resultUsn As UnreceivedSerialNumber
 
         For Each unreceivedSerialNumberElement In resultsDoc.DocumentElement.SelectNodes("unreceivedSerialNumberCreate/unreceivedSerialNumber")
             Dim recordIndex_ As Integer
@@ -344,7 +344,7 @@ Partial Public Class Connection
 
             unreceivedSerialNumberId_ = CInt(unreceivedSerialNumberElement.GetAttribute("id"))
             recordIndex_ = CInt(unreceivedSerialNumberElement.GetAttribute("requestId"))
-            usn_ = cUsnInd_.Item(recordIndex_)
+            usn_ = unreceivedSerialNumbersToCreate_.Item(recordIndex_)
             Dim serialNumberId As Integer?
             ' Unlike receipt creation, every created unreceived serial number must come back with
             ' a serial number id. If the value is missing, .Value throws.
@@ -368,10 +368,10 @@ Partial Public Class Connection
         Next
         Dim index_ As Integer
         For Each index_ In indexToUsn_.Keys
-            usn_ = cUsnInd_(index_)
-            resultCusnReceipt = indexToUsn_(index_)
-            usn_.SetUnreceivedSerialNumberId(resultCusnReceipt.UnreceivedSerialNumberId)
-            usn_.SetSerialNumber(resultCusnReceipt.SerialNumber)
+            usn_ = unreceivedSerialNumbersToCreate_(index_)
+            resultUsn = indexToUsn_(index_)
+            usn_.SetUnreceivedSerialNumberId(resultUsn.UnreceivedSerialNumberId)
+            usn_.SetSerialNumber(resultUsn.SerialNumber)
         Next
         Return result
     End Function

@@ -90,8 +90,8 @@ Partial Public Class Connection
 
         ' The object type prefixes both the command root and the response path. "job" sends
         ' "jobCustomFieldTypeQuery" and reads "jobCustomFieldTypeQuery/jobCustomFieldType".
-        Dim rootElementName_ = objectType_ + "CustomFieldTypeQuery"
-        Dim command_ = CreateCommandDocument(rootElementName_, "4")
+        Dim commandName_ = objectType_ + "CustomFieldTypeQuery"
+        Dim command_ = CreateCommandDocument(commandName_, "4")
         ' With processIds_ Nothing no filter element is written, and field types are returned
         ' regardless of process.
         If processIds_ IsNot Nothing Then
@@ -108,7 +108,7 @@ Partial Public Class Connection
 
         Dim response_ = ExecuteAndIfNecessaryTraceCommand("Custom " + objectType_ + " Field Type query", command_.OwnerDocument)
 
-        For Each responseElement_ In response_.DocumentElement.SelectNodes(rootElementName_ + "/" + objectType_ + "CustomFieldType")
+        For Each responseElement_ In response_.DocumentElement.SelectNodes(commandName_ + "/" + objectType_ + "CustomFieldType")
             ' Only the exact text "1" counts as inactive, and any other or missing value counts as
             ' active.
             Dim inactive_ = (("1" = responseElement_.GetAttribute("isInactive")))

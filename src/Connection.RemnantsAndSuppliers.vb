@@ -240,24 +240,24 @@ Partial Public Class Connection
 		ValidateConnected()
 		Dim command As XmlElement = CreateCommandDocument("serialNumberRemnantUpdate", "4")
 
-		Dim create As XmlElement = AppendElement(command, "serialNumberRemnant")
-		create.SetAttribute("id", serialNumberRemnant_.SerialNumberRemnantId.ToString)
+		Dim update As XmlElement = AppendElement(command, "serialNumberRemnant")
+		update.SetAttribute("id", serialNumberRemnant_.SerialNumberRemnantId.ToString)
 		' for now there's nothing in the parent id, so it's not handled
 		If serialNumberRemnant_.ModifiedCreationDate Then
-			AppendTextElementIfIsValue(create, "creationDate", Format(serialNumberRemnant_.CreationDate, "yyyy-MM-dd"))
+			AppendTextElementIfIsValue(update, "creationDate", Format(serialNumberRemnant_.CreationDate, "yyyy-MM-dd"))
 		End If
 		If serialNumberRemnant_.ModifiedQuantity Then
-			AppendTextElementIfIsValue(create, "quantity", serialNumberRemnant_.Quantity.ToString(CultureInfo.InvariantCulture))
+			AppendTextElementIfIsValue(update, "quantity", serialNumberRemnant_.Quantity.ToString(CultureInfo.InvariantCulture))
 		End If
 		If serialNumberRemnant_.ModifiedMeasurements Then
 			For Each measurement As Measurement In serialNumberRemnant_.Measurements
-				AppendTextElementIfIsValue(create, "measurement", measurement.Value.ToString(CultureInfo.InvariantCulture))
+				AppendTextElementIfIsValue(update, "measurement", measurement.Value.ToString(CultureInfo.InvariantCulture))
 			Next
 		End If
 		If serialNumberRemnant_.ModifiedUnitCost Then
-			AppendTextElementIfIsValue(create, "unitCost", serialNumberRemnant_.UnitCost.ToString(CultureInfo.InvariantCulture))
+			AppendTextElementIfIsValue(update, "unitCost", serialNumberRemnant_.UnitCost.ToString(CultureInfo.InvariantCulture))
 		End If
-		AddUpdateSerialNumberElementsIfNecessary(create, serialNumberRemnant_.SerialNumber)
+		AddUpdateSerialNumberElementsIfNecessary(update, serialNumberRemnant_.SerialNumber)
 
 		' The update response is not read. The object keeps its local values and its id.
 		Dim originalResponseDoc As XmlDocument = ExecuteAndIfNecessaryTraceCommand("Serial number remnant update", command.OwnerDocument)
@@ -288,9 +288,9 @@ Partial Public Class Connection
 		Dim suppliers_ As New List(Of Supplier)
 		Dim command As XmlElement
 		Dim nothingToSend As Boolean
-		' gettingAllSuppliers_ is never changed here, so custom field includes are requested on
+		' includeCustomFields_ is never changed here, so custom field includes are requested on
 		' every supplier query, filtered or not.
-		Dim gettingAllSuppliers_ As Boolean = True
+		Dim includeCustomFields_ As Boolean = True
 		nothingToSend = False
 		command = CreateCommandDocument("supplierQuery", "4")
 
@@ -311,7 +311,7 @@ Partial Public Class Connection
 			Dim include As XmlElement = AppendElement(command, "include")
 			AppendElements(include, New String() {"name", "taxRate", "notes", "isInactive"})
 			AppendAddressInclude(include)
-			If gettingAllSuppliers_ Then
+			If includeCustomFields_ Then
 				AddObjectCustomFieldIncludeElements(include, "supplier")
 			End If
 

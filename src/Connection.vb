@@ -547,10 +547,10 @@ Partial Public Class Connection
 		Return result
 	End Function
 
-	Private Sub AppendPagingSpec(parentElement_ As XmlElement, firstRecord_ As Integer, recordCount_ As Integer)
+	Private Sub AppendPagingSpec(parentElement_ As XmlElement, firstRecord_ As Integer, pageSize_ As Integer)
 		Dim pagingSpecElement As XmlElement = modXMLHelperFunctions.AppendElement(parentElement_, "pagingSpec")
 		pagingSpecElement.SetAttribute("firstRecord", firstRecord_.ToString())
-		pagingSpecElement.SetAttribute("pageSize", recordCount_.ToString())
+		pagingSpecElement.SetAttribute("pageSize", pageSize_.ToString())
 	End Sub
 
 	Private Function GetAccountsByIdOrName(accountIds_ As IEnumerable(Of Integer), accountName_ As String, includeCustomFields_ As Boolean) As List(Of Account)

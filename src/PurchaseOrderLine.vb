@@ -18,9 +18,9 @@ Public MustInherit Class PurchaseOrderLine
     ''' <summary>
     ''' Either id may be 0. Derived constructors pass 0 for whichever id is not known.
     ''' </summary>
-    Friend Sub New(ByVal purchaseOrderId_ As Integer, ByVal purchaseOrderLine_ As Integer, ByVal purchaseOrderLineType_ As PurchaseOrderLineType_Enum)
+    Friend Sub New(ByVal purchaseOrderId_ As Integer, ByVal purchaseOrderLineId_ As Integer, ByVal purchaseOrderLineType_ As PurchaseOrderLineType_Enum)
         m_purchaseOrderId = purchaseOrderId_
-        m_purchaseOrderLineId = purchaseOrderLine_
+        m_purchaseOrderLineId = purchaseOrderLineId_
         m_purchaseOrderLineType = purchaseOrderLineType_
     End Sub
 

@@ -11,16 +11,16 @@ Friend Module modGlobals
     End If
   End Function
 
-  Public Function CreateListFromEnumeration(Of T)(ByVal enumerator_ As IEnumerable(Of T), _
+  Public Function CreateListFromEnumeration(Of T)(ByVal enumeration_ As IEnumerable(Of T), _
       Optional ByVal returnNothingIfEnumerationIsNothing_ As Boolean = False) As List(Of T)
 
     ' And does not short-circuit. Without the flag, a Nothing enumeration yields an empty list.
-    If returnNothingIfEnumerationIsNothing_ And enumerator_ Is Nothing Then
+    If returnNothingIfEnumerationIsNothing_ And enumeration_ Is Nothing Then
       Return Nothing
     Else
       Dim l As New List(Of T)
-      If enumerator_ IsNot Nothing Then
-        For Each e As T In enumerator_
+      If enumeration_ IsNot Nothing Then
+        For Each e As T In enumeration_
           l.Add(e)
         Next
       End If

@@ -315,8 +315,8 @@ Partial Public Class StandIn
     Private Sub Cmd_jobActivityMaterialUpdate(ByVal command_ As XmlElement, ByVal reply_ As XmlElement)
         For Each written As XmlElement In Children(command_, "jobActivityMaterial")
             AllocateVariant(TextOf(written, "jobActivity/@id"), Child(written, "purchaseProductVariantAllocation"))
-            For Each serialNumber As XmlElement In Children(written, "serialNumberAllocation")
-                AllocateSerialNumber(TextOf(written, "jobActivity/@id"), serialNumber)
+            For Each allocation As XmlElement In Children(written, "serialNumberAllocation")
+                AllocateSerialNumber(TextOf(written, "jobActivity/@id"), allocation)
             Next
         Next
     End Sub

@@ -35,7 +35,7 @@ Public Class ConnectionTests
     End Sub
 
     <Fact>
-    Public Sub RawCommandsReconnectAfterTimeoutOnlyWhenAsked()
+    Public Sub RawCommandsReconnectAfterTimeoutUnlessTurnedOff()
         Using standIn As New StandInProcess(1)
             Dim connection As Connection = standIn.Connect()
             Dim reply As XmlDocument = connection.ExecuteCommand(connection.CreateCommandDocument("apiVersionQuery").OwnerDocument, True)
@@ -89,7 +89,7 @@ Public Class ConnectionTests
     End Sub
 
     <Fact>
-    Public Sub CompressesOnlyWhenAsked()
+    Public Sub CompressesUnlessTurnedOff()
         Using standIn As New StandInProcess(600)
             Dim compressed As Connection = standIn.Connect()
             Assert.Equal("sessionCreate request:plain response:gzip", standIn.WaitForLogLine("sessionCreate"))

@@ -47,8 +47,8 @@ Public Class FileTests
         Dim plan As F = newFile_("plan.pdf")
         plan.Description = "Plan"
         plan.CustomFieldValues.SetFieldValue(41, "Drawings")
-        Dim planBytes As FileInfo = NewFile(70000)
-        upload_(plan, planBytes)
+        Dim planSource As FileInfo = NewFile(70000)
+        upload_(plan, planSource)
         Dim photo As F = newFile_("photo.jpg")
         upload_(photo, NewFile(10))
 
@@ -60,7 +60,7 @@ Public Class FileTests
 
         Dim copy As FileInfo = Target()
         Assert.True(download_(plan.AttachedFileId, copy))
-        Assert.Equal(File.ReadAllBytes(planBytes.FullName), File.ReadAllBytes(copy.FullName))
+        Assert.Equal(File.ReadAllBytes(planSource.FullName), File.ReadAllBytes(copy.FullName))
 
         stored.AttachedFileName = "plan-v2.pdf"
         stored.Description = "Plan v2"
