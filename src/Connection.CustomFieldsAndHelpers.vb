@@ -173,7 +173,7 @@ ByVal processesElement_ As System.Xml.XmlElement) As T
         result = Nothing
         ' The product child is looked up as "purchaseProduct" or "sellProduct", so this prefix
         ' must match purchaseProducts_.
-        Dim prefix As String = If(purchaseProducts_, "purchase", "sell").ToString()
+        Dim prefix As String = If(purchaseProducts_, "purchase", "sell")
         Dim pvId As Integer = GetNullableIntFromAttribute(pvElement_, "id", True).Value
         Dim pvName As String = GetTextOfChildIfThere(pvElement_, "name", "")
 

@@ -29,13 +29,13 @@ Partial Public Class Connection
         If purchaseOrderIds_ IsNot Nothing Then
             For Each purchaseOrderId In purchaseOrderIds_
                 nothingToSend = False
-                CType(AppendElement(filterElement, "purchaseOrder"), Xml.XmlElement).SetAttribute("id", purchaseOrderId.ToString())
+                AppendElement(filterElement, "purchaseOrder").SetAttribute("id", purchaseOrderId.ToString())
             Next
         End If
         If purchaseOrderLineIds_ IsNot Nothing Then
             For Each purchaseOrderLineId In purchaseOrderLineIds_
                 nothingToSend = False
-                CType(AppendElement(filterElement, "purchaseOrderLine"), Xml.XmlElement).SetAttribute("id", purchaseOrderLineId.ToString())
+                AppendElement(filterElement, "purchaseOrderLine").SetAttribute("id", purchaseOrderLineId.ToString())
             Next
         End If
         ' If every id list is null or empty, no query is sent and an empty list is returned, not
@@ -158,11 +158,11 @@ Partial Public Class Connection
             purchaseOrderReceiptElement = AppendElement(commandDoc, "purchaseOrderReceipt")
             purchaseOrderReceiptElement.SetAttribute("requestId", i_.ToString())
             If porReceipt_.IdTypeUsedAtCreation = PurchaseOrderReceipt.IdType_Enum.UnreceivedSerialNumber_IdType Then
-                CType(AppendElement(purchaseOrderReceiptElement, "unreceivedSerialNumber"), Xml.XmlElement).SetAttribute("id", porReceipt_.UnreceivedSerialNumberId.ToString())
+                AppendElement(purchaseOrderReceiptElement, "unreceivedSerialNumber").SetAttribute("id", porReceipt_.UnreceivedSerialNumberId.ToString())
             ElseIf porReceipt_.IdTypeUsedAtCreation = PurchaseOrderReceipt.IdType_Enum.PurchaseOrderLine_IdType Then
-                CType(AppendElement(purchaseOrderReceiptElement, "purchaseOrderLine"), Xml.XmlElement).SetAttribute("id", porReceipt_.PurchaseOrderLineId.ToString())
+                AppendElement(purchaseOrderReceiptElement, "purchaseOrderLine").SetAttribute("id", porReceipt_.PurchaseOrderLineId.ToString())
             Else
-                CType(AppendElement(purchaseOrderReceiptElement, "purchaseOrder"), Xml.XmlElement).SetAttribute("id", porReceipt_.PurchaseOrderId.ToString())
+                AppendElement(purchaseOrderReceiptElement, "purchaseOrder").SetAttribute("id", porReceipt_.PurchaseOrderId.ToString())
             End If
             ' The serial number element goes out whenever SerialNumber is set, whether or not it
             ' was modified. Update sends it only when ModifiedSerialNumber is set.
@@ -324,7 +324,7 @@ Partial Public Class Connection
             ' requestId is the index into unreceivedSerialNumbersToCreate_ and is used to find the
             ' request object again when the reply comes back.
             unreceivedSerialNumberElement.SetAttribute("requestId", i_.ToString())
-            CType(AppendElement(unreceivedSerialNumberElement, "purchaseOrderLine"), Xml.XmlElement).SetAttribute("id", usn_.PurchaseOrderLineId.ToString())
+            AppendElement(unreceivedSerialNumberElement, "purchaseOrderLine").SetAttribute("id", usn_.PurchaseOrderLineId.ToString())
 
             AddUpdateSerialNumberElementsIfNecessary(unreceivedSerialNumberElement, usn_.SerialNumber)
             If usn_.ModifiedQuantity Then

@@ -182,8 +182,8 @@ Partial Public Class Connection
             Dim description_ = CanonicalizeMultiLineTextFromResponse(GetTextOfChildIfThere(responseElement_, "description", ""))
 
             Dim productAttributeTypeElement_ = CType(responseElement_.ParentNode, XmlElement)
-            Dim productAttributeTypeName_ = GetTextOfChildIfThere(CType(responseElement_.ParentNode, XmlElement), "productAttributeTypeName", "")
-            Dim productAttributeTypeId2_ = CInt(CType(responseElement_.ParentNode, XmlElement).GetAttribute("id"))
+            Dim productAttributeTypeName_ = GetTextOfChildIfThere(productAttributeTypeElement_, "productAttributeTypeName", "")
+            Dim productAttributeTypeId2_ = CInt(productAttributeTypeElement_.GetAttribute("id"))
 
 
             Dim inactive_ = GetBooleanFromAttribute(responseElement_, "isInactive", False)
