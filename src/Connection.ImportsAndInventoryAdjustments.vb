@@ -86,7 +86,7 @@ Partial Public Class Connection
 
 #Region "Job Templates"
 
-    Public Function GetJobTemplates(Optional ByVal processId_ As Integer = 1) As List(Of JobTemplate)
+    Public Function GetJobTemplates(Optional ByVal processId_ As Integer = JobProcessId) As List(Of JobTemplate)
 
         Dim ret As New List(Of JobTemplate)
 

@@ -54,7 +54,7 @@ Public Class JobActivitySeries
 
 		m_jobActivitySeriesId = id_
 		m_jobActivitySeriesName = name_
-		WorkDays = CType(127 And workDays_, WorkDays_Enum)
+		WorkDays = CType(WorkDays_Enum.All And workDays_, WorkDays_Enum)
 		m_length = length_
 		m_activityTypeId = activityTypeId_
 		m_activityTypeName = activityTypeName_

@@ -74,27 +74,27 @@ Public Class JobTests
         Dim quoteId As Integer = connection.CreateJob(quote, False, 4, True)
         Assert.Equal(New Date(2020, 2, 29), connection.GetJob(quoteId).CreationDate)
 
-        Dim duplicate As APIException = Assert.Throws(Of APIException)(Function() connection.CreateJob(New Job(accountId, name, 1)))
+        Dim duplicate As APIException = Assert.Throws(Of APIException)(Function() connection.CreateJob(New Job(accountId, name, Connection.JobProcessId)))
         Assert.Equal(APIException.APIErrorCodes_Enum.GeneralException, duplicate.APIErrorCode)
-        Dim orderId As Integer = connection.CreateJob(New Job(accountId, name, 1), True)
+        Dim orderId As Integer = connection.CreateJob(New Job(accountId, name, Connection.JobProcessId), True)
         Assert.Equal({quoteId}, connection.GetJobsForAccount(accountId, 2).Select(Function(j) j.JobId))
-        Assert.Equal({orderId}, connection.GetJobsForAccount(accountId, 1).Select(Function(j) j.JobId))
+        Assert.Equal({orderId}, connection.GetJobsForAccount(accountId, Connection.JobProcessId).Select(Function(j) j.JobId))
 
-        connection.ConvertJob(quoteId, 1)
+        connection.ConvertJob(quoteId, Connection.JobProcessId)
         Dim converted As Job = connection.GetJob(quoteId)
-        Assert.Equal(1, converted.ProcessId)
+        Assert.Equal(Connection.JobProcessId, converted.ProcessId)
         Assert.Equal("Job", converted.ProcessName)
         Assert.Empty(connection.GetJobsForAccount(accountId, 2))
         Assert.Equal(APIException.APIErrorCodes_Enum.NonExistentObject, Assert.Throws(Of APIException)(Sub() connection.ConvertJob(quoteId, 999999)).APIErrorCode)
 
-        Dim unnamed As APIException = Assert.Throws(Of APIException)(Function() connection.CreateJob(New Job(accountId, "", 1)))
+        Dim unnamed As APIException = Assert.Throws(Of APIException)(Function() connection.CreateJob(New Job(accountId, "", Connection.JobProcessId)))
         Assert.Contains("Missing Job Name", unnamed.Message)
         Assert.Equal(APIException.APIErrorCodes_Enum.NonExistentObject, Assert.Throws(Of APIException)(Sub() connection.DeleteJob(999999)).APIErrorCode)
         Assert.Null(connection.GetJob(999999))
 
         Dim offline As New Connection(StandInProcess.Shared.Url, StandInProcess.UserName, StandInProcess.Password)
         Assert.Throws(Of Exception)(Function() offline.GetJob(quoteId))
-        Assert.Throws(Of Exception)(Function() offline.CreateJob(New Job(accountId, Unique("Offline"), 1)))
+        Assert.Throws(Of Exception)(Function() offline.CreateJob(New Job(accountId, Unique("Offline"), Connection.JobProcessId)))
     End Sub
 
     <Fact>

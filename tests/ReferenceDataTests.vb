@@ -26,7 +26,7 @@ Public Class ReferenceDataTests
         Assert.DoesNotContain(37, Ids(connection.GetCustomJobFieldTypes(False, 2)))
 
         Assert.Equal("Crew notes", connection.GetCustomJobActivityFieldTypes(False).Single(Function(t) t.CustomFieldTypeId = 39).CustomFieldTypeName)
-        Assert.Equal("Approved by", connection.GetCustomPurchaseOrderFieldTypes(False).Single(Function(t) t.CustomFieldTypeId = 40).CustomFieldTypeName)
+        Assert.Equal("Approved by", connection.GetCustomPurchaseOrderFieldTypes(False).Single(Function(t) t.CustomFieldTypeId = ApprovedByFieldId).CustomFieldTypeName)
         Assert.Equal("Category", connection.GetCustomFileFieldTypes(False).Single(Function(t) t.CustomFieldTypeId = 41).CustomFieldTypeName)
         Assert.Equal("Lot", connection.GetCustomSerialNumberFieldTypes(False).Single(Function(t) t.CustomFieldTypeId = 42).CustomFieldTypeName)
         Assert.Equal(CustomFieldType.CustomFieldDataType_Enum.Number, connection.GetCustomSupplierFieldTypes(False).Single(Function(t) t.CustomFieldTypeId = 43).CustomFieldDataType)
@@ -73,7 +73,7 @@ Public Class ReferenceDataTests
     <Fact>
     Public Sub ReadsProcessesAndJobTemplates()
         Dim connection As Connection = StandInProcess.Shared.Connect()
-        Dim job As JTProcess = connection.GetProcess(1)
+        Dim job As JTProcess = connection.GetProcess(Connection.JobProcessId)
         Assert.Equal("Job", job.ProcessName)
         Assert.Equal("Jobs", job.ProcessPluralName)
         Assert.Equal(1, job.SeqNum)
