@@ -14,14 +14,13 @@ Partial Public Class Connection
         Dim doc As XmlElement = CreateCommandDocument("customLOVFieldValueReorder", "4")
         Dim customFieldType As XmlElement = modXMLHelperFunctions.AppendElement(doc, "customFieldType")
         customFieldType.SetAttribute("id", customFieldTypeId_.ToString)
-        Dim ResultDoc As XmlDocument
         For Each fieldValueId As Integer In fieldValueIds_
             Dim newFieldValue = modXMLHelperFunctions.AppendElement(customFieldType, "customFieldValue")
             newFieldValue.SetAttribute("id", fieldValueId.ToString)
         Next
 
         If doc.SelectSingleNode("*") IsNot Nothing Then
-            ResultDoc = ExecuteAndIfNecessaryTraceCommand("Custom List of Values field reorder", doc.OwnerDocument)
+            ExecuteAndIfNecessaryTraceCommand("Custom List of Values field reorder", doc.OwnerDocument)
         End If
     End Sub
 
@@ -69,7 +68,7 @@ Partial Public Class Connection
 
         Me.AddFormFieldsForUpdateOrCreate(jobFormElement, jobForm_.FormTemplateId, jobForm_.FieldValues)
 
-        Dim resultDoc As XmlDocument = ExecuteAndIfNecessaryTraceCommand("Job Form update", doc.OwnerDocument)
+        ExecuteAndIfNecessaryTraceCommand("Job Form update", doc.OwnerDocument)
 
         ' Flags are cleared only after the command returns, so a failed update leaves every
         ' pending change flagged.
@@ -94,7 +93,7 @@ Partial Public Class Connection
 
         Me.UpdateElementForAccountUpdateOrCreate(accountElement, account_, Nothing, False)
 
-        Dim resultDoc As XmlDocument = ExecuteAndIfNecessaryTraceCommand("Account Update", Doc.OwnerDocument)
+        ExecuteAndIfNecessaryTraceCommand("Account Update", Doc.OwnerDocument)
 
         ' This is reached only if the command returns. If it throws, the Modified flags stay set
         ' and a retry sends the same fields again.
@@ -243,7 +242,7 @@ Partial Public Class Connection
         Dim processElement As XmlElement = modXMLHelperFunctions.AppendElement(jobElement, "process")
         processElement.SetAttribute("id", processId_.ToString)
 
-        Dim resultDoc As XmlDocument = ExecuteAndIfNecessaryTraceCommand("Convert Job", Doc.OwnerDocument)
+        ExecuteAndIfNecessaryTraceCommand("Convert Job", Doc.OwnerDocument)
 
     End Sub
 
@@ -443,7 +442,7 @@ Partial Public Class Connection
             Me.AddJobContactsForCreateOrUpdate(jobElement, job_.Contacts)
         End If
 
-        Dim resultDoc As XmlDocument = ExecuteAndIfNecessaryTraceCommand("Job update", Doc.OwnerDocument)
+        ExecuteAndIfNecessaryTraceCommand("Job update", Doc.OwnerDocument)
 
         job_.ClearUpdateFlags()
 
@@ -551,7 +550,7 @@ Partial Public Class Connection
 
         modXMLHelperFunctions.AppendElement(Doc, "quote").SetAttribute("id", quoteId_.ToString)
 
-        Dim resultDoc As XmlDocument = ExecuteAndIfNecessaryTraceCommand("Quote delete", Doc.OwnerDocument)
+        ExecuteAndIfNecessaryTraceCommand("Quote delete", Doc.OwnerDocument)
     End Sub
 
     ''' <summary>
@@ -565,7 +564,7 @@ Partial Public Class Connection
 
         modXMLHelperFunctions.AppendElement(Doc, "job").SetAttribute("id", jobId_.ToString)
 
-        Dim resultDoc As XmlDocument = ExecuteAndIfNecessaryTraceCommand("Job delete", Doc.OwnerDocument)
+        ExecuteAndIfNecessaryTraceCommand("Job delete", Doc.OwnerDocument)
     End Sub
 
     ''' <summary>
@@ -579,7 +578,7 @@ Partial Public Class Connection
 
         modXMLHelperFunctions.AppendElement(Doc, "jobForm").SetAttribute("id", jobFormId_.ToString)
 
-        Dim resultDoc As XmlDocument = ExecuteAndIfNecessaryTraceCommand("Job Form delete", Doc.OwnerDocument)
+        ExecuteAndIfNecessaryTraceCommand("Job Form delete", Doc.OwnerDocument)
     End Sub
 
     ''' <summary>
@@ -593,7 +592,7 @@ Partial Public Class Connection
 
         modXMLHelperFunctions.AppendElement(Doc, "jobActivity").SetAttribute("id", jobActivityId_.ToString)
 
-        Dim resultDoc As XmlDocument = ExecuteAndIfNecessaryTraceCommand("Job Activity delete", Doc.OwnerDocument)
+        ExecuteAndIfNecessaryTraceCommand("Job Activity delete", Doc.OwnerDocument)
     End Sub
 
     ''' <summary>
@@ -607,7 +606,7 @@ Partial Public Class Connection
 
         modXMLHelperFunctions.AppendElement(Doc, "account").SetAttribute("id", accountId_.ToString)
 
-        Dim resultDoc As XmlDocument = ExecuteAndIfNecessaryTraceCommand("Account delete", Doc.OwnerDocument)
+        ExecuteAndIfNecessaryTraceCommand("Account delete", Doc.OwnerDocument)
 
     End Sub
 #End Region
@@ -648,7 +647,7 @@ Partial Public Class Connection
         accountContactElement.SetAttribute("id", accountContact_.ContactId.ToString)
         accountContactElement.SetAttribute("accountId", accountContact_.AccountId.ToString)
 
-        Dim resultDoc As XmlDocument = ExecuteAndIfNecessaryTraceCommand("Account Contact update", Doc.OwnerDocument)
+        ExecuteAndIfNecessaryTraceCommand("Account Contact update", Doc.OwnerDocument)
 
         accountContact_.ClearUpdateFlags()
 
@@ -730,7 +729,7 @@ Partial Public Class Connection
             accountPriceListElement.SetAttribute("isInactive", IIf(accountPriceList_.IsInactive, "1", "0").ToString)
         End If
 
-        Dim resultDoc As XmlDocument = ExecuteAndIfNecessaryTraceCommand("Account Price List " + strCreateOrUpdate.ToLower, Doc.OwnerDocument)
+        ExecuteAndIfNecessaryTraceCommand("Account Price List " + strCreateOrUpdate.ToLower, Doc.OwnerDocument)
 
         accountPriceList_.ClearUpdateFlags()
     End Sub
@@ -771,7 +770,6 @@ Partial Public Class Connection
     Public Sub DeleteAccountPriceLists(ByVal accountPriceLists_ As IEnumerable(Of AccountPriceList))
         ValidateConnected()
         Dim Doc As XmlElement = CreateCommandDocument("accountPriceListDelete", "4")
-        Dim accountPriceListElementsById As New Dictionary(Of Integer, XmlElement)
 
         For Each accountPriceList As AccountPriceList In accountPriceLists_
             ' Links without a PriceList are skipped quietly. If every entry is skipped, the delete
@@ -786,7 +784,7 @@ Partial Public Class Connection
             accountPriceListElement.SetAttribute("priceListId", accountPriceList.PriceList.PriceListId.ToString)
         Next
 
-        Dim resultDoc As XmlDocument = ExecuteAndIfNecessaryTraceCommand("Account Price List delete", Doc.OwnerDocument)
+        ExecuteAndIfNecessaryTraceCommand("Account Price List delete", Doc.OwnerDocument)
 
     End Sub
 

@@ -263,7 +263,7 @@ Partial Public Class Connection
 
         If fieldTypeElem.SelectSingleNode("*") IsNot Nothing Then
             ' If we actually have something to update
-            Dim ret As XmlDocument = ExecuteAndIfNecessaryTraceCommand("Form Template List of Values field reorder", cmd.OwnerDocument)
+            ExecuteAndIfNecessaryTraceCommand("Form Template List of Values field reorder", cmd.OwnerDocument)
         End If
     End Sub
 
@@ -504,7 +504,7 @@ Partial Public Class Connection
         ' Execute command and handle response
         ' Sadly there is no documentation on the structure of the return doc for
         ' update and there is nothing of use to us anyway, so we ignore it.
-        Dim ret As XmlDocument = ExecuteAndIfNecessaryTraceCommand("Job Activity update", cmd.OwnerDocument)
+        ExecuteAndIfNecessaryTraceCommand("Job Activity update", cmd.OwnerDocument)
 
         ' This is reached only when the command returns without throwing. On failure the flags
         ' stay set, and the same changes go out on the next update.
@@ -566,7 +566,7 @@ Partial Public Class Connection
         Dim cmd As XmlElement = CreateCommandDocument("jobPhaseDelete", "4")
         Dim jobPhaseElem As XmlElement = AppendElement(cmd, "jobPhase")
         jobPhaseElem.SetAttribute("id", jobPhaseId_.ToString)
-        Dim ret As XmlDocument = ExecuteAndIfNecessaryTraceCommand("Job Phase delete", cmd.OwnerDocument)
+        ExecuteAndIfNecessaryTraceCommand("Job Phase delete", cmd.OwnerDocument)
     End Sub
 
     Public Sub UpdateJobPhase(ByVal jobPhase_ As JobPhase)
@@ -577,7 +577,7 @@ Partial Public Class Connection
         jobPhaseElem.SetAttribute("id", jobPhase_.JobPhaseId.ToString)
         ' When the name is unchanged the command is still sent, carrying only the id.
         If jobPhase_.ModifiedJobPhaseName Then AppendObjectAsTextElement(jobPhaseElem, "name", jobPhase_.JobPhaseName, True)
-        Dim ret As XmlDocument = ExecuteAndIfNecessaryTraceCommand("Job Phase update", cmd.OwnerDocument)
+        ExecuteAndIfNecessaryTraceCommand("Job Phase update", cmd.OwnerDocument)
         jobPhase_.ClearUpdateFlags()
     End Sub
 
@@ -594,7 +594,7 @@ Partial Public Class Connection
 
         If cmd.SelectSingleNode("*") IsNot Nothing Then
             ' If we actually have something to update
-            Dim ret As XmlDocument = ExecuteAndIfNecessaryTraceCommand("Job Phase reorder", cmd.OwnerDocument)
+            ExecuteAndIfNecessaryTraceCommand("Job Phase reorder", cmd.OwnerDocument)
         End If
     End Sub
 
@@ -613,7 +613,7 @@ Partial Public Class Connection
 
         If cmd.SelectSingleNode("*") IsNot Nothing Then
             ' If we actually have something to update
-            Dim ret As XmlDocument = ExecuteAndIfNecessaryTraceCommand("Assignee reorder", cmd.OwnerDocument)
+            ExecuteAndIfNecessaryTraceCommand("Assignee reorder", cmd.OwnerDocument)
         End If
     End Sub
 #End Region ' Assignee Commands

@@ -142,7 +142,7 @@ Partial Public Class Connection
                     AppendJobPhasesForCreateOrUpdate(fileElement_, CType(attachedFile_, JobFile).JobPhases, True)
                 End If
         End Select
-        Dim resultsDoc_ As XmlDocument = ExecuteAndIfNecessaryTraceCommand(parentFileTypeName_ & " File update", commandDoc_.OwnerDocument)
+        ExecuteAndIfNecessaryTraceCommand(parentFileTypeName_ & " File update", commandDoc_.OwnerDocument)
         ' Flags are cleared only after the command returns. If the command throws, they stay set,
         ' so a retry sends the same changes.
         attachedFile_.ClearUpdateFlags()

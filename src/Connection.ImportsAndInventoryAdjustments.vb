@@ -360,7 +360,7 @@ Partial Public Class Connection
         AddUpdateSerialNumberElementsIfNecessary(imp, serialNumberImport_.SerialNumber)
 
 
-        Dim result As XmlDocument = ExecuteAndIfNecessaryTraceCommand("Serial number import update", cmd.OwnerDocument)
+        ExecuteAndIfNecessaryTraceCommand("Serial number import update", cmd.OwnerDocument)
 
         ' The flags are cleared only after the command returns. If
         ' ExecuteAndIfNecessaryTraceCommand throws, they stay set and a retry sends the same

@@ -72,7 +72,7 @@ Partial Public Class Connection
             Case GetJobForm_FieldInclusionType_Enum.ExcludeEmptyFields
                 ' This goes under filter, so it narrows which fields come back rather than adding
                 ' data.
-                Dim excludeEmptyFieldsElem As XmlElement = AppendElement(filterElem, "excludeEmptyFields")
+                AppendElement(filterElem, "excludeEmptyFields")
 
             Case GetJobForm_FieldInclusionType_Enum.AllFields
             ' Don't add exclude empty fields element here.
@@ -585,9 +585,6 @@ Partial Public Class Connection
             Dim schedTimeStr As String
             Dim durationStr As String
 
-            Dim jobPhaseResultContainer As Boolean
-
-
             Dim jobActivitySeriesMember As JobActivitySeriesMember
             Dim jobActivitySeriesElem As XmlElement
 
@@ -635,7 +632,7 @@ Partial Public Class Connection
 
             ' The return value is not used here. An activity without jobPhases in the reply keeps
             ' whatever JobPhases the constructor gave it.
-            jobPhaseResultContainer = GetJobPhasesIfThere(JobActivity_.JobPhases, jobActivity_Element, job_id_)
+            GetJobPhasesIfThere(JobActivity_.JobPhases, jobActivity_Element, job_id_)
 
             jobActivitySeriesMember = Nothing
 
@@ -814,14 +811,13 @@ Partial Public Class Connection
         ValidateConnected()
 
         Dim queryElem As XmlElement = CreateCommandDocument("jobActivitySeriesDelete", "4")
-        Dim xmlDocument As XmlDocument
 
         Dim deleteElement As XmlElement
         deleteElement = AppendElement(queryElem, "jobActivitySeries")
 
         deleteElement.SetAttribute("id", jobActivitySeriesId_.ToString())
 
-        xmlDocument = ExecuteAndIfNecessaryTraceCommand("Delete Job Activity Series", queryElem.OwnerDocument)
+        ExecuteAndIfNecessaryTraceCommand("Delete Job Activity Series", queryElem.OwnerDocument)
     End Sub
 
     ''' <summary>
@@ -841,7 +837,6 @@ Partial Public Class Connection
         ValidateConnected()
 
         Dim queryElem As XmlElement = CreateCommandDocument("jobActivitySeriesUpdate", "4")
-        Dim xmlDocument As XmlDocument
 
         Dim updateElement As XmlElement
         updateElement = AppendElement(queryElem, "jobActivitySeries")
@@ -883,7 +878,7 @@ Partial Public Class Connection
             Next
         End If
 
-        xmlDocument = ExecuteAndIfNecessaryTraceCommand("Delete Job Activity Series", queryElem.OwnerDocument)
+        ExecuteAndIfNecessaryTraceCommand("Delete Job Activity Series", queryElem.OwnerDocument)
 
         ' Reached only if the command did not throw. After a failure the modified flags stay set,
         ' so resending the same object repeats the changes.

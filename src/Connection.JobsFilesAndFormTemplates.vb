@@ -551,7 +551,7 @@ Partial Public Class Connection
     ' "purchaseOrderFileDelete". Callers must pass the service's exact casing.
     Dim cmdDoc = CreateCommandDocument(parentFileTypeName_ & "FileDelete", "4")
     modXMLHelperFunctions.AppendElement(cmdDoc, "file").SetAttribute("id", fileId_.ToString)
-    Dim xmlSource = Me.ExecuteAndIfNecessaryTraceCommand(parentFileTypeName_ & " File query", cmdDoc.OwnerDocument)
+    Me.ExecuteAndIfNecessaryTraceCommand(parentFileTypeName_ & " File query", cmdDoc.OwnerDocument)
 
   End Sub
 

@@ -39,7 +39,7 @@ Partial Public Class Connection
             ' The connection is checked only once there is something to send, so deleting an empty
             ' set needs no connection.
             ValidateConnected()
-            Dim resultsDoc As XmlDocument = ExecuteAndIfNecessaryTraceCommand("SerialNumberAllocation Delete", doc.OwnerDocument)
+            ExecuteAndIfNecessaryTraceCommand("SerialNumberAllocation Delete", doc.OwnerDocument)
         End If
     End Sub
 
@@ -126,7 +126,7 @@ Partial Public Class Connection
             Next
         Next
         If Not nothingToSend Then
-            Dim resultsDoc As XmlDocument = ExecuteAndIfNecessaryTraceCommand("JobActivityMaterial update", doc.OwnerDocument)
+            ExecuteAndIfNecessaryTraceCommand("JobActivityMaterial update", doc.OwnerDocument)
         End If
     End Sub
 
@@ -353,7 +353,7 @@ Partial Public Class Connection
         If inventoryCount_.ModifiedName Then
             AppendObjectAsTextElement(inventoryCountElement, "name", inventoryCount_.InventoryCountName, True)
         End If
-        Dim resultsDoc As XmlDocument = ExecuteAndIfNecessaryTraceCommand("InventoryCount update", doc.OwnerDocument)
+        ExecuteAndIfNecessaryTraceCommand("InventoryCount update", doc.OwnerDocument)
         ' The flags are cleared only after the command returns. If execution throws, they stay set
         ' and a retry resends the same changes.
         inventoryCount_.ClearUpdateFlags()

@@ -149,7 +149,7 @@ Partial Public Class Connection
         Dim commandElement As XmlElement = CreateCommandDocument("assigneeDelete", "4")
         AppendElement(commandElement, "assignee").SetAttribute("id", assigneeId_.ToString)
 
-        Dim responseDocument As XmlDocument = ExecuteAndIfNecessaryTraceCommand("Assignee delete", commandElement.OwnerDocument)
+        ExecuteAndIfNecessaryTraceCommand("Assignee delete", commandElement.OwnerDocument)
     End Sub
     Public Function CreateAssignee(ByVal assignee_ As Assignee) As Integer
         ValidateConnected()
@@ -202,7 +202,7 @@ Partial Public Class Connection
             Call AppendObjectAsTextElement(assigneeElement, "displayColor", assignee_.DisplayColor, True)
         End If
 
-        Dim responseDocument As XmlDocument = ExecuteAndIfNecessaryTraceCommand("Assignee update", commandElement.OwnerDocument)
+        ExecuteAndIfNecessaryTraceCommand("Assignee update", commandElement.OwnerDocument)
         ' Flags are cleared only after the command returns. If the call throws, the pending
         ' changes stay flagged.
         assignee_.ClearUpdateFlags()
@@ -391,7 +391,7 @@ Partial Public Class Connection
         Dim commandElement As XmlElement = CreateCommandDocument("salespersonDelete", "4")
         AppendElement(commandElement, "salesperson").SetAttribute("id", salespersonId_.ToString)
 
-        Dim responseDocument As XmlDocument = ExecuteAndIfNecessaryTraceCommand("Salesperson delete", commandElement.OwnerDocument)
+        ExecuteAndIfNecessaryTraceCommand("Salesperson delete", commandElement.OwnerDocument)
     End Sub
 
     Private Function GetSalespersonFromSalespersonElement(ByVal salesPersonElement_ As XmlElement) As Salesperson
@@ -454,7 +454,7 @@ Partial Public Class Connection
             Call AppendObjectAsTextElement(salespersonElement, "accountingId", salesperson_.AccountingId, True)
         End If
 
-        Dim responseDocument As XmlDocument = ExecuteAndIfNecessaryTraceCommand("Salesperson update", commandElement.OwnerDocument)
+        ExecuteAndIfNecessaryTraceCommand("Salesperson update", commandElement.OwnerDocument)
         ' Flags are cleared only after the command returns. If the call throws, the pending
         ' changes stay flagged.
         salesperson_.ClearUpdateFlags()
@@ -507,7 +507,7 @@ Partial Public Class Connection
         Dim commandElement As XmlElement = CreateCommandDocument("inventoryLocationDelete", "4")
         AppendElement(commandElement, "inventoryLocation").SetAttribute("id", inventoryLocationId_.ToString)
 
-        Dim responseDocument As XmlDocument = ExecuteAndIfNecessaryTraceCommand("InventoryLocation delete", commandElement.OwnerDocument)
+        ExecuteAndIfNecessaryTraceCommand("InventoryLocation delete", commandElement.OwnerDocument)
     End Sub
 
     Private Function GetInventoryLocationFromInventoryLocationElement(ByVal inventoryLocationElement_ As XmlElement) As InventoryLocation
@@ -565,7 +565,7 @@ Partial Public Class Connection
             Call AppendObjectAsTextElement(inventoryLocationElement, "name", inventoryLocation_.InventoryLocationName, True)
         End If
 
-        Dim responseDocument As XmlDocument = ExecuteAndIfNecessaryTraceCommand("InventoryLocation update", commandElement.OwnerDocument)
+        ExecuteAndIfNecessaryTraceCommand("InventoryLocation update", commandElement.OwnerDocument)
         ' Flags are cleared only after the command returns. If the call throws, the pending
         ' changes stay flagged.
         inventoryLocation_.ClearUpdateFlags()

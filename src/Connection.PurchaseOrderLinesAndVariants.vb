@@ -49,7 +49,7 @@ Partial Public Class Connection
         End If
         AddCustomFieldsUpdateOrCreationElement(elPO, purchaseOrder_.CustomFieldValues, "purchaseOrder")
 
-        Dim xmlDoc As XmlDocument = ExecuteAndIfNecessaryTraceCommand("purchaseOrder update", elCommand.OwnerDocument)
+        ExecuteAndIfNecessaryTraceCommand("purchaseOrder update", elCommand.OwnerDocument)
         ' Flags are cleared only after the command has executed, so a later update sends only
         ' changes made after this one.
         purchaseOrder_.ClearUpdateFlags()
@@ -359,7 +359,7 @@ Partial Public Class Connection
                 End If
             End If
 
-            Dim xmlDoc As XmlDocument = ExecuteAndIfNecessaryTraceCommand("PurchaseOrderLine update", elCommand.OwnerDocument)
+            ExecuteAndIfNecessaryTraceCommand("PurchaseOrderLine update", elCommand.OwnerDocument)
 
             ' Clearing flags here means a second update call with no new changes sends only the
             ' line id.

@@ -165,8 +165,7 @@ Partial Public Class Connection
             commandRootElement, serialNumber_ _
         ).SetAttribute("id", serialNumber_.SerialNumberId.ToString())
         'Execute the command
-        Dim commandResponseXmlDocument As XmlDocument = _
-            ExecuteAndIfNecessaryTraceCommand( _
+        ExecuteAndIfNecessaryTraceCommand( _
                 "serialNumber update", commandRootElement.OwnerDocument _
             )
         ' Flags are cleared only after the command has executed. If execution throws, the flags
@@ -918,8 +917,7 @@ Partial Public Class Connection
         ).SetAttribute("id", purchaseOrderId_.ToString())
 
         'Execute the command
-        Dim commandResponseXmlDocument As XmlDocument = _
-            ExecuteAndIfNecessaryTraceCommand( _
+        ExecuteAndIfNecessaryTraceCommand( _
                 "PurchaseOrder delete", _
                 commandRootElement.OwnerDocument _
             )

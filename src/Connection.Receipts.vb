@@ -6,7 +6,6 @@ Partial Public Class Connection
     Friend Function GetPurchaseOrderReceiptsOrUnreceivedSerialNumbers(ByVal porOrUSNIds_ As IEnumerable(Of Integer), ByVal purchaseOrderIds_ As IEnumerable(Of Integer), ByVal purchaseOrderLineIds_ As IEnumerable(Of Integer), ByVal receipts_ As Boolean) As List(Of Object)
 
         Dim result = New List(Of Object)
-        Dim queryByIds As Boolean = True
 
         ' The tag name doubles as the command name: "purchaseOrderReceipt" gives
         ' "purchaseOrderReceiptQuery", and the same prefix selects the reply elements.
@@ -267,7 +266,7 @@ Partial Public Class Connection
         Next
         ' The reply is not read. Success is judged only by ExecuteAndIfNecessaryTraceCommand
         ' returning.
-        Dim resultsDoc As XmlDocument = ExecuteAndIfNecessaryTraceCommand("Purchase Order Receipt update", commandDoc.OwnerDocument)
+        ExecuteAndIfNecessaryTraceCommand("Purchase Order Receipt update", commandDoc.OwnerDocument)
 
     End Sub
     Private Function AddUpdateSerialNumberElementsIfNecessary(ByVal serialNumberElementParent_ As XmlElement, ByVal serialNumber_ As SerialNumber) As Xml.XmlElement
@@ -397,7 +396,7 @@ Partial Public Class Connection
                 AppendTextElementIfIsValue(unreceivedSerialNumberElement, "quantity", unreceivedSerialNumber_.Quantity.ToString(CultureInfo.InvariantCulture))
             End If
         Next
-        Dim resultsDoc As XmlDocument = ExecuteAndIfNecessaryTraceCommand("Unreceived Serial Number update", commandDoc.OwnerDocument)
+        ExecuteAndIfNecessaryTraceCommand("Unreceived Serial Number update", commandDoc.OwnerDocument)
 
     End Sub
 #End Region
@@ -423,7 +422,7 @@ Partial Public Class Connection
         ' A null or empty id list sends nothing and skips the connection check.
         If deleteRecords Then
             ValidateConnected()
-            Dim resultsDoc As XmlDocument = ExecuteAndIfNecessaryTraceCommand(descriptiveName_ & " delete", commandDoc.OwnerDocument)
+            ExecuteAndIfNecessaryTraceCommand(descriptiveName_ & " delete", commandDoc.OwnerDocument)
         End If
     End Sub
 #End Region

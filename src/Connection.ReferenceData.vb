@@ -586,7 +586,7 @@ Partial Public Class Connection
         Next purchaseProductVariantAllocation_
 
         If nothingToSend_ = False Then
-            Dim response_ = ExecuteAndIfNecessaryTraceCommand("PurchaseProductVariantAllocation update", command_.OwnerDocument)
+            ExecuteAndIfNecessaryTraceCommand("PurchaseProductVariantAllocation update", command_.OwnerDocument)
         End If
 
     End Sub
@@ -611,7 +611,7 @@ Partial Public Class Connection
             AppendObjectAsTextElement(serialNumberAllocationElement_, "quantity", serialNumberAllocation_.Quantity.ToString("###0.#####", CultureInfo.InvariantCulture), True)
         Next serialNumberAllocation_
         If nothingToSend_ = False Then
-            Dim response_ = ExecuteAndIfNecessaryTraceCommand("SerialNumberAllocation update", command_.OwnerDocument)
+            ExecuteAndIfNecessaryTraceCommand("SerialNumberAllocation update", command_.OwnerDocument)
         End If
 
     End Sub

@@ -260,7 +260,7 @@ Partial Public Class Connection
 		AddUpdateSerialNumberElementsIfNecessary(update, serialNumberRemnant_.SerialNumber)
 
 		' The update response is not read. The object keeps its local values and its id.
-		Dim originalResponseDoc As XmlDocument = ExecuteAndIfNecessaryTraceCommand("Serial number remnant update", command.OwnerDocument)
+		ExecuteAndIfNecessaryTraceCommand("Serial number remnant update", command.OwnerDocument)
 
 		serialNumberRemnant_.ClearUpdateFlags()
 	End Sub
@@ -349,7 +349,7 @@ Partial Public Class Connection
 
 		AppendElement(command, "supplier").SetAttribute("id", supplierId_.ToString)
 
-		Dim originalResponseDoc As XmlDocument = ExecuteAndIfNecessaryTraceCommand("Supplier delete", command.OwnerDocument)
+		ExecuteAndIfNecessaryTraceCommand("Supplier delete", command.OwnerDocument)
 	End Sub
 
 	Public Function CreateSupplier(ByVal supplier_ As Supplier) As Integer
@@ -392,7 +392,7 @@ Partial Public Class Connection
 		If supplier_.ModifiedIsInactive Then supplierUpdate_.SetAttribute("isInactive", If(supplier_.IsInactive, "1", "0"))
 		AddCustomFieldsUpdateOrCreationElement(supplierUpdate_, supplier_.CustomFieldValues, "supplier")
 
-		Dim originalResponseDoc As XmlDocument = ExecuteAndIfNecessaryTraceCommand("supplier update", command.OwnerDocument)
+		ExecuteAndIfNecessaryTraceCommand("supplier update", command.OwnerDocument)
 		supplier_.ClearUpdateFlags()
 	End Sub
 

@@ -63,7 +63,6 @@ Friend Class GenericListOfValuesFilter(Of V, L As {New, IGenericListOfValuesFilt
     End Function
 
     Public Overrides Function Clone() As Object
-        Dim cloneOfListOfValuesFilterValues As Object = Values.Clone
         ' Copies Invert and clones the values through L's Clone. The shown implementations
         ' build new lists, so changes to the clone's values do not reach this filter.
         Return New GenericListOfValuesFilter(Of V, L)(Invert, CType(Values.Clone, L))
