@@ -630,9 +630,7 @@ Partial Public Class Connection
             ' name likewise falls back to "".
             Dim defaultTaxPercent As String = modXMLHelperFunctions.GetTextOfChildIfThere(priceListElement, "defaultTaxPercent", "")
             ' The price list id is parsed with CInt, so an entry without an id attribute throws.
-            Dim priceList As New PriceList(CInt(priceListElement.GetAttribute("id")), modXMLHelperFunctions.GetTextOfChildIfThere(priceListElement, "name", ""), ParseDecimalIfThere(defaultTaxPercent), isInactive)
-
-            priceLists.Add(priceList)
+            priceLists.Add(New PriceList(CInt(priceListElement.GetAttribute("id")), modXMLHelperFunctions.GetTextOfChildIfThere(priceListElement, "name", ""), ParseDecimalIfThere(defaultTaxPercent), isInactive))
         Next
 
         Return priceLists

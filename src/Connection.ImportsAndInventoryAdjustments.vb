@@ -108,9 +108,8 @@ Partial Public Class Connection
         For Each jobTemplateElement In result.DocumentElement.SelectNodes("jobTemplateQuery/jobTemplate")
 
             ' CInt throws if a template element arrives without an id attribute.
-            Dim jt As New JobTemplate(CInt(jobTemplateElement.GetAttribute("id")), _
-                                      GetTextOfChildIfThere(jobTemplateElement, "name", ""))
-            ret.Add(jt)
+            ret.Add(New JobTemplate(CInt(jobTemplateElement.GetAttribute("id")), _
+                                    GetTextOfChildIfThere(jobTemplateElement, "name", "")))
 
         Next jobTemplateElement
 

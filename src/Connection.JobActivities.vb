@@ -456,11 +456,8 @@ Partial Public Class Connection
     ByVal includeJobActivitySeriesMember_ As Boolean _
 ) As List(Of JobActivity)
 
-        Dim jobActivitiesList As List(Of JobActivity)
-
-
         ' Activities come back in reply order, and the list is empty when the job has none.
-        jobActivitiesList = GetJobActivitiesByJobOrActivityOrSeries(jobId_, _
+        Return GetJobActivitiesByJobOrActivityOrSeries(jobId_, _
                                                                 0, _
                                                                 0, _
                                                                 useJob_:=True, _
@@ -468,7 +465,6 @@ Partial Public Class Connection
                                                                 includeJobPhases_:=includeJobPhases_, _
                                                                 includeJobActivitySeriesMember_:=includeJobActivitySeriesMember_ _
                                                                 )
-        Return jobActivitiesList
     End Function
 
     ''' <summary>
@@ -484,9 +480,7 @@ Partial Public Class Connection
     ByVal includeJobActivitySeriesMember_ As Boolean _
 ) As List(Of JobActivity)
 
-        Dim jobActivitiesList As List(Of JobActivity)
-
-        jobActivitiesList = GetJobActivitiesByJobOrActivityOrSeries(0, _
+        Return GetJobActivitiesByJobOrActivityOrSeries(0, _
                                                                 0, _
                                                                 jobActivitySeriesId_, _
                                                                 useJob_:=False, _
@@ -494,7 +488,6 @@ Partial Public Class Connection
                                                                 includeJobPhases_:=includeJobPhases_, _
                                                                 includeJobActivitySeriesMember_:=includeJobActivitySeriesMember_ _
                                                                 )
-        Return jobActivitiesList
     End Function
 
     ''' <summary>
@@ -741,8 +734,6 @@ Partial Public Class Connection
     Public Function GetJobActivitySeries( _
     ByVal jobActivitySeriesId_ As Integer _
 ) As JobActivitySeries
-        Dim result As JobActivitySeries
-
         ValidateConnected()
 
         Dim queryElem As XmlElement = CreateCommandDocument("jobActivitySeriesQuery", "4")
@@ -793,12 +784,10 @@ Partial Public Class Connection
         jobId = CInt(jobElement.GetAttribute("id"))
         jobName = GetTextOfChildIfThere(jobElement, "name")
         activityTypeName = GetTextOfChildIfThere(activityTypeElement, "name")
-        result = New JobActivitySeries(activitySeriesId, GetTextOfChildIfThere(activitySeriesElem, "name"), _
+        Return New JobActivitySeries(activitySeriesId, GetTextOfChildIfThere(activitySeriesElem, "name"), _
                                        jobId, jobName, _
                                        activityTypeId, activityTypeName, _
                                        scheduleWorkDays, activitySeriesLength, schedTime)
-
-        Return result
     End Function
 
     ''' <summary>

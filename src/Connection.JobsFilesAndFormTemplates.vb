@@ -510,8 +510,7 @@ Partial Public Class Connection
             formFieldDataType = formFieldElt.GetAttribute("dataType")
             formFieldIsCustomSort = ("1" = formFieldElt.GetAttribute("isCustomSort"))
 
-            Dim formField = New FormTemplateField(formFieldId, formFieldName, formFieldIsCustomSort, formFieldDataType)
-            formTemplate.FormFields.Add(formField)
+            formTemplate.FormFields.Add(New FormTemplateField(formFieldId, formFieldName, formFieldIsCustomSort, formFieldDataType))
           Next
         End If
         result.Add(formTemplate)
@@ -575,8 +574,7 @@ Partial Public Class Connection
     End If
     Dim xmlSource = Me.ExecuteAndIfNecessaryTraceCommand(parentFileTypeName_ & " File query", cmdDoc.OwnerDocument)
     For Each fileElt As XmlElement In xmlSource.DocumentElement.SelectNodes(parentFileTypeName_ & "FileQuery/file")
-      Dim att = GetFileOfStandardParentObjectFromElement(fileElt, parentFileTypeName_)
-      result.Add(att)
+      result.Add(GetFileOfStandardParentObjectFromElement(fileElt, parentFileTypeName_))
     Next
     Return result
 

@@ -117,10 +117,9 @@ Public Class CustomFieldValueContainer
                                         ByVal customFieldTypeName_ As String, _
                                         ByVal customFieldDataTypeName_ As String) _
  As CustomFieldValue
-        Dim newCustomFieldValue As New CustomFieldValue(Me, customFieldTypeId_, _
-                                                        customFieldTypeName_, _
-                                                        customFieldDataTypeName_)
-        Return Add(newCustomFieldValue)
+        Return Add(New CustomFieldValue(Me, customFieldTypeId_, _
+                                        customFieldTypeName_, _
+                                        customFieldDataTypeName_))
     End Function
 
     'Begin-type method to set field value.

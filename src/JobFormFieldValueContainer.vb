@@ -131,8 +131,7 @@ Public Class JobFormFieldValueContainer
 #End Region
 
     Friend Function AddJobFormFieldValue(ByVal jobFormFieldId_ As Integer, ByVal jobFormFieldName_ As String, ByVal formFIeldDataTypeName_ As String) As JobFormFieldValue
-        Dim item As New JobFormFieldValue(Me, jobFormFieldId_, jobFormFieldName_, formFIeldDataTypeName_)
-        Return Add(item)
+        Return Add(New JobFormFieldValue(Me, jobFormFieldId_, jobFormFieldName_, formFIeldDataTypeName_))
     End Function
 
     ''' <summary>

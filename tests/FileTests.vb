@@ -207,8 +207,7 @@ Public Class FileTests
         c.UploadAccountFile(New AccountFile(accountId, "notes.txt"), NewFile(6), False, monitor, True)
         Assert.Equal(FileTransferProgressEvent.FileTransferEventProgressStatus_Enum.CompletedWithException, monitor.LastStatus)
 
-        Dim replacement As New AccountFile(accountId, "notes.txt")
-        c.UploadAccountFile(replacement, NewFile(7), True)
+        c.UploadAccountFile(New AccountFile(accountId, "notes.txt"), NewFile(7), True)
         Assert.Equal(7, Assert.Single(c.GetAccountFiles(accountId)).Size)
         Assert.Throws(Of APIException)(Sub() c.UploadAccountFile(New AccountFile(987654, "lost.txt"), NewFile(1), False))
     End Sub
