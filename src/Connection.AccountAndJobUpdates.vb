@@ -220,7 +220,7 @@ Partial Public Class Connection
             End If
         End If
 
-        Me.AppendElementWithIdForCreateOrUpdateIfNecessary(parentElement_, account_.DefaultJobTemplates, create_)
+        Me.AppendDefaultJobTemplatesForCreateOrUpdate(parentElement_, account_.DefaultJobTemplates, create_)
 
         Me.AddCustomFieldsUpdateOrCreationElement(parentElement_, account_.CustomFieldValues, "account")
 
@@ -448,9 +448,9 @@ Partial Public Class Connection
 
     End Sub
 
-    Private Sub AppendElementWithIdForCreateOrUpdateIfNecessary(ByVal parentElement_ As XmlElement, _
-                                                                ByVal defaultJobTemplates_ As DefaultJobTemplateContainer, _
-                                                                ByVal create_ As Boolean)
+    Private Sub AppendDefaultJobTemplatesForCreateOrUpdate(ByVal parentElement_ As XmlElement, _
+                                                          ByVal defaultJobTemplates_ As DefaultJobTemplateContainer, _
+                                                          ByVal create_ As Boolean)
         If defaultJobTemplates_ IsNot Nothing Then
             'handle adding all of the account's default job templates
             For Each defaultJobTemplate As DefaultJobTemplate In defaultJobTemplates_
