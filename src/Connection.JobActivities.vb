@@ -458,13 +458,13 @@ Partial Public Class Connection
 
         ' Activities come back in reply order, and the list is empty when the job has none.
         Return GetJobActivitiesByJobOrActivityOrSeries(jobId_, _
-                                                                0, _
-                                                                0, _
-                                                                useJob_:=True, _
-                                                                useJobActivitySeries_:=False, _
-                                                                includeJobPhases_:=includeJobPhases_, _
-                                                                includeJobActivitySeriesMember_:=includeJobActivitySeriesMember_ _
-                                                                )
+                                                       0, _
+                                                       0, _
+                                                       useJob_:=True, _
+                                                       useJobActivitySeries_:=False, _
+                                                       includeJobPhases_:=includeJobPhases_, _
+                                                       includeJobActivitySeriesMember_:=includeJobActivitySeriesMember_ _
+                                                       )
     End Function
 
     ''' <summary>
@@ -481,13 +481,13 @@ Partial Public Class Connection
 ) As List(Of JobActivity)
 
         Return GetJobActivitiesByJobOrActivityOrSeries(0, _
-                                                                0, _
-                                                                jobActivitySeriesId_, _
-                                                                useJob_:=False, _
-                                                                useJobActivitySeries_:=True, _
-                                                                includeJobPhases_:=includeJobPhases_, _
-                                                                includeJobActivitySeriesMember_:=includeJobActivitySeriesMember_ _
-                                                                )
+                                                       0, _
+                                                       jobActivitySeriesId_, _
+                                                       useJob_:=False, _
+                                                       useJobActivitySeries_:=True, _
+                                                       includeJobPhases_:=includeJobPhases_, _
+                                                       includeJobActivitySeriesMember_:=includeJobActivitySeriesMember_ _
+                                                       )
     End Function
 
     ''' <summary>
@@ -785,9 +785,9 @@ Partial Public Class Connection
         jobName = GetTextOfChildIfThere(jobElement, "name")
         activityTypeName = GetTextOfChildIfThere(activityTypeElement, "name")
         Return New JobActivitySeries(activitySeriesId, GetTextOfChildIfThere(activitySeriesElem, "name"), _
-                                       jobId, jobName, _
-                                       activityTypeId, activityTypeName, _
-                                       scheduleWorkDays, activitySeriesLength, schedTime)
+                                     jobId, jobName, _
+                                     activityTypeId, activityTypeName, _
+                                     scheduleWorkDays, activitySeriesLength, schedTime)
     End Function
 
     ''' <summary>
