@@ -168,8 +168,6 @@ ByVal processesElement_ As System.Xml.XmlElement) As T
     ''' </summary>
     Private Function GetProductVariantFromPVElement(ByVal pvElement_ As System.Xml.XmlElement, ByVal purchaseProducts_ As Boolean) As ProductVariant
         Dim result As ProductVariant
-        Dim purchaseProductVariant As PurchaseProductVariant = Nothing
-        Dim sellProductVariant As SellProductVariant = Nothing
         result = Nothing
         ' The product child is looked up as "purchaseProduct" or "sellProduct", so this prefix
         ' must match purchaseProducts_.
@@ -182,11 +180,9 @@ ByVal processesElement_ As System.Xml.XmlElement) As T
         Dim ppId As Integer = GetNullableIntFromAttribute(pvElement_, "id", True, prefix & "Product").Value
         Dim ppName As String = GetTextOfChildIfThere(pvElement_, prefix & "Product/name", "")
         If purchaseProducts_ Then
-            purchaseProductVariant = New PurchaseProductVariant(pvId, pvName, ppId, ppName)
-            result = purchaseProductVariant
+            result = New PurchaseProductVariant(pvId, pvName, ppId, ppName)
         Else
-            sellProductVariant = New SellProductVariant(pvId, pvName, ppId, ppName)
-            result = sellProductVariant
+            result = New SellProductVariant(pvId, pvName, ppId, ppName)
         End If
         ' seqNum may be absent and then stays Nothing. isInactive defaults to False.
         For Each pavElement As System.Xml.XmlElement In pvElement_.SelectNodes("productAttributeValue")
